@@ -80,7 +80,7 @@ Public Class frmAddCatalogueEntry
                 Using MyReader As SqlDataReader = mySQLCommand.ExecuteReader
                     Do While MyReader.Read
                         Dim Catalogue = New CatalogueEntry
-                        Catalogue.ClientOverridePath = MyReader("RootDirectory")
+                        Catalogue.ClientOverridePath = MyReader("RootDirectory") & ""
                         ' This is the connection string with the initial catalogue already
                         ' cleared, not the text as typed.
                         Catalogue.ConnectionStr = mySQLConn.ConnectionString

@@ -76,7 +76,7 @@ Public Class frmMain
                     .DataSource = My.Computer.Name.ToUpper & "\SQLExpress"
                     .IntegratedSecurity = False
                     .UserID = "MyriadLoggingUser"
-                    .Password = "<password>"
+                    .Password = "YOUR_DB_PASSWORD"
                     frm.txtSQLServer.Text = .ToString
                 End With
             Catch ex As Exception
@@ -257,9 +257,10 @@ Public Class frmMain
         EnableMenusAndButtons()
 
         If ret Then
-            ' The watcher's filter is "*.cat", so any catalogue file in this folder raises events,
-            ' not only the one that is open.
+            ' The watcher's filter is the file's own name, so other catalogue files in this folder
+            ' raise no events.
             Me.fswCatalogue.Path = My.Computer.FileSystem.GetParentPath(Filename)
+            Me.fswCatalogue.Filter = IO.Path.GetFileName(Filename)
             Me.fswCatalogue.EnableRaisingEvents = True
         End If
 
@@ -315,6 +316,7 @@ Public Class frmMain
         ' switch-off.
         If mCatalogue.Items.Count <> 0 Then
             Me.fswCatalogue.Path = My.Computer.FileSystem.GetParentPath(mCatalogue.Filename)
+            Me.fswCatalogue.Filter = IO.Path.GetFileName(mCatalogue.Filename)
             ' Adds DirectoryName to the filters set in the designer.
             Me.fswCatalogue.NotifyFilter = IO.NotifyFilters.FileName Or IO.NotifyFilters.DirectoryName Or IO.NotifyFilters.LastWrite
             Me.fswCatalogue.EnableRaisingEvents = True
@@ -387,19 +389,25 @@ Public Class frmMain
         End If
 
         Using frm As New frmEdit
-            frm.CatalogueEntry = CatEntry
+            ' The dialog edits a copy, so a cancelled or refused edit leaves the entry as it was.
+            frm.CatalogueEntry = New MLCore5.Catalogue.CatalogueEntry(CatEntry.ID, CatEntry.Name, CatEntry.ConnectionStr) With {.ClientOverridePath = CatEntry.ClientOverridePath, .UseClientOverridePath = CatEntry.UseClientOverridePath}
             If frm.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-                CatEntry.ID = Val(frm.txtID.Text)
-                CatEntry.Name = frm.txtName.Text
-                With New System.Data.SqlClient.SqlConnectionStringBuilder(frm.CatalogueEntry.ConnectionStr)
+                Dim Edited As MLCore5.Catalogue.CatalogueEntry = frm.CatalogueEntry
+                Edited.ID = Val(frm.txtID.Text)
+                With New System.Data.SqlClient.SqlConnectionStringBuilder(Edited.ConnectionStr)
                     .InitialCatalog = "MyriadLogging"
-                    CatEntry.ConnectionStr = .ToString
+                    Edited.ConnectionStr = .ToString
                 End With
-                ' The check runs after the entry has been updated, and the entry itself is
-                ' excluded from the comparison.
-                If LogIsAlreadyInList(CatEntry, CatEntry.ID, CatEntry.ConnectionStr) Then
+                ' The check runs on the edited copy, and the entry itself is excluded from the
+                ' comparison.
+                If LogIsAlreadyInList(CatEntry, Edited.ID, Edited.ConnectionStr) Then
                     MsgBox("This change cannot be made as it would create duplicate Logs in the list.  Cannot add a Log multiple times.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
                 Else
+                    CatEntry.ID = Edited.ID
+                    CatEntry.Name = Edited.Name
+                    CatEntry.ConnectionStr = Edited.ConnectionStr
+                    CatEntry.UseClientOverridePath = Edited.UseClientOverridePath
+                    CatEntry.ClientOverridePath = Edited.ClientOverridePath
                     With lvwItems.SelectedItems.Item(0)
                         .SubItems.Item(1).Text = CatEntry.Name
                         .SubItems.Item(2).Text = CatEntry.ConnectionStrShort
@@ -584,7 +592,7 @@ Public Class frmMain
 
     Private Sub BuildDefaultLocalSQLServerConnectionString()
         ___BRDebug.EnterMethod()
-        Using DataTable As Data.DataTable = Nothing
+        Dim DataTable As Data.DataTable = Nothing
             Try
                 Dim msg As String
 
@@ -596,7 +604,14 @@ Public Class frmMain
                     Sub()
                         Dim threadMsg As String = "Enter Enumerate SQL Servers"
                         ___BRDebug.Append(threadMsg)
-                        DataTable = instanceEnumerator.GetDataSources()
+                        Try
+                            DataTable = instanceEnumerator.GetDataSources()
+                        Catch ex As Exception
+                            ' Where no server browsing is available (e.g. under Mono), the search finds nothing.
+                            threadMsg = "ERROR: " & ex.Message
+                            ___BRDebug.Append(threadMsg)
+                            DataTable = New Data.DataTable
+                        End Try
                         mreDone.Set()
                         threadMsg = "Exit Enumerate SQL Servers"
                         ___BRDebug.Append(threadMsg)
@@ -644,7 +659,7 @@ Public Class frmMain
                 Dim msg As String = "ERROR: " & ex.Message
                 ___BRDebug.Append(msg)
             End Try
-        End Using
+        DataTable?.Dispose()
         ___BRDebug.ExitMethod()
     End Sub
 
@@ -743,8 +758,7 @@ Public Class frmMain
                         frm.Close()
                     Next
                 End If
-                ' Reloads the file that raised the event, which is whichever .cat file in the
-                ' watched folder changed.
+                ' Reloads the file that raised the event, which is the open catalogue's file.
                 OpenCatalogueFile(e.FullPath)
             Case MsgBoxResult.No
                 'NOOP
