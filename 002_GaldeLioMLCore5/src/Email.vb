@@ -16,11 +16,19 @@ Public Class Email
         LicenseExpiry = 7
         LogProcessorErrors = 8
         LateDABUpdate = 9
+        DatabaseSize = 10
         ShortFile = 11
         Generic = 12
         LogsStoppedLowDiskSpace = 13
         SilenceEnded = 14
         LateEpgUpdate = 15
+        ' Names other parts use for the types above.
+        RecorderNotRunning = RecorderTerminated
+        emtDiskSpace = DiskSpaceWarning
+        RecorderError = RecorderInitialisationFailure
+        emtDatabaseSize = DatabaseSize
+        ShortFileCheck = ShortFile
+        emtLogsStoppedLowDiskSpace = LogsStoppedLowDiskSpace
     End Enum
 
     Public Property ConnectionStr As String = ""
@@ -268,7 +276,7 @@ Public Class Email
 
             ' Get the email username
             Username = db.GetDictionarySetting(settings, "Application.EmailUsername", "")
-            Password = CryptoAES.Decrypt(db.GetDictionarySetting(settings, "Application.EmailPassword", ""), "<passphrase>", "<salt>", "<init-vector>")
+            Password = CryptoAES.Decrypt(db.GetDictionarySetting(settings, "Application.EmailPassword", ""), "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
 
             ' We don't always want to use credentials
             UseCredentials = Not (Val(db.GetDictionarySetting(settings, "Application.UseEmailCredentials", "")) = 0)
@@ -332,6 +340,10 @@ Public Class Email
 
                 Case EmailTypeEnum.LateEpgUpdate
                     EmailTemplate = My.Resources.EmailResources.LateEPGUpdateEmail.ToString
+                    Priority = MailPriority.High
+
+                Case EmailTypeEnum.DatabaseSize
+                    EmailTemplate = My.Resources.EmailResources.DatabaseSizeEmail.ToString
                     Priority = MailPriority.High
 
                 Case Else

@@ -18,6 +18,10 @@ Public Class [Event]
         Metadata = 1
         Silence = 2
         Hardware = 4
+        ' Names other parts use for the types above.
+        Audio = Metadata
+        MetaDataChange = Metadata
+        SourceChange = Hardware
     End Enum
 
     ''' <summary>
@@ -30,6 +34,21 @@ Public Class [Event]
         Twitter = 2
         AudioStream = 4
         NowPlaying = 5
+        ' Names other parts use for the subtypes above.
+        DABTextUpdated = DAB
+        DABCaptured = DAB
+        MetadataTweetCaptured = Twitter
+        Metadata = AudioStream
+        CapturedLogicallyPlayingStream = AudioStream
+        NowPlayingMetadata = NowPlaying
+    End Enum
+
+    ''' <summary>
+    ''' Events.Source for events the logger captures itself; a hardware event holds the HardwareSubs
+    ''' ID of its line instead.
+    ''' </summary>
+    Public Enum EventSourceEnum
+        MediaLogger = 0
     End Enum
 
 
@@ -171,8 +190,8 @@ Public Class [Event]
                     With sqlComm.Parameters
                         .Add(New SqlParameter("@LogId", LogId))
                         .Add(New SqlParameter("@Description", Description))
-                        .Add(New SqlParameter("@Title", Title))
-                        .Add(New SqlParameter("@Artist", Artist))
+                        If Title Is Nothing Then .Add(New SqlParameter("@Title", DBNull.Value)) Else .Add(New SqlParameter("@Title", Title))
+                        If Artist Is Nothing Then .Add(New SqlParameter("@Artist", DBNull.Value)) Else .Add(New SqlParameter("@Artist", Artist))
                         .Add(New SqlParameter("@Type", CInt(Type)))
                         .Add(New SqlParameter("@SubType", CInt(SubType)))
                         .Add(New SqlParameter("@Source", Source))

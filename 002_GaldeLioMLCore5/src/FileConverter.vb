@@ -128,7 +128,7 @@ Public Class FileConverter
                     End If
                     Append("Converter process exit code: " & CStr(mProcess.ExitCode), DebugMode.Normal, DebugIndent.None)
                 Catch ex As Exception
-                    AppendException(DebugMode, ex)
+                    AppendException(___BRDebug.DebugMode, ex)
                     ' A failure writing the job or starting the converter returns the exception's
                     ' HResult instead of a converter code.
                     convRetCode = ex.HResult

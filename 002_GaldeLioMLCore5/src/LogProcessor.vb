@@ -3,7 +3,7 @@ Imports System.Text
 Imports GaldeLio.Common5
 Imports GaldeLio.Common5.DatabaseProvider
 Imports GaldeLio.Multimedia5
-Imports GaldeLio.Multimedia5.OpusAudio
+Imports GaldeLio.OpusAudio
 Imports System.Data.SqlClient
 Imports GaldeLio.HardwareServiceCore5
 Imports System.Threading

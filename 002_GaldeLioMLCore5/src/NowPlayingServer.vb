@@ -204,8 +204,7 @@ Public Class NowPlayingServer
                     ' A Read of 0 bytes yields an empty string, which matches neither branch,
                     ' so no event is raised.
                     iRead = stream.Read(buf, 0, buf.Length)
-                    sXml = System.Text.Encoding.Default.GetString(buf)
-                    sXml = sXml.Substring(0, iRead)
+                    sXml = System.Text.Encoding.Default.GetString(buf, 0, iRead)
 
                     Append(String.Format("Nowplaying server: received data: {0}", sXml))
                     ' The XML path needs the text to begin exactly with "<nowPlaying>". A
@@ -286,9 +285,10 @@ Public Class NowPlayingServer
                             RaiseEvent OnError(Me, New ErrorEventArgs() With {.ErrorMessage = exn.Message})
                         End Try
 
-                    ElseIf sXml.EndsWith(Environment.NewLine & Environment.NewLine) Then
+                    ElseIf sXml.EndsWith(vbCrLf & vbCrLf) OrElse sXml.EndsWith(vbLf & vbLf) Then
+                        ' The notice ends with an empty line, in Windows or Unix line ends.
                         Dim s As String = System.Net.WebUtility.HtmlDecode(sXml)
-                        s = s.Substring(0, s.Length - (Environment.NewLine.Length * 2))
+                        s = s.Substring(0, s.Length - If(s.EndsWith(vbCrLf & vbCrLf), 4, 2))
                         RaiseEvent DataReceived(Me, New DataReceivedEventArgs(s, Nothing, Nothing, senderIp, Now.ToUniversalTime, Now.ToUniversalTime, DataFormatEnum.Text))
 
                     End If

@@ -250,7 +250,7 @@ Public Class RuntimeStream
                 If RequestedState = LogState.Running Then
                     Return 3
                 Else
-                    Return 2
+                    Return 0
                 End If
             Case Else
                 Return mState

@@ -369,12 +369,12 @@ Public Class UIStream
 					.Add("DAB.ServiceName", mBaseStream.DABServiceName)
 					' Both DAB passwords are stored encrypted with the same CryptoAES
 					' arguments. Reading them back needs the same arguments.
-					.Add("DAB.ServicePassword", CryptoAES.Encrypt(mBaseStream.DABServicePass, "<passphrase>", "<salt>", "<init-vector>"))
+					.Add("DAB.ServicePassword", CryptoAES.Encrypt(mBaseStream.DABServicePass, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR"))
 					.Add("DAB.PassThruEnabled", Int(mBaseStream.DABPassThruEnabled))
 					.Add("DAB.PassThruIP", mBaseStream.DABPassThruAddress)
 					.Add("DAB.PassThruPort", mBaseStream.DABPassThruPort)
 					.Add("DAB.PassThruServiceName", mBaseStream.DABPassThruServiceName)
-					.Add("DAB.PassThruServicePassword", CryptoAES.Encrypt(mBaseStream.DABPassThruServicePass, "<passphrase>", "<salt>", "<init-vector>"))
+					.Add("DAB.PassThruServicePassword", CryptoAES.Encrypt(mBaseStream.DABPassThruServicePass, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR"))
 					.Add("DAB.SendLateEmail", Math.Abs(Val(mBaseStream.DABSendLateEmail)))
 					' TotalMinutes is a Double. For example, 1.5 hours is stored as "90".
 					.Add("Email.LateDabUpdateFrequencyMins", mBaseStream.DABEmailFrequency.TotalMinutes)

@@ -126,7 +126,7 @@ Public Class frmOptions
                 chkUseEmailCredentials.Checked = (Val(db.GetDictionarySetting(dictAppSettings, "Application.UseEmailCredentials", "")) <> 0)
                 If chkUseEmailCredentials.Checked Then
                     txtEmailUsername.Text = db.GetDictionarySetting(dictAppSettings, "Application.EmailUsername", "")
-                    txtEmailPassword.Text = CryptoAES.Decrypt(db.GetDictionarySetting(dictAppSettings, "Application.EmailPassword", ""), "CRYPTO_PASSPHRASE_PLACEHOLDER", "CRYPTO_SALT_PLACEHOLDER", "CRYPTO_IV_PLACEHOLDER")
+                    txtEmailPassword.Text = CryptoAES.Decrypt(db.GetDictionarySetting(dictAppSettings, "Application.EmailPassword", ""), "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
                 End If
                 chkEmailSSL.Checked = (Val(db.GetDictionarySetting(dictAppSettings, "Application.EnableSSLEmail", "")) <> 0)
                 EnableEmailButtons()
@@ -319,7 +319,7 @@ Public Class frmOptions
                 If chkUseEmailCredentials.Checked Then
                     WriteSettingToDatabase(sqlConnection, "Application.UseEmailCredentials", CStr(Math.Abs(Val(chkUseEmailCredentials.Checked))), "", False)
                     WriteSettingToDatabase(sqlConnection, "Application.EmailUsername", txtEmailUsername.Text, "", False)
-                    WriteSettingToDatabase(sqlConnection, "Application.EmailPassword", CryptoAES.Encrypt(txtEmailPassword.Text, "CRYPTO_PASSPHRASE_PLACEHOLDER", "CRYPTO_SALT_PLACEHOLDER", "CRYPTO_IV_PLACEHOLDER"), "", False)
+                    WriteSettingToDatabase(sqlConnection, "Application.EmailPassword", CryptoAES.Encrypt(txtEmailPassword.Text, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR"), "", False)
                 Else
                     WriteSettingToDatabase(sqlConnection, "Application.UseEmailCredentials", CStr(0), "", False)
                     WriteSettingToDatabase(sqlConnection, "Application.EmailUsername", "", "", False)

@@ -6,10 +6,10 @@ Public Class LicenseFeatures
     <DataMember()>
     Public ProductType As ProductTypeEnum
     ''' <summary>
-    ''' Stored as Byte, so each allowed log count ranges from 0 to 255.
+    ''' Stored as Integer, so the device count decoded from the licence (0 to 1023) fits.
     ''' </summary>
     <DataMember()>
-    Public AllowedDeviceLogs As Byte
+    Public AllowedDeviceLogs As Integer
     <DataMember()>
-    Public AllowedNetLogs As Byte
+    Public AllowedNetLogs As Integer
 End Class
