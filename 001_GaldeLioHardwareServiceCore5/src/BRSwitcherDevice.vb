@@ -78,7 +78,7 @@ Public Class BRSwitcherDevice : Inherits DeviceBase2
 			_SwitcherType = newType
 		End If
 
-		BRDebug.EnterMethod()
+		BRDebug.ExitMethod()
 
 
 	End Sub

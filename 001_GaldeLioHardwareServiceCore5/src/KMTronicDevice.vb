@@ -118,7 +118,7 @@ Public Class KMTronicDevice
         Me.CanFlash = True ' true for initial device setup anyway...
         Me.CanPulse = True
         ' Cleared so that ReadInputs queries the relay states once after each open.
-        HaveReadOutputStates = False
+        mHaveReadOutputStates = False
 
         Select Case KMTronicDeviceType
             Case DeviceTypeEnum.USB
@@ -279,7 +279,7 @@ Public Class KMTronicDevice
     Public Overrides Sub ReadInputs()
         ' The device is queried only once per open. After that, WriteOutputs alone drives the line
         ' states.
-        If HaveReadOutputStates Then
+        If mHaveReadOutputStates Then
             Return
         End If
 
@@ -308,7 +308,7 @@ Public Class KMTronicDevice
 
                     ' Skipped when Write or Read throws, so the query is repeated on the next
                     ' poll.
-                    HaveReadOutputStates = True
+                    mHaveReadOutputStates = True
 
                 Catch ex As Exception
 
@@ -368,7 +368,7 @@ Public Class KMTronicDevice
                     End If
 
                     ' Set after the wait whether or not a reply arrived.
-                    HaveReadOutputStates = True
+                    mHaveReadOutputStates = True
 
                 Catch ex As Exception
 

@@ -6,6 +6,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Runtime.Serialization
 Imports System.Text.RegularExpressions
+Imports Text = System.Text
 
 <DataContract>
 <DebuggerDisplay("{Description}")>
