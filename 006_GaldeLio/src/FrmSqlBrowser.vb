@@ -42,7 +42,8 @@ Public Class FrmSqlBrowser
 
     Private Sub frmSQLBrowser_Load(ByVal sender As Object, _
                                    ByVal e As System.EventArgs) Handles MyBase.Load
-        ctlConnection.comboServerName.Text = "localhost\SQLEXPRESS"
+        ' The default server is offered only when the settings given name none.
+        If ctlConnection.comboServerName.Text = "" Then ctlConnection.comboServerName.Text = "localhost\SQLEXPRESS"
 
     End Sub
 
