@@ -70,7 +70,6 @@ Public Class SQLConnSettings
         Dim builder As New SqlConnectionStringBuilder(If(AdditionalParameters, ""))
         builder.DataSource = ServerNameInstance
         If AuthenticationMode = SQLAuthMode.SQLAuthentication Then
-            builder.IntegratedSecurity = False
             builder.UserID = LoginName
             builder.Password = Password
         Else
