@@ -1,10 +1,120 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports GaldeLio.MLCore5
 Imports Xunit
 
+''' <summary>
+''' 002's jobs; those with a database run against the SQL Server stand-in that .ci/run starts.
+''' </summary>
 Public Class CoreTests
+
+    Private Shared ReadOnly ConnStr As String = GetConnStr()
+
+    Private Shared Function GetConnStr() As String
+        Dim folder = Path.GetDirectoryName(New Uri(GetType(CoreTests).Assembly.CodeBase).LocalPath)
+        Dim port = XDocument.Load(Path.Combine(folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
+        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
+    End Function
+
+    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
+            conn.Open()
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar
+        End Using
+    End Function
+
+    Private Shared Function AddLog(name As String, streamType As Integer) As Integer
+        Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[Channels],[RootDirectory],[MetadataFormat],[RequestedState]) VALUES (@p0,@p1,3,@p2,'%StreamTitle%',1);SELECT SCOPE_IDENTITY()",
+                            name, streamType, Path.Combine(Path.GetTempPath, name)))
+    End Function
+
+    <Fact>
+    Public Sub StreamLoadsALogWithItsSettingsAndHardware()
+        Dim name = "Load " & Guid.NewGuid.ToString("N")
+        Dim id = AddLog(name, 2)
+        Dim settings As New Dictionary(Of String, String) From {
+            {"Audio.StandardFormat", New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Mono, 22050, 16, 64).ToString},
+            {"SilenceDetector.StartTrigger", "15"},
+            {"DAB.ServicePassword", CryptoAES.Encrypt("dab", "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")}}
+        Assert.True(New SQLDatabase(ConnStr).SetLogSettings(settings, id))
+        Dim server = CInt(Execute("USE MyriadLogging;INSERT INTO [HardwareServers] ([Address],[Description]) VALUES ('127.0.0.1','Rack');SELECT SCOPE_IDENTITY()"))
+        Execute("USE MyriadLogging;INSERT INTO [HardwareSubs] ([LogId],[ServerID],[RemoteLineName],[RemoteLineIndex],[CaptureEnabled],[DisplayEnabled],[DisplayIndex]) VALUES (@p0,@p1,'Mic live',3,1,0,0)", id, server)
+
+        Dim stream As New MLCore5.Stream
+        Assert.True(stream.Load(ConnStr, id, True, True, True), stream.LastError)
+
+        Assert.Equal(name, stream.Name)
+        Assert.Equal(LoggingAudioFormat.StreamType.NetworkStream, stream.StreamType)
+        Assert.Equal(LogChannels.Both, stream.AudioChannels)
+        Assert.Equal("%StreamTitle%", stream.MetadataFormat)
+        Assert.Equal(LoggingAudioFormat.FileFormat.MP3, stream.StandardFormat.Format)
+        Assert.Equal(22050, CInt(stream.StandardFormat.Frequency))
+        Assert.Equal(LoggingAudioFormat.Default, stream.ArchiveFormat)
+        Assert.Equal(15, stream.SilenceStartTriggerSec)
+        Assert.Equal("dab", stream.DABServicePass)
+        Dim connection = Assert.Single(stream.Hardware.Connections)
+        Assert.Equal("127.0.0.1", connection.Server.Address)
+        Assert.Equal(GetHardwareConnectionReference(name), connection.ConnectionReference)
+        Dim line = Assert.Single(connection.LineConnections)
+        Assert.Equal("Mic live", line.RemoteName)
+        Assert.True(DirectCast(line.Tag, SQLDatabase.HardwareLineUiInfo).CaptureEnabled)
+    End Sub
+
+    <Fact>
+    Public Sub InsertNewSegmentStoresPathsBelowTheRootAndDeletedLogsAreNotListed()
+        Dim name = "Seg " & Guid.NewGuid.ToString("N")
+        Dim stream As New MLCore5.Stream With {.ID = AddLog(name, 1), .RootDirectory = Path.Combine(Path.GetTempPath, name) & Path.DirectorySeparatorChar}
+        Dim deleted = AddLog(name & " old", 1)
+        SQLDatabase.MarkLogAsDeleted(ConnStr, deleted)
+        Dim startUtc = New Date(2026, 1, 2, 10, 0, 0), file = Path.Combine(stream.RootDirectory, "20260102", "10", "seg.wav")
+
+        SQLDatabase.InsertNewSegment(ConnStr, stream, file, Nothing, startUtc, startUtc.AddMinutes(1))
+
+        Assert.Equal(Path.Combine("20260102", "10", "seg.wav"), Execute("USE MyriadLogging;SELECT [Filename] FROM [Segment] WHERE [LogID] = @p0", stream.ID))
+        Assert.Equal(startUtc.AddMinutes(1), CDate(Execute("USE MyriadLogging;SELECT [EndTime] FROM [Segment] WHERE [LogID] = @p0", stream.ID)))
+        Dim logs = New SQLDatabase(ConnStr).GetLogNamesAndIds(ConnStr)
+        Assert.Contains(Tuple.Create(Of Integer, String)(stream.ID, name), logs)
+        Assert.DoesNotContain(logs, Function(l) l.Item1 = deleted)
+    End Sub
+
+    <Fact>
+    Public Sub EventRowsAreInsertedStartedAndEnded()
+        Dim logId = AddLog("Events " & Guid.NewGuid.ToString("N"), 2)
+        Dim startUtc = New Date(2026, 3, 4, 5, 6, 7)
+        Dim whole As New [Event](ConnStr) With {.LogId = logId, .Description = "Song by Band", .Type = [Event].EventTypeEnum.Metadata,
+            .SubType = [Event].EventSubTypeEnum.NowPlaying, .StartTimeUTC = startUtc, .EndTimeUTC = startUtc.AddMinutes(3)}
+        Assert.True(whole.Insert())
+
+        Dim open As New [Event](ConnStr) With {.LogId = logId, .Description = "Stream title", .Type = [Event].EventTypeEnum.Audio,
+            .SubType = [Event].EventSubTypeEnum.Metadata, .Source = [Event].EventSourceEnum.MediaLogger, .StartTimeUTC = startUtc}
+        open.WriteStart()
+        Assert.True(open.EventId > whole.EventId)
+        Assert.True(IsDBNull(Execute("USE MyriadLogging;SELECT [EndTime] FROM [Events] WHERE [ID] = @p0", open.EventId)))
+        open.WriteEnd(startUtc.AddSeconds(30))
+
+        Assert.Equal(startUtc.AddSeconds(30), CDate(Execute("USE MyriadLogging;SELECT [EndTime] FROM [Events] WHERE [ID] = @p0", open.EventId)))
+        Assert.Equal(4, CInt(Execute("USE MyriadLogging;SELECT [SubType] FROM [Events] WHERE [ID] = @p0", open.EventId)))
+        Assert.Equal("Song by Band", Execute("USE MyriadLogging;SELECT [Description] FROM [Events] WHERE [ID] = @p0", whole.EventId))
+    End Sub
+
+    <Fact>
+    Public Sub ApplicationSettingsAreWrittenAndReadBack()
+        Dim name = "Test." & Guid.NewGuid.ToString("N")
+        Using conn As New SqlConnection(ConnStr)
+            conn.Open()
+            Assert.Equal(7, ReadSettingFromDatabase(conn, name, 7))
+            WriteSettingToDatabase(conn, name, 42, 0, False)
+            WriteSettingToDatabase(conn, name, 43, 0, True)
+            Assert.Equal(42, ReadSettingFromDatabase(Of Integer)(conn, name, 0, False))
+            WriteSettingToDatabase(conn, name, True, False)
+            Assert.True(ReadSettingFromDatabase(Of Boolean)(conn, name, False))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub CatalogueWritesMovesAndReadsBackEntries()

@@ -22,28 +22,25 @@ Public Interface ILoggingAudioReader
 End Interface
 
 ''' <summary>
-''' Reads WAV and MP3 files through AudioFile2, which gives them in the array format set here.
+''' Hands out the blocks a reader decodes in buffers of any size.
 ''' </summary>
-Public Class NctAudioReader
+Public MustInherit Class LoggingAudioReaderBase
     Implements ILoggingAudioReader
 
-    Private mFile As PSqAUDIOFILE2Lib.AudioFile2
-    Private mPosition As Long
+    Private mPending As Short() = {}
+    Private mPendingStart As Integer
+    Protected mPosition As Long
 
-    Public Function OpenFile(path As String) As Integer Implements ILoggingAudioReader.OpenFile
-        mFile = New PSqAUDIOFILE2Lib.AudioFile2
-        mFile.OpenFile(path, PSqAUDIOFILE2Lib.FormatTypeConstants.DEFAULT, PSqAUDIOFILE2Lib.FlagOpen.READ)
-        If mFile.LastErrorNum <> PSqAUDIOFILE2Lib.ErrorConstants.NOERRORS Then Return CInt(mFile.LastErrorNum)
-        mFile.SetFormatArray(Frequency, 2)
-        mPosition = 0
-        Return 0
-    End Function
+    Public MustOverride Function OpenFile(path As String) As Integer Implements ILoggingAudioReader.OpenFile
+    Public MustOverride ReadOnly Property Duration As TimeSpan Implements ILoggingAudioReader.Duration
+    Public MustOverride Sub SeekFile(sample As Long) Implements ILoggingAudioReader.SeekFile
+    Public MustOverride Sub CloseFile() Implements ILoggingAudioReader.CloseFile
+    Public MustOverride Sub Close() Implements ILoggingAudioReader.Close
 
-    Public ReadOnly Property Duration As TimeSpan Implements ILoggingAudioReader.Duration
-        Get
-            Return TimeSpan.FromMilliseconds(mFile.Duration)
-        End Get
-    End Property
+    ''' <summary>
+    ''' The next block of 48 kHz stereo samples, or Nothing or an empty block at the end.
+    ''' </summary>
+    Protected MustOverride Function DecodeNext() As Short()
 
     Public ReadOnly Property Frequency As Integer Implements ILoggingAudioReader.Frequency
         Get
@@ -51,25 +48,81 @@ Public Class NctAudioReader
         End Get
     End Property
 
-    Public Sub SeekFile(sample As Long) Implements ILoggingAudioReader.SeekFile
-        mFile.SeekFile(CInt(sample), PSqAUDIOFILE2Lib.FileSeekConstants.BEGIN_POS)
+    ''' <summary>
+    ''' Drops what was decoded but not handed out, and starts counting from the sample frame given.
+    ''' </summary>
+    Protected Sub ResetPosition(sample As Long)
+        mPending = {}
+        mPendingStart = 0
         mPosition = sample
     End Sub
 
     Public Function ReadFile(buffer As Short(), ByRef position As Integer) As Integer Implements ILoggingAudioReader.ReadFile
-        Dim samples = DirectCast(mFile.ReadFile(buffer.Length \ 2), Short())
-        Dim count = If(samples Is Nothing, 0, Math.Min(samples.Length, buffer.Length))
-        If count > 0 Then Array.Copy(samples, buffer, count)
+        Return ReadFile(buffer, position, buffer.Length)
+    End Function
+
+    Protected Function ReadFile(buffer As Short(), ByRef position As Integer, wanted As Integer) As Integer
+        Dim count = 0
+        Do While count < wanted
+            If mPendingStart >= mPending.Length Then
+                mPending = If(DecodeNext(), {})
+                mPendingStart = 0
+                If mPending.Length = 0 Then Exit Do
+            End If
+            Dim n = Math.Min(wanted - count, mPending.Length - mPendingStart)
+            Array.Copy(mPending, mPendingStart, buffer, count, n)
+            mPendingStart += n
+            count += n
+        Loop
         mPosition += count \ 2
         position = CInt(mPosition)
         Return count
     End Function
 
-    Public Sub CloseFile() Implements ILoggingAudioReader.CloseFile
+End Class
+
+''' <summary>
+''' Reads WAV and MP3 files through AudioFile2, which converts them to the array format set here.
+''' </summary>
+Public Class NctAudioReader
+    Inherits LoggingAudioReaderBase
+
+    Private mFile As PSqAUDIOFILE2Lib.AudioFile2
+    Private mFileFrequency As Integer
+
+    Public Overrides Function OpenFile(path As String) As Integer
+        mFile = New PSqAUDIOFILE2Lib.AudioFile2
+        mFile.OpenFile(path, PSqAUDIOFILE2Lib.FormatTypeConstants.DEFAULT, PSqAUDIOFILE2Lib.FlagOpen.READ)
+        If mFile.LastErrorNum <> PSqAUDIOFILE2Lib.ErrorConstants.NOERRORS Then Return CInt(mFile.LastErrorNum)
+        mFileFrequency = CInt(mFile.Frequency)
+        mFile.SetFormatArray(Frequency, 2)
+        ResetPosition(0)
+        Return 0
+    End Function
+
+    Public Overrides ReadOnly Property Duration As TimeSpan
+        Get
+            Return TimeSpan.FromMilliseconds(mFile.Duration)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The sample frame is counted at 48 kHz; the file counts at its own rate.
+    ''' </summary>
+    Public Overrides Sub SeekFile(sample As Long)
+        mFile.SeekFile(sample * mFileFrequency \ Frequency, PSqAUDIOFILE2Lib.FileSeekConstants.BEGIN_POS)
+        ResetPosition(sample)
+    End Sub
+
+    Protected Overrides Function DecodeNext() As Short()
+        Return DirectCast(mFile.ReadFile(mFileFrequency \ 10), Short())
+    End Function
+
+    Public Overrides Sub CloseFile()
         mFile?.CloseFile()
     End Sub
 
-    Public Sub Close() Implements ILoggingAudioReader.Close
+    Public Overrides Sub Close()
         mFile = Nothing
     End Sub
 
@@ -79,20 +132,17 @@ End Class
 ''' Reads Ogg Opus files, decoded to 48 kHz stereo.
 ''' </summary>
 Public Class OpusAudioReader
-    Implements ILoggingAudioReader
+    Inherits LoggingAudioReaderBase
 
     Private mPath As String
     Private mInput As IO.FileStream
     Private mReader As Concentus.Oggfile.OpusOggReadStream
     Private mDuration As TimeSpan
-    Private mPending As Short() = {}
-    Private mPendingStart As Integer
-    Private mPosition As Long
 
     ''' <summary>
     ''' Returns 0 when the file is open, -1 when it is not an Opus file that can be read.
     ''' </summary>
-    Public Function OpenFile(path As String) As Integer Implements ILoggingAudioReader.OpenFile
+    Public Overrides Function OpenFile(path As String) As Integer
         Dim api = GaldeLio.OpusAudio.OpusApi.CreateApi
         Try
             Dim samples As Long
@@ -116,27 +166,19 @@ Public Class OpusAudioReader
         mInput?.Dispose()
         mInput = New IO.FileStream(mPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         mReader = New Concentus.Oggfile.OpusOggReadStream(New Concentus.Structs.OpusDecoder(Frequency, 2), mInput)
-        mPending = {}
-        mPendingStart = 0
-        mPosition = 0
+        ResetPosition(0)
     End Sub
 
-    Public ReadOnly Property Duration As TimeSpan Implements ILoggingAudioReader.Duration
+    Public Overrides ReadOnly Property Duration As TimeSpan
         Get
             Return mDuration
-        End Get
-    End Property
-
-    Public ReadOnly Property Frequency As Integer Implements ILoggingAudioReader.Frequency
-        Get
-            Return 48000
         End Get
     End Property
 
     ''' <summary>
     ''' Decodes from the start of the file up to the sample frame asked for.
     ''' </summary>
-    Public Sub SeekFile(sample As Long) Implements ILoggingAudioReader.SeekFile
+    Public Overrides Sub SeekFile(sample As Long)
         Restart()
         Dim skip(9599) As Short
         Dim position As Integer
@@ -145,39 +187,17 @@ Public Class OpusAudioReader
         Loop
     End Sub
 
-    Public Function ReadFile(buffer As Short(), ByRef position As Integer) As Integer Implements ILoggingAudioReader.ReadFile
-        Return ReadFile(buffer, position, buffer.Length)
+    Protected Overrides Function DecodeNext() As Short()
+        Return mReader.DecodeNextPacket()
     End Function
 
-    Private Function ReadFile(buffer As Short(), ByRef position As Integer, wanted As Integer) As Integer
-        Dim count = 0
-        Do While count < wanted
-            If mPendingStart >= mPending.Length Then
-                mPending = mReader.DecodeNextPacket()
-                mPendingStart = 0
-                If mPending Is Nothing Then
-                    mPending = {}
-                    Exit Do
-                End If
-            End If
-            Dim n = Math.Min(wanted - count, mPending.Length - mPendingStart)
-            Array.Copy(mPending, mPendingStart, buffer, count, n)
-            mPendingStart += n
-            count += n
-        Loop
-        mPosition += count \ 2
-        position = CInt(mPosition)
-        Return count
-    End Function
-
-    Public Sub CloseFile() Implements ILoggingAudioReader.CloseFile
+    Public Overrides Sub CloseFile()
         mInput?.Dispose()
         mInput = Nothing
     End Sub
 
-    Public Sub Close() Implements ILoggingAudioReader.Close
+    Public Overrides Sub Close()
         mReader = Nothing
-        mPending = {}
     End Sub
 
 End Class

@@ -80,8 +80,9 @@ Public Class SQLConnSettings
 
     ''' <summary>
     ''' Reads the settings from the registry key's values of the same names as the properties. The
-    ''' advanced mode takes AdvancedSettingsString; the standard mode builds it from the fields.
-    ''' Returns False when the key does not exist.
+    ''' advanced mode (also when the key holds an AdvancedSettingsString and no SettingsMode) takes
+    ''' AdvancedSettingsString; the standard mode builds it from the fields. Returns False when the
+    ''' key does not exist.
     ''' </summary>
     Public Function ReadSettings(hive As RegistryHive, keyPath As String) As Boolean
         Using root = RegistryKey.OpenBaseKey(hive, RegistryView.Default), key = root.OpenSubKey(keyPath)
@@ -93,9 +94,10 @@ Public Class SQLConnSettings
             Password = CStr(key.GetValue("Password", Password))
             AdditionalParameters = CStr(key.GetValue("AdditionalParameters", AdditionalParameters))
             ServerVersion = CType(Val(key.GetValue("ServerVersion", CInt(ServerVersion))), SQLVersion)
-            SettingsMode = CType(Val(key.GetValue("SettingsMode", CInt(SettingsMode))), SQLSettingsMode)
+            Dim advanced = key.GetValue("AdvancedSettingsString")
+            SettingsMode = CType(Val(key.GetValue("SettingsMode", If(advanced Is Nothing, SQLSettingsMode.Standard, SQLSettingsMode.Advanced))), SQLSettingsMode)
             If SettingsMode = SQLSettingsMode.Advanced Then
-                AdvancedSettingsString = CStr(key.GetValue("AdvancedSettingsString", ""))
+                AdvancedSettingsString = CStr(If(advanced, ""))
             Else
                 UpdateAdvancedString()
             End If
