@@ -427,7 +427,11 @@ Public Class Email
                     End If
                     ' MaxIdleTime is in milliseconds, so with 2 the pooled SMTP connection closes
                     ' almost at once and is not held open between alerts.
-                    smtp.ServicePoint.MaxIdleTime = 2
+                    Try
+                        smtp.ServicePoint.MaxIdleTime = 2
+                    Catch ex As NotImplementedException
+                        ' Mono has no ServicePoint for SmtpClient; its connections are not pooled.
+                    End Try
                     smtp.EnableSsl = UseSSL
                     smtp.DeliveryMethod = SmtpDeliveryMethod.Network
                     Append("Sending email", DebugMode.Normal, DebugIndent.None)

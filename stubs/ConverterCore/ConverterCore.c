@@ -12,8 +12,8 @@
 #include <unistd.h>
 
 /* LoggingAudioFormat.FileFormat numbers (GaldeLio.MLCore5), as written into the job file */
-#define FORMAT_WMA 2
-#define FORMAT_AAC 3
+#define FORMAT_WMA 3
+#define FORMAT_AAC 4
 
 /* Results of Convert */
 #define CONVERT_OK 0
