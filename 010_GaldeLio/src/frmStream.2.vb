@@ -9,7 +9,7 @@ Partial Public Class frmStream
 
         pageAudio.Controls.Add(fraSourceURL)
 
-        If My.Application.ProductFeatures.ProductType = GlobalsCommon.enProductType.enStandard Then
+        If My.Application.ProductFeatures.ProductType = ProductTypeEnum.Standard Then
             lblNoHardware.Text = "Hardware logging is not available in the Standard version of Myriad Logging Recorder v5."
             fraHardware.Visible = False
             fraNoHardware.Visible = True
@@ -36,13 +36,13 @@ Partial Public Class frmStream
             cmdSave.FlatStyle = Windows.Forms.FlatStyle.System
             ' The shield is drawn only on a system-styled button, so FlatStyle must be set to
             ' System before BCM_SETSHIELD is sent; a value of 1 turns the shield on.
-            NativeMethods.SendMessage(cmdSave.Handle, Globals.BCM_SETSHIELD, 0, New IntPtr(1))
+            ModCommon.NativeMethods.SendMessage(cmdSave.Handle, Globals.BCM_SETSHIELD, 0, New IntPtr(1))
         End If
 
     End Sub
 
     Private Sub ShowProOnlyFrame()
-        If My.Application.ProductFeatures.ProductType = GlobalsCommon.enProductType.enStandard Then
+        If My.Application.ProductFeatures.ProductType = ProductTypeEnum.Standard Then
             Select Case tabSubMetadata.SelectedIndex
                 ' The Now Playing tab is open to every edition, so the frame is hidden there.
                 Case 0

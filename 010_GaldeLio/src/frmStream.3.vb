@@ -295,11 +295,11 @@ Partial Public Class frmStream
                 Dim maxNum As Integer
                 Dim typeName As String
                 If (Me.mStream.BaseStream.StreamType = LoggingAudioFormat.StreamType.eHardwareInput) Then
-                    sql = "USE MyriadLogging;SELECT COUNT([ID]) FROM [Log] WHERE [RequestedState] <> " & LoggingState.eClosed & " AND [StreamType]=" & LoggingAudioFormat.StreamType.eInternetStream
+                    sql = "USE MyriadLogging;SELECT COUNT([ID]) FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " AND [StreamType]=" & LoggingAudioFormat.StreamType.eInternetStream
                     maxNum = My.Application.ProductFeatures.AllowedNetLogs
                     typeName = "Internet"
                 Else
-                    sql = "USE MyriadLogging;SELECT COUNT([ID]) FROM [Log] WHERE [RequestedState] <> " & LoggingState.eClosed & " AND [StreamType]=" & LoggingAudioFormat.StreamType.eHardwareInput
+                    sql = "USE MyriadLogging;SELECT COUNT([ID]) FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " AND [StreamType]=" & LoggingAudioFormat.StreamType.eHardwareInput
                     maxNum = My.Application.ProductFeatures.AllowedDeviceLogs
                     typeName = "Soundcard"
                 End If

@@ -22,10 +22,13 @@ Partial Friend Class MyApplication
       _EvaluationLicense = value
     End Set
   End Property
-  Public ReadOnly Property ProductFeatures As LicenseFeatures
+  Public Property ProductFeatures As LicenseFeatures
     Get
       Return mFeatures
     End Get
+    Friend Set(value As LicenseFeatures)
+      mFeatures = value
+    End Set
   End Property
   Public ReadOnly Property PrinoVikLicense As LicenseEngine.PSLicense
     Get
