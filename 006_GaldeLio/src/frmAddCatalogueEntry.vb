@@ -73,7 +73,7 @@ Public Class frmAddCatalogueEntry
             End If
             Me.Cursor = Cursors.Default
 
-            Dim ExecCommand = "USE MyriadLogging; SELECT [ID],[Name],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & eRequestedState.eDeleted & " ORDER BY [Name]"
+            Dim ExecCommand = "USE MyriadLogging; SELECT [ID],[Name],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " ORDER BY [Name]"
 
             'Get the existing log ID allocations in the Catalogue (if any)
             Using mySQLCommand As New SqlCommand(ExecCommand, mySQLConn)
