@@ -501,7 +501,7 @@ Public Class LoggingCompiler
                                 .Description = rs("Description") & ""
                                 ' Title and Artist columns are read only from database version
                                 ' 5.64 onward. Older rows rely on the Description split below.
-                                If dbVersion >= 5.64 Then
+                                If dbVersion >= 5.64F Then
                                     .Title = rs("Title") & ""
                                     .Artist = rs("Artist") & ""
                                 End If

@@ -323,7 +323,7 @@ Public Class Log
 								' Title and Artist are selected only from version 5.64 up. The
 								' read below must test the same version, or it would ask for a
 								' column that was not selected.
-								If Version >= 5.64 Then
+								If Version >= 5.64F Then
 									SQL = " SELECT TOP 1 [Description],[Title],[Artist] FROM [Events] WHERE LogId=@LogId AND [SubType]=" & CInt(EventSubTypeEnum.NowPlayingMetadata) & " ORDER BY [StartTime] DESC"
 								Else
 									SQL = " SELECT TOP 1 [Description] FROM [Events] WHERE LogId=@LogId AND [SubType]=" & CInt(EventSubTypeEnum.NowPlayingMetadata) & " ORDER BY [StartTime] DESC"
@@ -332,10 +332,11 @@ Public Class Log
 									Command.Parameters.AddWithValue("@LogId", mLog.Log.DatabaseID)
 									Using Reader As SqlDataReader = Command.ExecuteReader
 										If Reader.Read Then
-											If Version >= 5.64 Then
+											If Version >= 5.64F Then
 												' Uses "Title by Artist" only when both are
-												' non-empty. Otherwise it falls back to Description.
-												If Reader("Title") > "" AndAlso Reader("Artist") > "" Then
+												' non-empty (NULL counts as empty). Otherwise it
+												' falls back to Description.
+												If (Reader("Title") & "") > "" AndAlso (Reader("Artist") & "") > "" Then
 													lblNowPlaying.Text = $"{Reader("Title")} by {Reader("Artist")}"
 												Else
 													lblNowPlaying.Text = Reader("Description") & ""
