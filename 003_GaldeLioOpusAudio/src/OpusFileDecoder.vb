@@ -5,15 +5,15 @@ Imports Concentus.Oggfile
 Public Class OpusFileDecoder
 
   ''' <summary>
-  ''' Decodes an Ogg Opus file into a 16-bit PCM WAV file.
+  ''' Decodes an Ogg Opus file into a 16-bit PCM WAV file, or through one into MP3 or IMA ADPCM.
   ''' </summary>
   ''' <param name="inputFilePath">Path to the Opus file which should be decoded.</param>
-  ''' <param name="outputFilePath">Path to the WAV file which should be written.</param>
-  ''' <param name="outputFormat">Output file type; the file is written as WAV PCM.</param>
+  ''' <param name="outputFilePath">Path to the file which should be written.</param>
+  ''' <param name="outputFormat">Output file type (AudioFormat.FormatTypeEnum): MP3, else WAV.</param>
   ''' <param name="outputSampleRate">Output sample rate in Hz.</param>
   ''' <param name="outputChannels">Number of output channels.</param>
-  ''' <param name="outputBitRate">Bit rate in kbit/s of a compressed output; WAV PCM has none.</param>
-  ''' <param name="wavFormatTag">WAV format tag of the output; the file is written as PCM.</param>
+  ''' <param name="outputBitRate">Bit rate in kbit/s of an MP3 output; WAV has none.</param>
+  ''' <param name="wavFormatTag">WAV format tag of a WAV output (AudioFormat.WavFormatTagsEnum): PCM or IMA ADPCM.</param>
   ''' <returns>True if successful.</returns>
   Public Function DecodeFile(inputFilePath As String, outputFilePath As String, outputFormat As Integer, outputSampleRate As Integer, outputChannels As Integer, outputBitRate As Integer, wavFormatTag As Integer) As Boolean
     Dim DebugStr As String = ""
@@ -35,6 +35,9 @@ Public Class OpusFileDecoder
 
     Dim audioFile2 As New PSqAUDIOFILE2Lib.AudioFile2()
     Dim audioCompress2 As PSqAUDIOCOMPRESS2Lib.AudioCompress2 = Nothing
+    ' MP3 and IMA ADPCM are written from a decoded WAV by Multimedia5's CopyAudioFile.
+    Dim encoded As Boolean = outputFormat = Multimedia5.AudioFormat.FormatTypeEnum.MP3 OrElse wavFormatTag = Multimedia5.AudioFormat.WavFormatTagsEnum.IMAAudioADPCM
+    Dim wavFilePath As String = If(encoded, ___BRGeneral.GetTempFilename("wav"), outputFilePath)
 
     Try
       Using opusInputStream As New FileStream(inputFilePath, FileMode.Open, FileAccess.Read)
@@ -42,8 +45,8 @@ Public Class OpusFileDecoder
         Dim oggReader As New OpusOggReadStream(New OpusDecoder(48000, outputChannels), opusInputStream)
 
         audioFile2.SetFormatPCM(outputSampleRate, outputChannels, PSqAUDIOFILE2Lib.BitsPerSampleConstants.BPS_16_BIT)
-        audioFile2.CreateFile(outputFilePath, PSqAUDIOFILE2Lib.FormatTypeConstants.WAV)
-        If audioFile2.Status = 0 Then Throw New IOException("Could not create the file " & outputFilePath)
+        audioFile2.CreateFile(wavFilePath, PSqAUDIOFILE2Lib.FormatTypeConstants.WAV)
+        If audioFile2.Status = 0 Then Throw New IOException("Could not create the file " & wavFilePath)
 
         ' Another output rate goes through audioCompress2.
         If outputSampleRate <> 48000 Then
@@ -66,7 +69,12 @@ Public Class OpusFileDecoder
           audioFile2.WriteFile(samples)
         Loop
       End Using
+      audioFile2.CloseFile()
 
+      If encoded Then
+        Dim format As New Multimedia5.AudioFormat With {.FormatType = outputFormat, .BitRate = outputBitRate, .WavFormatTag = wavFormatTag, .Channels = outputChannels, .SampleRate = outputSampleRate}
+        Return New Multimedia5.CopyAudioFile().CopyAudioFile(wavFilePath, outputFilePath, New Multimedia5.CopyAudioFile.CopyAudioFileParams With {.DestinationFormat = format}, True) = Multimedia5.CopyAudioFile.CopyResultEnum.Success
+      End If
       Return True
     Catch ex As Exception
       ' Errors during decoding return False. Argument and file errors above throw instead.
@@ -74,6 +82,7 @@ Public Class OpusFileDecoder
       Return False
     Finally
       audioFile2.CloseFile()
+      If encoded AndAlso My.Computer.FileSystem.FileExists(wavFilePath) Then GeneralEx.DFSDelete(wavFilePath)
     End Try
 
   End Function

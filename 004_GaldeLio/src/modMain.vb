@@ -228,7 +228,8 @@ Module modMain
 
         ' Check out/in formats for OPUS files
         Dim bToOpus As Boolean = mParams.OutFormat = LoggingAudioFormat.FileFormat.Opus
-        Dim bFromOpus As Boolean = mParams.InFormat = LoggingAudioFormat.FileFormat.Opus
+        ' OPUS to AAC or WMA goes to the native converter below, which writes those formats.
+        Dim bFromOpus As Boolean = mParams.InFormat = LoggingAudioFormat.FileFormat.Opus AndAlso mParams.OutFormat <> LoggingAudioFormat.FileFormat.Aac AndAlso mParams.OutFormat <> LoggingAudioFormat.FileFormat.Wma
 
         ' If we are converting to or from OPUS
         If bFromOpus AndAlso bToOpus Then
@@ -379,8 +380,9 @@ Module modMain
 
             'Bail out if temp file is zero length
             Dim fiTemp As IO.FileInfo
-            ' A missing or empty temp file ends the run without touching the destination or the
-            ' source.
+            ' A missing or empty temp file ends the run as a converter error without touching the
+            ' destination or the source.
+            ret = ModCommon.ConverterReturnCodeEnum.ConverterError
             Try
                 fiTemp = My.Computer.FileSystem.GetFileInfo(mParams.TempFile)
                 If fiTemp.Length = 0 Then
@@ -518,7 +520,7 @@ Cleanup:
 
     ''' <summary>
     ''' Deletes the job file (when asked) and the temp file, and removes the source only if the
-    ''' destination exists. It does not end the process.
+    ''' destination exists and is another file. It does not end the process.
     ''' </summary>
     Private Sub CleanupAndExit(ByRef str As String)
 
@@ -527,7 +529,7 @@ Cleanup:
         DeleteFile(mParams.TempFile)
 
         If ___BRGeneral.CheckFileExists(mParams.DestinationFile) Then
-            If mParams.DeleteSource Then DeleteFile(mParams.SourceFile)
+            If mParams.DeleteSource AndAlso Not mParams.OutputFilenameIsSame Then DeleteFile(mParams.SourceFile)
         End If
 
     End Sub
@@ -602,10 +604,10 @@ Cleanup:
     ''' </summary>
     Private Function OpusToOpus() As ModCommon.ConverterReturnCodeEnum
         ___BRDebug.EnterMethod()
-        Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.Ok
+        Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.ConverterError
         Dim tempFile As String = ___BRGeneral.GetTempFilename("opus")
-        Dim encoder As New Multimedia5.OpusAudio.OpusFileEncoder
-        Dim decoder As New Multimedia5.OpusAudio.OpusFileDecoder
+        Dim encoder As New OpusAudio.OpusFileEncoder
+        Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ok As Boolean
         Try
             ok = decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, Multimedia5.AudioFormat.FormatTypeEnum.PCM, Multimedia5.AudioFormat.SamplerateEnum.Rate48000Hz, CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), Multimedia5.AudioFormat.BitRateEnum.Rate128Kbps, Multimedia5.AudioFormat.WavFormatTagsEnum.Wav)
@@ -635,10 +637,10 @@ Cleanup:
 
     Private Function EncodeToOpus() As ModCommon.ConverterReturnCodeEnum
         ___BRDebug.EnterMethod()
-        Dim encoder As New Multimedia5.OpusAudio.OpusFileEncoder
+        Dim encoder As New OpusAudio.OpusFileEncoder
         Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.Ok
         Try
-            encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps)
+            If Not encoder.EncodeFile(mParams.SourceFile, mParams.TempFile, mParams.Channels, 10, mParams.Kbps) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
             ret = CType(ex.HResult, ModCommon.ConverterReturnCodeEnum)
@@ -648,13 +650,12 @@ Cleanup:
     End Function
 
     ''' <summary>
-    ''' Returns the code as Integer, and the caller casts it back. Output formats other than IMA
-    ''' ADPCM, MP3 and WAV fall back to plain WAV PCM. Frequency, channels and kbps go in as their
-    ''' raw numbers cast to the library enums.
+    ''' Returns the code as Integer, and the caller casts it back. The output is IMA ADPCM, MP3 or
+    ''' WAV PCM. Frequency, channels and kbps go in as their raw numbers cast to the library enums.
     ''' </summary>
     Private Function DecodeFromOpus() As Integer
         ___BRDebug.EnterMethod()
-        Dim decoder As New Multimedia5.OpusAudio.OpusFileDecoder
+        Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.Ok
         Try
             Dim [of] As Multimedia5.AudioFormat.FormatTypeEnum = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
@@ -664,7 +665,7 @@ Cleanup:
                 Case MLCore5.LoggingAudioFormat.FileFormat.Mp3 : [of] = Multimedia5.AudioFormat.FormatTypeEnum.MP3
                 Case MLCore5.LoggingAudioFormat.FileFormat.Wav : [of] = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
             End Select
-            decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, [of], CType(mParams.Frequency, Multimedia5.AudioFormat.SamplerateEnum), CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), CType(mParams.Kbps, Multimedia5.AudioFormat.BitRateEnum), ft)
+            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, [of], CType(mParams.Frequency, Multimedia5.AudioFormat.SamplerateEnum), CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), CType(mParams.Kbps, Multimedia5.AudioFormat.BitRateEnum), ft) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
             ret = CType(ex.HResult, ModCommon.ConverterReturnCodeEnum)
