@@ -20,10 +20,6 @@ Imports GaldeLio.Multimedia5.OpusAudio
 Imports Microsoft.Win32
 
 Partial Module ModMain
-#Region "Private Variables"
-    Private mStreamMetadataEvent As [Event]
-
-#End Region
 
     Private Function InitialiseHardwareConnections() 'As Boolean
         ___BRDebug.EnterMethod()
@@ -365,9 +361,14 @@ Partial Module ModMain
                     ' The work is queued so this handler returns at once, since ProcessNewSegment
                     ' sleeps for 1 to 10 seconds. The length check runs before conversion in the
                     ' same work item, so it sees the file as recorded.
+                    Interlocked.Increment(mPendingSegments)
                     ThreadPool.QueueUserWorkItem(Sub(state)
-                                                     CheckFileLength(dtStartUTC, info.Path)
-                                                     ProcessNewSegment(info)
+                                                     Try
+                                                         CheckFileLength(dtStartUTC, info.Path)
+                                                         ProcessNewSegment(info)
+                                                     Finally
+                                                         Interlocked.Decrement(mPendingSegments)
+                                                     End Try
                                                  End Sub)
                     mSegmentsRecorded += 1
 
@@ -423,7 +424,7 @@ Partial Module ModMain
                         If mStream.OnlyLogMetadataOnChange Then
                             'we should only be logging metadata if its different
                             'from the current metadata
-                            bHasChanged = SQLDatabase.LogMetadataHasChanged(mstrConn, mStreamMetadataEvent)
+                            bHasChanged = SQLDatabase.LogMetadataHasChanged(mstrConn, New [Event](mstrConn) With {.LogId = mLogReference, .Type = mStreamMetadataEvent.Type, .SubType = mStreamMetadataEvent.SubType, .Description = SQLDatabase.GetFormattedMetadata(mstrConn, mLogReference, strSplit(1), Nothing)})
                         End If
 
                         If bHasChanged Then
@@ -447,7 +448,7 @@ Partial Module ModMain
                                 SQLDatabase.GetFormattedMetadata _
                                     (mstrConn, mLogReference, strSplit(1), bAssignError)
                             .Source = [Event].EventSourceEnum.MediaLogger
-                            .WriteStart()
+                            If bAssignError Then .WriteStart()
                         End With
 
                         If bAssignError = False Then

@@ -19,8 +19,6 @@ Imports GaldeLio.Common5
 
 Partial Module ModMain
 
-    Public Const RecorderMaxRamUse As Long = 104857600
-
 #Region "Declarations"
 
 #End Region
@@ -200,12 +198,12 @@ Partial Module ModMain
 
         ___BRDebug.EnterMethod()
 
-        Dim newStream As New Stream
+        Dim newStream As New MLCore5.Stream
         Dim changes As New List(Of String)
         ' If loading fails, the running settings are kept and nothing is restarted.
-        If newStream.Load(mstrConn, mLogReference, True, False, False) Then
+        If newStream.Load(mstrConn, mLogReference, True, True, False) Then
 
-            If Stream.RecorderSettingsChanged(mStream, newStream) Then
+            If MLCore5.Stream.RecorderSettingsChanged(mStream, newStream) Then
 
                 Dim reason = "Recorder settings changed"
                 StopRecorder(reason)
@@ -234,7 +232,7 @@ Partial Module ModMain
                     mRecorderTimer.Start()
                 End If
                 For Each myvar In changes
-                    mRuntime.RecorderEvent(Now, myvar)
+                    SendEventToService(myvar)
                 Next
             End If
         End If
@@ -247,14 +245,14 @@ Partial Module ModMain
 
         ___BRDebug.EnterMethod()
 
-        Dim NewStream As New Stream
+        Dim NewStream As New MLCore5.Stream
         If NewStream.Load(mstrConn, mLogReference, False, True, False) Then
 
             ___BRDebug.Append("Checking if Silence Detection has changed")
 
             ' The detector is always terminated, but only re-created when the new settings enable
             ' it.
-            If Stream.SilenceDetectorChanged(mStream, NewStream) Then
+            If MLCore5.Stream.SilenceDetectorChanged(mStream, NewStream) Then
 
                 ___BRDebug.Append("It has, reloading Silence Detection info...")
 
@@ -277,7 +275,7 @@ Partial Module ModMain
 
             ___BRDebug.Append("Checking if Now Playing has changed")
 
-            If Stream.NowPlayingChanged(mStream, NewStream) Then
+            If MLCore5.Stream.NowPlayingChanged(mStream, NewStream) Then
 
                 ___BRDebug.Append("It has, reloading Now Playing info...")
 
@@ -297,7 +295,7 @@ Partial Module ModMain
 
                 ___BRDebug.Append("Checking if DAB has changed")
 
-                If Stream.DabChanged(mStream, NewStream) Then
+                If MLCore5.Stream.DabChanged(mStream, NewStream) Then
 
                     ___BRDebug.Append("It has, reloading DAB info...")
 
@@ -323,7 +321,7 @@ Partial Module ModMain
 
                 ___BRDebug.Append("Checking if Twitter has changed")
 
-                If Stream.TwitterChanged(mStream, NewStream) Then
+                If MLCore5.Stream.TwitterChanged(mStream, NewStream) Then
 
                     ___BRDebug.Append("It has, reloading Twitter info...")
 
@@ -342,7 +340,7 @@ Partial Module ModMain
 
                 ___BRDebug.Append("Checking if EPG has changed")
 
-                If Stream.EpgChanged(mStream, NewStream) Then
+                If MLCore5.Stream.EpgChanged(mStream, NewStream) Then
 
                     ___BRDebug.Append("It has, reloading EPG info...")
 

@@ -6,16 +6,6 @@ Imports GaldeLio.MLCore5
 
 Partial Module ModMain
 
-    ''' <summary>
-    ''' These events stay in memory, and later hardware and silence handlers fill in their
-    ''' EndTimeUTC.
-    ''' </summary>
-    Private mEvents As List(Of [Event])
-    ''' <summary>
-    ''' This holds the DAB text event still open, which is ended when changed text arrives.
-    ''' </summary>
-    Private mDABEvent As [Event]
-
     Private Sub HandleFailedSegmentInsert(connStr As String, stream As MLCore5.Stream, segmentPath As String, previewFilePath As String, dtStart As Date, dtEnd As Date)
         Dim strRelativePath As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, segmentPath)
         Dim strRelativePath2 As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, previewFilePath)
@@ -163,12 +153,14 @@ Partial Module ModMain
 
         Dim OutFilePath As String = System.IO.Path.ChangeExtension(InPath, prodAudioFormat.Extension)
         Dim timeout As Integer
-        ' Unlike the preview path, a connection or read failure here is not caught and reaches the
-        ' caller.
-        Using cn As New System.Data.SqlClient.SqlConnection(mstrConn)
-            cn.Open()
-            timeout = CInt(ToRange(Val(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False)), 5000, 600000))
-        End Using
+        ' As in the preview path, a connection or read failure leaves timeout at 0.
+        Try
+            Using cn As New System.Data.SqlClient.SqlConnection(mstrConn)
+                cn.Open()
+                timeout = CInt(ToRange(Val(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False)), 5000, 600000))
+            End Using
+        Catch ex2 As Exception
+        End Try
 
         Dim Converter As New FileConverter
 
