@@ -40,4 +40,28 @@ Public Class HardwareEvent
     <DataMember()>
     Public Property Server As ServerInfo
 
+    ''' <summary>
+    ''' The ID of the client's subscription that the event is sent for (SubscribedLine.UpdateSourceID).
+    ''' </summary>
+    <DataMember()>
+    Public Property LineData As Integer
+
+    ''' <summary>
+    ''' The device's index on its server (ServiceDeviceIndex).
+    ''' </summary>
+    Public ReadOnly Property Device As Integer
+        Get
+            Return ServiceDeviceIndex
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A copy of the event for one subscription of a client.
+    ''' </summary>
+    Friend Function ForSubscription(updateSourceId As Integer) As HardwareEvent
+        Dim copy = DirectCast(MemberwiseClone(), HardwareEvent)
+        copy.LineData = updateSourceId
+        Return copy
+    End Function
+
 End Class
