@@ -1,11 +1,19 @@
 Imports System.ServiceModel
 
 ''' <summary>
-''' The hardware service's endpoint: the address and binding that the host and its clients share.
+''' The hardware service, one instance per client session: it registers the client with the engine
+''' (HardwareServer.Instance), keeps the client's line subscriptions and sends it the events of those lines.
 ''' </summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.PerSession, ConcurrencyMode:=ConcurrencyMode.Multiple)>
 Public Class HardwareService
+    Implements IHardwareService
 
     Public Const ServicePath As String = "HardwareServer"
+
+    Private mCallback As IHardwareServiceCallback
+    Private mClientKey As String = ""
+    Private mConnectionReference As String = ""
+    Private ReadOnly mSubscriptions As New List(Of SubscribedLine)
 
     Public Shared Function ServiceUri(address As String, port As Integer) As Uri
         Return New Uri($"net.tcp://{address}:{port}/{ServicePath}")
@@ -19,6 +27,62 @@ Public Class HardwareService
             .OpenTimeout = TimeSpan.FromSeconds(10),
             .SendTimeout = TimeSpan.FromSeconds(10),
             .ReceiveTimeout = TimeSpan.FromDays(20)}
+    End Function
+
+    Public Function Connect(clientKey As String, connectionReference As String) As HardwareReturnCodeEnum Implements IHardwareService.Connect
+        mClientKey = clientKey
+        mConnectionReference = connectionReference
+        mCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareServiceCallback)()
+        Dim remove As EventHandler = Sub(sender, e) HardwareServer.Instance.RemoveClient(Me)
+        AddHandler OperationContext.Current.Channel.Closed, remove
+        AddHandler OperationContext.Current.Channel.Faulted, remove
+        HardwareServer.Instance.AddClient(Me)
+        Return HardwareReturnCodeEnum.OK
+    End Function
+
+    Public Function SubscribeLine(updateSourceId As Integer, deviceIndex As Integer, lineIndex As Integer) As HardwareReturnCodeEnum Implements IHardwareService.SubscribeLine
+        Dim device = HardwareServer.Instance.FindOpenDevice(deviceIndex)
+        If device Is Nothing Then Return HardwareReturnCodeEnum.DeviceUnavailable
+        If Not device.Lines.Any(Function(l) l.LineIndex = lineIndex) Then Return HardwareReturnCodeEnum.LineUnavailable
+        SyncLock mSubscriptions
+            mSubscriptions.Add(New SubscribedLine With {.UpdateSourceID = updateSourceId, .DeviceIndex = deviceIndex, .DeviceLineIndex = lineIndex})
+        End SyncLock
+        Return HardwareReturnCodeEnum.OK
+    End Function
+
+    ''' <summary>
+    ''' True while the server polls its devices.
+    ''' </summary>
+    Public Function Ping() As Boolean Implements IHardwareService.Ping
+        Return HardwareServer.Instance.IsRunning
+    End Function
+
+    Public Function Disconnect() As HardwareReturnCodeEnum Implements IHardwareService.Disconnect
+        HardwareServer.Instance.RemoveClient(Me)
+        Return HardwareReturnCodeEnum.OK
+    End Function
+
+    ''' <summary>
+    ''' Sends the client the events of its subscribed lines, one per subscription.
+    ''' </summary>
+    Friend Sub SendEvents(events As List(Of HardwareEvent))
+        Dim clientEvents As New List(Of HardwareEvent)
+        SyncLock mSubscriptions
+            For Each hwEvent In events
+                For Each subscription In mSubscriptions.Where(Function(s) s.DeviceIndex = hwEvent.ServiceDeviceIndex AndAlso s.DeviceLineIndex = hwEvent.DeviceLineIndex)
+                    clientEvents.Add(hwEvent.ForSubscription(subscription.UpdateSourceID))
+                Next
+            Next
+        End SyncLock
+        If clientEvents.Count <> 0 Then mCallback.HardwareEvents(New HardwareEventArgs With {.Events = clientEvents, .ClientKey = mClientKey})
+    End Sub
+
+    Friend Sub SendServiceTerminating()
+        mCallback.ServiceTerminating()
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return $"{mConnectionReference} ({mClientKey})"
     End Function
 
 End Class
