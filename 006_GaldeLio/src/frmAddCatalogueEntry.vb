@@ -73,14 +73,14 @@ Public Class frmAddCatalogueEntry
             End If
             Me.Cursor = Cursors.Default
 
-            Dim ExecCommand = "USE MyriadLogging; SELECT [ID],[Name],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & eRequestedState.eDeleted & " ORDER BY [Name]"
+            Dim ExecCommand = "USE MyriadLogging; SELECT [ID],[Name],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " ORDER BY [Name]"
 
             'Get the existing log ID allocations in the Catalogue (if any)
             Using mySQLCommand As New SqlCommand(ExecCommand, mySQLConn)
                 Using MyReader As SqlDataReader = mySQLCommand.ExecuteReader
                     Do While MyReader.Read
                         Dim Catalogue = New CatalogueEntry
-                        Catalogue.ClientOverridePath = MyReader("RootDirectory")
+                        Catalogue.ClientOverridePath = MyReader("RootDirectory") & ""
                         ' This is the connection string with the initial catalogue already
                         ' cleared, not the text as typed.
                         Catalogue.ConnectionStr = mySQLConn.ConnectionString
