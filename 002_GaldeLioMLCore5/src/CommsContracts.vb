@@ -6,17 +6,6 @@ Imports GaldeLio.HardwareServiceCore5
 ' CommsManager maps each endpoint name to its address.
 
 ''' <summary>
-''' The state of one hardware line of a log; LineId is the line's ID in HardwareSubs.
-''' </summary>
-<DataContract()>
-Public Class CurrentHardwareState
-    <DataMember()>
-    Public Property LineId As Integer
-    <DataMember()>
-    Public Property State As Boolean
-End Class
-
-''' <summary>
 ''' The service's global endpoint (RuntimeGlobal).
 ''' </summary>
 <ServiceContract()>
