@@ -25,7 +25,7 @@ Public Class UUIStream
 
     'Service Connection
     Private WithEvents mChannelFactory As DuplexChannelFactory(Of IServiceUiEndpoint)
-    Private mBinding As NetNamedPipeBinding
+    Private mBinding As NetTcpBinding
     Private mServiceAddress As EndpointAddress
     Private mServiceConnection As IServiceUiEndpoint
     Private WithEvents mServiceComm As ICommunicationObject
@@ -189,6 +189,9 @@ Public Class UUIStream
     End Sub
 
     Private Sub mChannelFactory_Faulted(sender As Object, e As EventArgs) Handles mChannelFactory.Faulted
+        ' A faulted factory makes no more channels, so the next attempt gets a new one.
+        mChannelFactory.Abort()
+        mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, mBinding, mServiceAddress)
         ServiceConnectionState = False
     End Sub
 
@@ -323,8 +326,8 @@ Public Class UUIStream
         mConnectToServiceTimer = New Timer()
         mConnectToServiceTimer.Interval = 2000
 
-        ' Transport security on a named pipe limits the connection to the local machine.
-        mBinding = New NetNamedPipeBinding(NetNamedPipeSecurityMode.Transport)
+        ' The binding every endpoint of the service uses.
+        mBinding = CommsManager.CreateBinding()
 
         ' The 5 second limit covers only open and close, so a missing service fails quickly and
         ' the timer retries.
@@ -332,9 +335,9 @@ Public Class UUIStream
 
         mBinding.OpenTimeout = timeout
         mBinding.CloseTimeout = timeout
-        ' Unlimited send and receive timeouts keep the duplex session open while no calls or
+        ' The longest send and receive timeouts keep the duplex session open while no calls or
         ' callbacks pass. A finite ReceiveTimeout would drop an idle session.
-        mBinding.SendTimeout = TimeSpan.MaxValue
+        mBinding.SendTimeout = CommsManager.MaxSendTimeout
         mBinding.ReceiveTimeout = TimeSpan.MaxValue
 
         ' In buffered transfer mode MaxBufferSize must equal MaxReceivedMessageSize, so both are
@@ -518,9 +521,9 @@ Public Class UUIStream
             ListHardware()
         End If
 
-        ' The pipe address is built from the stream ID and must match the endpoint the service
+        ' The address is built from the stream ID and must match the endpoint the service
         ' exposes for that stream.
-        mServiceAddress = New EndpointAddress("net.pipe://127.0.0.1/MyriadLogging5Comms/RuntimeUI_" & mStream.BaseStream.ID)
+        mServiceAddress = New EndpointAddress(CommsManager.GetTcpAddress("RuntimeUI_" & mStream.BaseStream.ID))
         ' Me is the callback instance, so the service calls the IUiCallbackEndpoint members of
         ' this control.
         mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, mBinding, mServiceAddress)
@@ -1077,6 +1080,9 @@ Public Class UUIStream
 
         Dim myDrive As System.IO.DriveInfo
 
+        ' A log without a folder has no drive to measure.
+        If String.IsNullOrEmpty(Me.mStream.BaseStream.RootDirectory) Then Exit Sub
+
         ' The timer is stopped during the calculation and restarted at the end, so the 10 second
         ' interval counts from the end of each update.
         tmrDriveSpace.Stop()
@@ -1267,8 +1273,11 @@ Public Class UUIStream
 
         Try
 
-            ' NewItems is Nothing for removals and Clear, so only additions are copied into the
-            ' tree view.
+            ' Clear empties the tree view too. NewItems is Nothing for removals and Clear, so only
+            ' additions are copied into the tree view.
+            If e.Action = System.Collections.Specialized.NotifyCollectionChangedAction.Reset Then
+                Me.BeginInvoke(Sub() Me.tvwInMessages.Nodes.Clear())
+            End If
             If e.NewItems IsNot Nothing Then
 
                 ' The collection is changed from WCF and thread pool threads, so the tree update
@@ -1372,8 +1381,7 @@ Public Class UUIStream
 
                         Dim oLine As ClientLineSubscription = TryCast(oItem.Tag, ClientLineSubscription)
 
-                        ' Only the first list item whose connection client key matches is
-                        ' examined, because of the Exit For below.
+                        ' Every list item whose connection client key matches is examined.
                         If oLine IsNot Nothing AndAlso oLine.Parent.ClientKey = e.Data.Item2.ClientKey Then
 
                             For Each oEvent As HardwareEvent In e.Data.Item2.Events
@@ -1414,9 +1422,6 @@ Public Class UUIStream
                                 End Try
 
                             Next
-
-                            'Key point - we're done.
-                            Exit For
 
                         End If
 
@@ -1547,8 +1552,7 @@ Public Class UUIStream
 
                     If mServiceMessages IsNot Nothing Then
 
-                        ' Clear raises a Reset event, which the tree view ignores, so existing
-                        ' nodes stay.
+                        ' Clear raises a Reset event, which empties the tree view.
                         mServiceMessages.Clear()
 
                     End If
@@ -1557,8 +1561,9 @@ Public Class UUIStream
 
                         Dim lstMessages As List(Of String) = mServiceConnection.GetMessages
 
+                        ' The service's messages went to the file log when they arrived.
                         For Each str As String In lstMessages
-                            AddMessageToCollection(str)
+                            AddMessageToCollection(str, False)
                         Next
 
                     End If

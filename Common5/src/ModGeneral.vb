@@ -138,9 +138,11 @@ Public Module ModCommon
     End Function
 
     ''' <summary>
-    ''' Appends a line to the log's own text log, one file a day in its root directory.
+    ''' Appends a line to the log's own text log, one file a day in its root directory, once the
+    ''' recorder has made that folder.
     ''' </summary>
     Public Sub AppendLogMessageToFileLog(time As Date, rootDirectory As String, message As String)
+        If Not IO.Directory.Exists(rootDirectory) Then Return
         IO.File.AppendAllText(IO.Path.Combine(rootDirectory, $"{time:yyyyMMdd}.log"), $"{time:HH:mm:ss} {message}{Environment.NewLine}")
     End Sub
 
