@@ -69,7 +69,7 @@ Public Class frmPassword
       If _passwordAes = "12345" Then
         dbPasswordPlain = _passwordAes
       Else
-        dbPasswordPlain = CryptoAES.Decrypt(_passwordAes, "YOUR_CRYPTO_PASSPHRASE", "YOUR_CRYPTO_SALT", "YOUR_CRYPTO_IV")
+        dbPasswordPlain = CryptoAES.Decrypt(_passwordAes, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
       End If
       'password they just entered
       'compare case sensitive
@@ -90,7 +90,7 @@ Public Class frmPassword
       If _passwordAes = "12345" Then
         dbPasswordPlain = _passwordAes
       Else
-        dbPasswordPlain = CryptoAES.Decrypt(_passwordAes, "YOUR_CRYPTO_PASSPHRASE", "YOUR_CRYPTO_SALT", "YOUR_CRYPTO_IV")
+        dbPasswordPlain = CryptoAES.Decrypt(_passwordAes, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
       End If
       'existing password they just entered
       If Not String.Equals(txtExistingPassword.Text, dbPasswordPlain, StringComparison.Ordinal) Then
@@ -127,10 +127,12 @@ Public Class frmPassword
       Try
         Using conn As New SqlConnection(_connStr)
           conn.Open()
-          DatabaseFn.WriteSettingToDatabase(conn, "Application.SettingsPassword", CryptoAES.Encrypt(txtNewPassword.Text, "YOUR_CRYPTO_PASSPHRASE", "YOUR_CRYPTO_SALT", "YOUR_CRYPTO_IV"), "12345", False)
+          DatabaseFn.WriteSettingToDatabase(conn, "Application.SettingsPassword", CryptoAES.Encrypt(txtNewPassword.Text, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR"), "12345", False)
         End Using
       Catch ex As Exception
-        ___BRDebug.ReportError("saving the new password", ex, False)
+        ' The window stays open, so the caller does not take the password as changed.
+        ___BRDebug.ReportError("saving the new password", ex, True)
+        Me.DialogResult = DialogResult.None
       End Try
 
     End If
