@@ -78,6 +78,7 @@ Public Class Connection
             result = mChannel.Connect(ClientKey, ConnectionReference)
             If result <> HardwareReturnCodeEnum.OK Then
                 LastError = $"The server refused the connection: {result}"
+                CloseChannel()
                 Return result
             End If
             If AutoSubscribeToLines Then

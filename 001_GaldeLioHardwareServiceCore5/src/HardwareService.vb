@@ -29,7 +29,11 @@ Public Class HardwareService
             .ReceiveTimeout = TimeSpan.FromDays(20)}
     End Function
 
+    ''' <summary>
+    ''' Registers the client for events; refused while the engine is not running.
+    ''' </summary>
     Public Function Connect(clientKey As String, connectionReference As String) As HardwareReturnCodeEnum Implements IHardwareService.Connect
+        If Not HardwareServer.Instance.IsRunning Then Return HardwareReturnCodeEnum.CommunicationError
         mClientKey = clientKey
         mConnectionReference = connectionReference
         mCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareServiceCallback)()
