@@ -67,7 +67,7 @@ Public Class Connection
 
     ''' <summary>
     ''' Connects to the server and, with AutoSubscribeToLines, subscribes the lines; a line the server cannot give
-    ''' raises DeviceUnavailable or LineUnavailable and leaves its Line empty.
+    ''' raises DeviceUnavailable or LineUnavailable and keeps UpdateSourceID 0.
     ''' </summary>
     Public Function Connect() As HardwareReturnCodeEnum
         Dim result As HardwareReturnCodeEnum
@@ -84,7 +84,7 @@ Public Class Connection
             If AutoSubscribeToLines Then
                 For i As Integer = 0 To LineConnections.Count - 1
                     Dim lineSub = LineConnections(i)
-                    lineSub.Line = Nothing
+                    lineSub.Line = New SubscribedLine
                     Select Case mChannel.SubscribeLine(i + 1, lineSub.ServerDeviceIndex, lineSub.DeviceLineIndex)
                         Case HardwareReturnCodeEnum.OK
                             lineSub.Line = New SubscribedLine With {.UpdateSourceID = i + 1, .DeviceIndex = lineSub.ServerDeviceIndex, .DeviceLineIndex = lineSub.DeviceLineIndex}
@@ -218,8 +218,9 @@ Public Class ClientLineSubscription
     Public Property Parent As Connection
 
     ''' <summary>
-    ''' The server's subscription of the line, set when the connection subscribes it.
+    ''' The server's subscription of the line; its UpdateSourceID stays 0, which no event carries, until the
+    ''' connection subscribes the line.
     ''' </summary>
-    Public Property Line As SubscribedLine
+    Public Property Line As New SubscribedLine
 
 End Class
