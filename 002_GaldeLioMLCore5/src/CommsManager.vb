@@ -1,4 +1,5 @@
 Imports System.ServiceModel
+Imports System.ServiceModel.Channels
 Imports GaldeLio.HardwareServiceCore5
 
 ''' <summary>
@@ -20,6 +21,17 @@ Public Class CommsManager
     Public Shared ReadOnly MaxSendTimeout As TimeSpan = TimeSpan.FromDays(20)
 
     Private Shared mBasePort As Integer
+
+    ''' <summary>
+    ''' Under Mono each open listener and session of net.tcp holds a pool thread, and the pool adds
+    ''' threads beyond its minimum (the number of processors) only rarely, so timers and calls would
+    ''' wait. The minimum is raised for every program that uses the endpoints.
+    ''' </summary>
+    Shared Sub New()
+        Dim workers, ports As Integer
+        Threading.ThreadPool.GetMinThreads(workers, ports)
+        Threading.ThreadPool.SetMinThreads(Math.Max(workers, 200), Math.Max(ports, 200))
+    End Sub
 
     Public Event RuntimeGlobal_OnCheckLicense(sender As Object, e As GenericEventArgs(Of Tuple(Of Integer, LicenseFeatures)))
     Public Event RuntimeGlobal_OnDeleteLog(sender As Object, e As GenericEventArgs(Of Integer))
@@ -82,8 +94,19 @@ Public Class CommsManager
     ''' <summary>
     ''' The binding of every endpoint: net.tcp without security, sessions kept however long they idle.
     ''' </summary>
-    Public Shared Function CreateBinding() As NetTcpBinding
-        Return New NetTcpBinding(SecurityMode.None) With {.ReceiveTimeout = TimeSpan.MaxValue}
+    Public Shared Function CreateBinding() As Binding
+        Return WithoutTransactionFlow(New NetTcpBinding(SecurityMode.None) With {.ReceiveTimeout = TimeSpan.MaxValue})
+    End Function
+
+    ''' <summary>
+    ''' The binding without its transaction flow element, which the endpoints don't use. Mono's net.tcp
+    ''' always has one, and it leaves a transaction on the thread that opens a channel factory or a
+    ''' listener, which that thread's later SQL connections would join.
+    ''' </summary>
+    Public Shared Function WithoutTransactionFlow(binding As Binding) As Binding
+        Dim elements = binding.CreateBindingElements().Where(Function(element) TypeOf element IsNot TransactionFlowBindingElement)
+        Return New CustomBinding(elements) With {.OpenTimeout = binding.OpenTimeout, .CloseTimeout = binding.CloseTimeout,
+                                                 .SendTimeout = binding.SendTimeout, .ReceiveTimeout = binding.ReceiveTimeout}
     End Function
 
 #Region "Servers"

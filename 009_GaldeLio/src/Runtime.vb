@@ -117,13 +117,16 @@ Public Class Runtime : Implements IDisposable
             BRDebug.Append(tmpStr)
 
             For Each log In mLogs
+                log.ServiceStopping()
                 log.Close()
                 log.Terminate()
                 log.Dispose()
             Next
+            mLogs.Clear()
         End If
 
-        mLogProcessorTimer.Stop()
+        ' The processor timer only exists once Start has read the settings.
+        mLogProcessorTimer?.Stop()
         mEvent.Set()
 
         [Stop] = True
@@ -179,7 +182,7 @@ Public Class Runtime : Implements IDisposable
 
     Private Function GetLogProcessors() As Process()
         ' GetProcessesByName takes the name without extension, here "mlprocessor5".
-        Return Process.GetProcessesByName("MLProcessor5.exe".ToLower.Replace(".exe", ""))
+        Return WMIHelper.GetProcessesByName("MLProcessor5.exe".ToLower.Replace(".exe", ""))
 
     End Function
 
@@ -193,7 +196,7 @@ Public Class Runtime : Implements IDisposable
             If procs.Count = 0 Then Exit Function
             Using wmi As New WMIHelper
                 For Each proc In procs
-                    For Each objManagementObject As Management.ManagementBaseObject In wmi.Search("SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & proc.Id)
+                    For Each objManagementObject In wmi.Search("SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & proc.Id)
                         ' A space is appended to the upper-cased command line so the pattern
                         ' matches when /LR= is the last argument, and so that /LR=5 never matches
                         ' /LR=50.
@@ -243,9 +246,8 @@ returnValue:
                                         log.Name = dr.Item("name") & ""
                                         log.RootDirectory = dr.Item("RootDirectory") & ""
                                         log.RequestedState = Val(dr.Item("requestedstate"))
-                                        ' Every refreshed log is re-initialised and started again
-                                        ' if Autostart is set.
-                                        log.Initialise()
+                                        ' Every refreshed log is started again if Autostart is set.
+                                        ' Its communications are open since LoadLog.
                                         If log.Autostart Then
                                             log.Start()
                                         End If
@@ -317,6 +319,7 @@ returnValue:
                                 ' Exit For is required here: mLogs is modified inside its own For
                                 ' Each, and continuing the loop would throw.
                                 mLogs.Remove(log)
+                                _processors.RemoveAll(Function(p) p.Log.ID = syncItem.Item)
                                 Exit For
                             End If
                         Next
@@ -560,8 +563,8 @@ returnValue:
                                       ' If the log is not loaded in this service, nothing is
                                       ' marked as deleted.
                                       If tmpLog IsNot Nothing Then
-                                          SQLDatabase.MarkLogAsDeleted(mConnStr, logId)
                                           mLogs.Remove(tmpLog)
+                                          tmpLog.Dispose()
 
                                           ' Remove any processor null-ing it's reference to the Log, and remove the log from the list...
                                           For index = _processors.Count - 1 To 0 Step -1
@@ -571,6 +574,9 @@ returnValue:
                                           Next
 
                                           Threading.Thread.Sleep(1000)
+                                          ' Marked after the pause, so that the Stopped state that
+                                          ' Stop writes in the background can't overwrite it.
+                                          SQLDatabase.MarkLogAsDeleted(mConnStr, logId)
 
                                       End If
                                   End Sub) With {.IsBackground = True, .Priority = Threading.ThreadPriority.AboveNormal}
@@ -649,7 +655,7 @@ returnValue:
         For Each log In Me.mLogs
 
             Dim stream As New MLCore5.Stream
-            stream.Load(mConnStr, log.ID)
+            stream.Load(mConnStr, log.ID, True, True, True)
             Select Case stream.StreamType
                 Case LoggingAudioFormat.StreamType.SoundCard
                     deviceLogCount += 1
@@ -962,11 +968,11 @@ returnValue:
                             If My.Computer.FileSystem.DirectoryExists(rootDirectory) Then
                                 '   Start with month folders (only recurse 1 level
                                 '   at this level) and the delete crate folders
-                                For Each year In My.Computer.FileSystem.GetDirectories(rootDirectory, FileIO.SearchOption.SearchTopLevelOnly, "*")
+                                For Each yearFolder In My.Computer.FileSystem.GetDirectories(rootDirectory, FileIO.SearchOption.SearchTopLevelOnly, "*")
                                     If Not mbRunning Then Exit For
-                                    For Each month In My.Computer.FileSystem.GetDirectories(year, FileIO.SearchOption.SearchTopLevelOnly, "*")
+                                    For Each monthFolder In My.Computer.FileSystem.GetDirectories(yearFolder, FileIO.SearchOption.SearchTopLevelOnly, "*")
                                         Try
-                                            IO.Directory.Delete(month, True)
+                                            IO.Directory.Delete(monthFolder, True)
                                         Catch ex As Exception
                                         End Try
                                     Next
@@ -1368,8 +1374,8 @@ returnValue:
         '   Email if we get critical errors
         If (spaceCritical.Count Or infoErrors.Count) <> 0 Then
             Dim sb As New Text.StringBuilder("")
-            For Each space In spaceCritical
-                sb.Append($"<font style='color:red'>WARNING</font>&nbsp;&nbsp;Drive {space.Item1} only has {ByteFormatter.FormatBytes(space.Item2)} of available free space.<br/><br/>")
+            For Each spaceItem In spaceCritical
+                sb.Append($"<font style='color:red'>WARNING</font>&nbsp;&nbsp;Drive {spaceItem.Item1} only has {ByteFormatter.FormatBytes(spaceItem.Item2)} of available free space.<br/><br/>")
             Next
 
             If infoErrors.Count Then

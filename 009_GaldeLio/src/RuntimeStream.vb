@@ -18,7 +18,7 @@ Public Class RuntimeStream
     Private WithEvents mCommunicationsManager As CommsManager
     Private WithEvents mHostUIServer As ServiceHost
     Private mUIServerCallback As IUiCallbackEndpoint
-    Private mBinding As New NetNamedPipeBinding
+    Private mBinding As New NetTcpBinding(SecurityMode.None)
     Private mOpenRetries As Integer = 0
     Private mRecorderConnection As IRecorderEndpoint
     Private mbUIConnected As Boolean
@@ -92,9 +92,9 @@ Public Class RuntimeStream
         Me.RequestedState = LogState.Stopped
         Me.State = LogState.Stopped
 
-        ' MaxValue timeouts keep an idle console pipe session from being dropped.
+        ' The longest timeouts keep an idle console session from being dropped.
         mBinding.ReceiveTimeout = TimeSpan.MaxValue
-        mBinding.SendTimeout = TimeSpan.MaxValue
+        mBinding.SendTimeout = CommsManager.MaxSendTimeout
         mBinding.CloseTimeout = TimeSpan.FromSeconds(5)
         mBinding.OpenTimeout = TimeSpan.FromSeconds(5)
         ' In buffered transfer mode WCF requires MaxBufferSize to equal MaxReceivedMessageSize, so
@@ -144,6 +144,18 @@ Public Class RuntimeStream
                 TryCast(mUIServerCallback, IDisposable)?.Dispose()
             End Try
             mbUIConnected = False
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Tells the connected console that the service is stopping.
+    ''' </summary>
+    Friend Sub ServiceStopping()
+        If mbUIConnected Then
+            Try
+                mUIServerCallback.ServiceStopping()
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 
@@ -332,11 +344,6 @@ Public Class RuntimeStream
                 mCommunicationsManager.CloseRuntimeRecorderServer()
             Catch ex As Exception
             End Try
-
-            Try
-                mCommunicationsManager.CloseRuntimeUIServer()
-            Catch ex As Exception
-            End Try
         End If
 
         Call CloseUIServer()
@@ -347,11 +354,11 @@ Public Class RuntimeStream
         ___BRDebug.EnterMethod()
         Dim result As Boolean
         Try
-            Dim uiUrl As String = "net.pipe://127.0.0.1/MyriadLogging5Comms/RuntimeUI_" & Me.mLogID
-            ' Each log gets its own pipe address, keyed by log ID, so several streams can be
+            Dim uiUrl As String = CommsManager.GetTcpAddress("net.pipe://127.0.0.1/MyriadLogging5Comms/RuntimeUI_" & Me.mLogID)
+            ' Each log gets its own address, keyed by log ID, so several streams can be
             ' hosted side by side.
             mHostUIServer = New ServiceHost(Me, {New Uri(uiUrl)})
-            mHostUIServer.AddServiceEndpoint(GetType(IServiceUiEndpoint), mBinding, uiUrl)
+            mHostUIServer.AddServiceEndpoint(GetType(IServiceUiEndpoint), CommsManager.WithoutTransactionFlow(mBinding), uiUrl)
             mHostUIServer.Open()
             result = True
 
@@ -472,6 +479,8 @@ Public Class RuntimeStream
     Public Sub [Stop]()
         ___BRDebug.EnterMethod(DebugMode.Normal)
         RequestedState = LogState.Stopped
+        ' Starts the kill countdown in TimerTick, as StopLogger does.
+        mStopRequestTime = Now
         ' Blocks until TimerTick has shut the recorder down, so it only returns once the timer
         ' started by Initialise is running.
         While Me.State <> LogState.Stopped
@@ -634,13 +643,13 @@ Public Class RuntimeStream
         Try
             ' GetProcessesByName expects the name without ".exe", so this passes
             ' "mlrecorderinstance5".
-            l = Process.GetProcessesByName("MLRecorderInstance5.exe".ToLower.Replace(".exe", "")).ToList
+            l = WMIHelper.GetProcessesByName("MLRecorderInstance5.exe".ToLower.Replace(".exe", "")).ToList
             If l.Count = 0 Then Return False
             Using pWMI As New WMIHelper
                 Dim str As String
                 For j As Integer = 0 To l.Count - 1
                     str = "SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & l(j).Id
-                    For Each measureObj As System.Management.ManagementBaseObject In pWMI.Search(str)
+                    For Each measureObj In pWMI.Search(str)
                         If Not measureObj("CommandLine") Is Nothing Then
                             If measureObj("CommandLine").ToString.ToUpper & " " Like ("*/LR=" & mLogID & " *") Then
                                 Me.mConsoleProcess = l(j)
@@ -850,7 +859,7 @@ Public Class RuntimeStream
 
                 End If
                 'but if it hangs (which I've seen it do lots of times in testing)
-                If mStopRequestTime IsNot Nothing AndAlso CInt(DateDiff(DateInterval.Second, mStopRequestTime, Now)) > 20 Then
+                If mStopRequestTime IsNot Nothing AndAlso CInt(DateDiff(DateInterval.Second, mStopRequestTime.Value, Now)) > 20 Then
                     'kill it forcefully
                     Try
                         ' This is retried on every tick until the process is gone.
@@ -958,7 +967,12 @@ Public Class RuntimeStream
 #End Region
 
     Private Sub mCommunicationsManager_RuntimeRecorder_OnHardwareStates(sender As Object, e As List(Of CurrentHardwareState)) Handles mCommunicationsManager.RuntimeRecorder_OnHardwareStates
-
-
+        If mbUIConnected Then
+            Try
+                mUIServerCallback.HardwareStates(e)
+            Catch ex As Exception
+                mbUIConnected = False
+            End Try
+        End If
     End Sub
 End Class

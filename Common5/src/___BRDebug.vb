@@ -105,6 +105,13 @@ Public Module ___BRDebug
         Write(mode, text)
     End Sub
 
+    ''' <summary>
+    ''' The same with the level given as a number.
+    ''' </summary>
+    Public Sub Append(mode As Integer, text As String)
+        Write(CType(mode, DebugMode), text)
+    End Sub
+
     Public Sub Append2(mode As DebugMode, text As String)
         Write(mode, text)
     End Sub

@@ -1,0 +1,234 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.ServiceModel
+Imports GaldeLio.MLCore5
+Imports Microsoft.Win32
+Imports Xunit
+
+''' <summary>
+''' 009's jobs against the SQL Server stand-in that .ci/run starts; the service reads its SQL settings from
+''' the registry (MONO_REGISTRY_PATH). Behind the licence check the tests make the RuntimeStreams themselves.
+''' </summary>
+Public Class ServiceTests
+
+    Private Shared ReadOnly BinFolder As String = Path.GetDirectoryName(New Uri(GetType(ServiceTests).Assembly.CodeBase).LocalPath)
+    Private Shared ReadOnly ConnStr As String = GetConnStr()
+
+    Shared Sub New()
+        CommsManager.BasePort = FreePort()
+    End Sub
+
+    Private Shared Function GetConnStr() As String
+        Dim port = XDocument.Load(Path.Combine(BinFolder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
+        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+    End Function
+
+    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
+            conn.Open()
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar
+        End Using
+    End Function
+
+    Private Shared Function AddLog(root As String, state As LogState) As Integer
+        Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,2,3,@p1,@p2);SELECT SCOPE_IDENTITY()",
+                            Path.GetFileName(root), root, CInt(state)))
+    End Function
+
+    Private Shared Function RequestedState(logId As Integer) As Object
+        Return Execute("USE MyriadLogging;SELECT [RequestedState] FROM [Log] WHERE [ID] = @p0", logId)
+    End Function
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim until = Date.Now.AddSeconds(30)
+        While Not condition() AndAlso Date.Now < until
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.True(condition())
+    End Sub
+
+    ''' <summary>
+    ''' A new log folder with a recorder under the recorder's name that the service finds through the
+    ''' registry's ConsolePath: a script that notes its process ID and arguments and runs until killed.
+    ''' </summary>
+    Private Shared Function PlaceRecorder(ByRef argsFile As String) As String
+        Dim root = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(root)
+        Dim exe = Path.Combine(root, "MLRecorderInstance5.exe")
+        File.WriteAllText(exe, "#!/bin/sh" & vbLf & "echo $$ ""$@"" > ""$0.args""" & vbLf & "while :; do sleep 1; done" & vbLf)
+        Process.Start("chmod", $"+x ""{exe}""").WaitForExit()
+        Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\GaldeLio\Myriad Logging v5\Server")
+            key.SetValue("ConsolePath", root & Path.DirectorySeparatorChar)
+        End Using
+        argsFile = exe & ".args"
+        Return root
+    End Function
+
+    ''' <summary>
+    ''' The recorder's endpoint, answered here for the script: Shutdown ends it.
+    ''' </summary>
+    Private Shared Function ServeRecorder(logId As Integer, argsFile As String) As CommsManager
+        Dim comms As New CommsManager
+        AddHandler comms.Recorder_OnShutdown, Sub() Process.GetProcessById(CInt(File.ReadAllText(argsFile).Split(" "c)(0))).Kill()
+        Assert.True(comms.OpenRecorderServer("Recorder_" & logId))
+        Return comms
+    End Function
+
+    <CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+    Private Class UiCallback
+        Implements IUiCallbackEndpoint
+
+        Public ReadOnly Calls As New Concurrent.ConcurrentQueue(Of String)
+
+        Public Sub HardwareEvents(e As GenericEventArgs(Of Tuple(Of Date, HardwareServiceCore5.HardwareEventArgs))) Implements IUiCallbackEndpoint.HardwareEvents
+            Calls.Enqueue("HardwareEvents")
+        End Sub
+        Public Sub MetadataChanged(strMetadata As String) Implements IUiCallbackEndpoint.MetadataChanged
+            Calls.Enqueue(strMetadata)
+        End Sub
+        Public Sub NewMessage(strMessage As String) Implements IUiCallbackEndpoint.NewMessage
+            Calls.Enqueue(strMessage)
+        End Sub
+        Public Sub NewSegment(Path As String) Implements IUiCallbackEndpoint.NewSegment
+            Calls.Enqueue(Path)
+        End Sub
+        Public Sub ServiceStopping() Implements IUiCallbackEndpoint.ServiceStopping
+            Calls.Enqueue("ServiceStopping")
+        End Sub
+        Public Sub HardwareStates(e As List(Of CurrentHardwareState)) Implements IUiCallbackEndpoint.HardwareStates
+            Calls.Enqueue("HardwareStates")
+        End Sub
+        Public Sub LogStateChanged(state As LogState) Implements IUiCallbackEndpoint.LogStateChanged
+            Calls.Enqueue(state.ToString)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub StartedStreamLaunchesTheRecorderWithItsLogAndStopEndsIt()
+        Dim argsFile As String = Nothing
+        Dim root = PlaceRecorder(argsFile)
+        Dim id = AddLog(root, LogState.Stopped)
+        Using log As New RuntimeStream(ConnStr, id, "Start", root, LoggingAudioFormat.StreamType.NetworkStream, 3000), recorder = ServeRecorder(id, argsFile)
+            log.Initialise()
+            log.Start()
+
+            WaitFor(Function() File.Exists(argsFile) AndAlso File.ReadAllText(argsFile).Contains($"/LR={id} /CS=3000") AndAlso Val(RequestedState(id)) = LogState.Running)
+            Dim pid = CInt(File.ReadAllText(argsFile).Split(" "c)(0))
+            log.Stop()
+
+            Assert.Equal(LogState.Stopped, log.State)
+            Assert.DoesNotContain(pid, WMIHelper.GetProcessesByName("MLRecorderInstance5").Select(Function(p) p.Id))
+            WaitFor(Function() Val(RequestedState(id)) = LogState.Stopped)
+            log.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UiEndpointAnswersTheLogStateAndStartsAndStopsTheLog()
+        Dim argsFile As String = Nothing
+        Dim root = PlaceRecorder(argsFile)
+        Dim id = AddLog(root, LogState.Stopped)
+        Dim callback As New UiCallback
+        Using log As New RuntimeStream(ConnStr, id, "Ui", root, LoggingAudioFormat.StreamType.NetworkStream, 3000), recorder = ServeRecorder(id, argsFile),
+              factory As New DuplexChannelFactory(Of IServiceUiEndpoint)(callback, CommsManager.CreateBinding(), CommsManager.GetTcpAddress("RuntimeUI_" & id))
+            log.Initialise()
+            Dim ui = factory.CreateChannel()
+            ui.Open()
+            Assert.Equal(LogState.Stopped, CType(ui.GetLogState(), LogState))
+
+            ui.StartLog()
+            WaitFor(Function() ui.GetLogState() = LogState.Running AndAlso File.Exists(argsFile))
+            ui.StopLog("tester")
+            WaitFor(Function() ui.GetLogState() = LogState.Stopped)
+
+            WaitFor(Function() callback.Calls.Contains("Stopped"))
+            Assert.Contains("Running", callback.Calls)
+            Assert.Equal(LogState.Stopped, CType(Val(RequestedState(id)), LogState))
+            log.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusedLicenceLoadsNoLog()
+        AddLog(Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N")), LogState.Running)
+        Using runtime As New Runtime
+            Assert.True(runtime.Start())
+            Assert.Empty(runtime.Logs)
+            runtime.Stop(True)
+            runtime.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletedLogLosesItsRowsAndFolderInTheNextPass()
+        Dim root = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "20260102", "10"))
+        File.WriteAllText(Path.Combine(root, "20260102", "10", "seg.wav"), "")
+        Dim id = AddLog(root, LogState.Stopped)
+        Execute("USE MyriadLogging;INSERT INTO [Segment] ([LogID],[Filename],[StartTime],[EndTime],[Standardised],[Archived]) VALUES (@p0,'20260102/10/seg.wav',@p1,@p1,0,0)", id, Date.UtcNow)
+        Using runtime As New Runtime
+            Assert.True(runtime.Start())
+            Dim log As New RuntimeStream(ConnStr, id, "Delete", root, LoggingAudioFormat.StreamType.NetworkStream, 3000)
+            log.Initialise()
+            runtime.Logs.Add(log)
+
+            Using comms As New CommsManager
+                Dim client As IServiceEndpoint = Nothing
+                Assert.True(comms.GetGlobalClient(client))
+                client.DeleteLog(id)
+            End Using
+            WaitFor(Function() Val(RequestedState(id)) = LogState.Deleted)
+            Assert.Empty(runtime.Logs)
+            runtime.DeleteLogs()
+
+            Assert.Null(RequestedState(id))
+            Assert.Equal(0, CInt(Execute("USE MyriadLogging;SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0", id)))
+            Assert.False(Directory.Exists(root))
+            runtime.Stop(True)
+            runtime.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DiskBelowTheThresholdSendsTheLowDiskEmail()
+        Dim mail = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
+        Dim port = FreePort()
+        Using conn As New SqlConnection(ConnStr)
+            conn.Open()
+            For Each setting In {("Application.SMTPServer", "127.0.0.1"), ("Application.EmailPort", CStr(port)), ("Application.EnableSSLEmail", "0"),
+                                 ("Application.UseEmailCredentials", "0"), ("Application.FromEmailAddress", "service@localhost"),
+                                 ("Application.EmailAlertAddress.1", "admin@localhost"), ("Application.EmailThrottle.LowDiskSpace", "0"),
+                                 ("DiskSpace.Disks", "/"), ("DiskSpace.Threshold", "8796093022208")}
+                WriteSettingToDatabase(conn, setting.Item1, setting.Item2, "")
+            Next
+        End Using
+        Using smtp = Process.Start(New ProcessStartInfo(Path.Combine(BinFolder, "SmtpStandIn.exe"), $"/PORT={port} /FOLDER=""{mail}""") With {.UseShellExecute = False}),
+              runtime As New Runtime
+            Try
+                Assert.True(runtime.Start())
+                WaitFor(Function() Directory.Exists(mail))
+                Dim check = GetType(Runtime).GetMethod("DiskSpaceCheck", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                DirectCast(check.Invoke(runtime, {Nothing, Nothing}), Task).Wait()
+
+                WaitFor(Function() Directory.GetFiles(mail).Any(Function(f) File.ReadAllText(f).Contains("Low Disk Space Warning")))
+                runtime.Stop(True)
+                runtime.Terminate()
+            Finally
+                smtp.Kill()
+            End Try
+        End Using
+    End Sub
+
+End Class
