@@ -81,7 +81,7 @@ Partial Friend Module ModMain
     Private _shutdownReason As String = ""
 
     'get windows to give us the exit signal
-    Private mHandlerRoutine As ModCommon.PHANDLER_ROUTINE
+    Private mHandlerRoutine As ModCommon.NativeMethods.PHANDLER_ROUTINE
 
     ''' <summary>
     ''' Segments handed to ProcessNewSegment that it has not finished yet; the shut-down waits for them.
@@ -168,8 +168,8 @@ Partial Friend Module ModMain
         For Each watcher In {mLogSettingsNotify, mLogOtherSettingsNotify, mHardwareNotify}
             watcher.Dispose()
         Next
-        For Each timer In {mCheckStatusesTimer, mRecorderTimer, mRecorderMessageTimer, mTwitterTimer, mHardwareServerTimer, mLogProcessorTimer}
-            timer.Stop()
+        For Each statusTimer In {mCheckStatusesTimer, mRecorderTimer, mRecorderMessageTimer, mTwitterTimer, mHardwareServerTimer, mLogProcessorTimer}
+            statusTimer.Stop()
         Next
         StopRecorder(_shutdownReason)
         ' The engine posts the last segment as it stops.
@@ -202,7 +202,7 @@ Partial Friend Module ModMain
         ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, "Recorder closing: " & _shutdownReason)
         SendEventToService("Recorder closing: " & _shutdownReason)
         TerminateComms()
-        If mStartupState.CommsServerInitialised Then mclsComms.CloseRecorderServer()
+        mclsComms?.Dispose()
         mStatusListener.Dispose()
 
         Return Environment.ExitCode
@@ -465,6 +465,51 @@ Partial Friend Module ModMain
         Dim msg = "Now Playing server stopped"
         ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
         SendEventToService(msg)
+    End Sub
+
+    Private Sub mEPGServer_Started(sender As Object, e As EventArgs) Handles mEPGServer.Started
+        Dim msg = $"EPG server started on port {mStream.EpgPort}"
+        ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
+        SendEventToService(msg)
+    End Sub
+
+    Private Sub mEPGServer_Stopped(sender As Object, e As EventArgs) Handles mEPGServer.Stopped
+        Dim msg = "EPG server stopped"
+        ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
+        SendEventToService(msg)
+    End Sub
+
+    ''' <summary>
+    ''' The features that the service's licence check allows this log; Nothing when the service cannot be
+    ''' reached.
+    ''' </summary>
+    Private Function CheckLicense() As LicenseFeatures
+        Dim client As IServiceEndpoint = Nothing
+        Try
+            If mclsComms Is Nothing Then mclsComms = New CommsManager
+            If mclsComms.GetGlobalClient(client) Then Return client.CheckLicense(mLogReference)
+        Catch ex As Exception
+            AppendException(DebugMode.Normal, ex)
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' A line is on while its SourceChange event is open.
+    ''' </summary>
+    Private Sub mclsComms_Recorder_OnGetHardwareStates(sender As Object, e As EventArgs) Handles mclsComms.Recorder_OnGetHardwareStates
+        Dim states As New List(Of CurrentHardwareState)
+        SyncLock mEvents
+            For Each line In mStream.Hardware.Connections.SelectMany(Function(c) c.LineConnections)
+                states.Add(New CurrentHardwareState With {.LineId = line.Reference,
+                           .State = mEvents.Any(Function(ev) ev.Type = [Event].EventTypeEnum.SourceChange AndAlso ev.Source = line.Reference AndAlso Not ev.EndTimeUTC.HasValue)})
+            Next
+        End SyncLock
+        Try
+            If OpenRuntimeConnection() Then mRuntime.HardwareStates(states)
+        Catch ex As Exception
+            AppendException(DebugMode.Normal, ex)
+        End Try
     End Sub
 
 End Module

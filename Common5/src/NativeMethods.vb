@@ -18,6 +18,12 @@ Partial Public Module ModCommon
         CTRL_CLOSE_EVENT = 2
         CTRL_LOGOFF_EVENT = 5
         CTRL_SHUTDOWN_EVENT = 6
+        ' Names the recorder uses for the events above.
+        CtrlC = CTRL_C_EVENT
+        CtrlBreak = CTRL_BREAK_EVENT
+        UserClose = CTRL_CLOSE_EVENT
+        Logoff = CTRL_LOGOFF_EVENT
+        SystemShutdown = CTRL_SHUTDOWN_EVENT
     End Enum
 
     ''' <summary>
