@@ -3,13 +3,16 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports GaldeLio.MLCore5
+Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
 ''' The recorder's user interface (010, MLRecorderUi5.exe) under Xvfb, against the SQL Server stand-in that .ci/run
 ''' starts. Behind the licence check the tests create its windows themselves and hand them licence features of
-''' their own.
+''' their own. They share the service tests' collection, as both use the service's endpoint ports and the
+''' recorder's path in the registry.
 ''' </summary>
+<Collection("Test collection for GaldeLio.Tests.ServiceTests")>
 Public Class UiTests
 
     Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(UiTests).Assembly.CodeBase).LocalPath)
@@ -17,22 +20,30 @@ Public Class UiTests
                                                 ";Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
     Private Shared ReadOnly Features As New LicenseFeatures With {.ProductType = ProductTypeEnum.Pro, .AllowedDeviceLogs = 4, .AllowedNetLogs = 4}
 
-    Private Shared Function AddLog(name As String) As Integer
-        Dim root = Path.Combine(Path.GetTempPath, name)
-        Directory.CreateDirectory(root)
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[DeviceIDOrURL],[Channels],[RootDirectory],[RequestedState]) VALUES (@Name,2,'http://127.0.0.1:1/',3,@Root,0);SELECT SCOPE_IDENTITY()", conn)
-            cmd.Parameters.AddWithValue("@Name", name)
-            cmd.Parameters.AddWithValue("@Root", root)
+    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
             conn.Open()
-            Return CInt(cmd.ExecuteScalar)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar
         End Using
+    End Function
+
+    ''' <summary>
+    ''' A stopped internet log in a folder of its own.
+    ''' </summary>
+    Private Shared Function AddLog(root As String) As Integer
+        Directory.CreateDirectory(root)
+        Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[DeviceIDOrURL],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,2,'http://127.0.0.1:1/',3,@p1,0);SELECT SCOPE_IDENTITY()",
+                            Path.GetFileName(root), root))
     End Function
 
     ''' <summary>
     ''' Runs the windows' messages until the value is there.
     ''' </summary>
-    Private Shared Function WaitFor(Of T)(value As Func(Of T), Optional seconds As Integer = 30) As T
-        Dim until = Date.Now.AddSeconds(seconds)
+    Private Shared Function WaitFor(Of T)(value As Func(Of T)) As T
+        Dim until = Date.Now.AddSeconds(30)
         Do
             Application.DoEvents()
             Dim result = value()
@@ -42,30 +53,47 @@ Public Class UiTests
         Return value()
     End Function
 
-    ''' <summary>
-    ''' Answers the next message box, keeping its text, until the timer it returns is disposed.
-    ''' </summary>
-    Private Shared Function AnswerMessage(answer As DialogResult, texts As List(Of String)) As Timer
+    Private Shared Function OnEachTick(action As Action) As Timer
         Dim timer As New Timer With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   Dim box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.GetType.Name = "MessageBoxForm")
-                                   If box Is Nothing Then Exit Sub
-                                   timer.Stop()
-                                   texts.Add(CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                                   box.DialogResult = answer
-                               End Sub
+        AddHandler timer.Tick, Sub() action()
         timer.Start()
         Return timer
+    End Function
+
+    ''' <summary>
+    ''' The visible window of that type that this test's thread shows.
+    ''' </summary>
+    Private Shared Function Shown(typeName As String) As Form
+        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso Not f.InvokeRequired AndAlso f.GetType.Name = typeName)
+    End Function
+
+    ''' <summary>
+    ''' Answers the message boxes as they come with the answers in turn, keeping their texts, until the timer it
+    ''' returns is disposed.
+    ''' </summary>
+    Private Shared Function AnswerMessages(texts As List(Of String), ParamArray answers() As DialogResult) As Timer
+        Dim answered As New HashSet(Of Form)
+        Return OnEachTick(Sub()
+                              Dim box = Shown("MessageBoxForm")
+                              If box Is Nothing OrElse answered.Contains(box) OrElse answered.Count = answers.Length Then Exit Sub
+                              texts.Add(CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                              box.DialogResult = answers(answered.Count)
+                              answered.Add(box)
+                          End Sub)
+    End Function
+
+    Private Shared Function OpenMainWindow(launch As frmLaunchChecks) As frmMain
+        launch.Show()
+        Return WaitFor(Function() Application.OpenForms.OfType(Of frmMain).FirstOrDefault(Function(f) f.Visible AndAlso Not f.InvokeRequired))
     End Function
 
     <Fact>
     Public Sub LaunchChecksOpenTheMainWindowWithAPanelPerLog()
         Dim names = {"UI " & Guid.NewGuid.ToString("N"), "UI " & Guid.NewGuid.ToString("N")}
-        names.ToList.ForEach(Sub(n) AddLog(n))
+        names.ToList.ForEach(Sub(n) AddLog(Path.Combine(Path.GetTempPath, n)))
 
         Dim launch As New frmLaunchChecks(Features)
-        launch.Show()
-        Dim main = WaitFor(Function() Application.OpenForms.OfType(Of frmMain).FirstOrDefault)
+        Dim main = OpenMainWindow(launch)
         Try
             Assert.False(launch.Visible)
             Dim panels = main.pnlLogs.Controls.OfType(Of UUIStream).Select(Function(p) p.Stream.BaseStream.Name).ToList
@@ -80,6 +108,83 @@ Public Class UiTests
     End Sub
 
     <Fact>
+    Public Sub PanelShowsTheLogsStateAndStartingItLaunchesItsRecorder()
+        ' The service finds the recorder through the registry's ConsolePath: here a script that notes its arguments.
+        Dim root = Path.Combine(Path.GetTempPath, "ui" & Guid.NewGuid.ToString("N"))
+        Dim id = AddLog(root)
+        Dim recorder = Path.Combine(root, "MLRecorderInstance5.exe")
+        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "echo $$ ""$@"" > ""$0.args""" & vbLf & "while :; do sleep 1; done" & vbLf)
+        Process.Start("chmod", $"+x ""{recorder}""").WaitForExit()
+        Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\GaldeLio\Myriad Logging v5\Server")
+            key.SetValue("ConsolePath", root & Path.DirectorySeparatorChar)
+        End Using
+
+        Using log As New RuntimeStream(ConnStr, id, Path.GetFileName(root), root, LoggingAudioFormat.StreamType.NetworkStream, 3000)
+            log.Initialise()
+            Dim main = OpenMainWindow(New frmLaunchChecks(Features))
+            Try
+                Dim panel = main.pnlLogs.Controls.OfType(Of UUIStream).Single(Function(p) p.Stream.BaseStream.ID = id)
+                Assert.True(WaitFor(Function() panel.cmdStart.Visible AndAlso panel.cmdStart.Enabled), "The panel did not connect.")
+                Assert.Equal(Drawing.Color.LimeGreen, panel.pnlServiceConnection.BackColor)
+                Assert.Equal("Stopped", panel.tipMain.GetToolTip(panel.pnlStatus))
+
+                Dim messages As New List(Of String)
+                Using answer = AnswerMessages(messages, DialogResult.Yes)
+                    panel.cmdStart.PerformClick()
+                End Using
+                Assert.True(WaitFor(Function() File.Exists(recorder & ".args") AndAlso panel.cmdStop.Enabled), "The log did not start.")
+                Assert.Contains($"/LR={id} /CS=3000", File.ReadAllText(recorder & ".args"))
+                Assert.Equal("Recording", panel.tipMain.GetToolTip(panel.pnlStatus))
+            Finally
+                main.Close()
+                log.Stop()
+                log.Terminate()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RemoveLogDeletesTheLogThroughTheService()
+        Dim root = Path.Combine(Path.GetTempPath, "ui" & Guid.NewGuid.ToString("N"))
+        Dim id = AddLog(root)
+        Using runtime As New Runtime
+            Assert.True(runtime.Start())
+            Dim log As New RuntimeStream(ConnStr, id, Path.GetFileName(root), root, LoggingAudioFormat.StreamType.NetworkStream, 3000)
+            log.Initialise()
+            runtime.Logs.Add(log)
+
+            Dim main = OpenMainWindow(New frmLaunchChecks(Features))
+            Dim messages As New List(Of String)
+            Try
+                Dim removing = False
+                Using dialog = OnEachTick(Sub()
+                                              Dim frm = TryCast(Shown("frmRemoveLog"), frmRemoveLog)
+                                              If frm Is Nothing OrElse removing Then Exit Sub
+                                              removing = True
+                                              ' The list is read when it drops down.
+                                              frm.cboLog.DroppedDown = True
+                                              frm.cboLog.DroppedDown = False
+                                              frm.cboLog.SelectedValue = id
+                                              Using answers = AnswerMessages(messages, DialogResult.Yes, DialogResult.OK)
+                                                  frm.cmdRemove.PerformClick()
+                                              End Using
+                                              frm.Close()
+                                          End Sub)
+                    main.mnuRemoveLog.PerformClick()
+                End Using
+                Assert.True(WaitFor(Function() CInt(Execute("USE MyriadLogging;SELECT [RequestedState] FROM [Log] WHERE [ID] = @p0", id)) = LogState.Deleted))
+                Assert.DoesNotContain(id, main.pnlLogs.Controls.OfType(Of UUIStream).Select(Function(p) p.Stream.BaseStream.ID))
+                Assert.DoesNotContain(id, main.ctlOverview.Controls.OfType(Of UOverviewItem).Select(Function(t) t.Stream.BaseStream.ID))
+                Assert.Equal(2, messages.Count)
+            Finally
+                main.Close()
+                runtime.Stop(True)
+                runtime.Terminate()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PasswordAcceptsTheStoredPasswordAndRefusesAnother()
         Using conn As New SqlConnection(ConnStr)
             conn.Open()
@@ -87,7 +192,7 @@ Public Class UiTests
         End Using
         ' The first databases held the password in plain text; a change stores it encrypted.
         Dim messages As New List(Of String)
-        Using frm As New frmPassword(frmPassword.ModeEnum.Change, "12345", ConnStr), answer = AnswerMessage(DialogResult.OK, messages)
+        Using frm As New frmPassword(frmPassword.ModeEnum.Change, "12345", ConnStr), answer = AnswerMessages(messages, DialogResult.OK)
             frm.Show()
             frm.txtExistingPassword.Text = "12345"
             frm.txtNewPassword.Text = "Studio 7"
@@ -95,15 +200,11 @@ Public Class UiTests
             frm.cmdOK.PerformClick()
             Assert.Equal(DialogResult.OK, frm.DialogResult)
         End Using
-        Dim stored As String
-        Using conn As New SqlConnection(ConnStr)
-            conn.Open()
-            stored = ReadSettingFromDatabase(conn, "Application.SettingsPassword", "")
-        End Using
+        Dim stored = CStr(Execute("USE MyriadLogging;SELECT [Value] FROM [SettingsV5] WHERE [Item] = 'Application.SettingsPassword'"))
         Assert.NotEqual("Studio 7", stored)
 
         For Each typed In {"Studio 7", "studio 7"}
-            Using frm As New frmPassword(frmPassword.ModeEnum.Enter, stored, ConnStr), answer = AnswerMessage(DialogResult.OK, messages)
+            Using frm As New frmPassword(frmPassword.ModeEnum.Enter, stored, ConnStr), answer = AnswerMessages(messages, DialogResult.OK)
                 frm.Show()
                 frm.txtEnterPassword.Text = typed
                 frm.cmdOK.PerformClick()

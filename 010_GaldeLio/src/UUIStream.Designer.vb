@@ -18,7 +18,9 @@ Partial Class UUIStream
                 mConnectToServiceTimer?.Dispose()
                 _InstanceUdpClient?.Dispose()
                 DirectCast(mChannelFactory, IDisposable)?.Dispose()
-                TryCast(mServiceComm, IDisposable)?.Dispose()
+                ' Mono's channel proxy sends Dispose to the service as a call, which waits until it
+                ' times out, so the channel is released with Abort.
+                mServiceComm?.Abort()
                 mServiceController?.Dispose()
             End If
 

@@ -191,7 +191,7 @@ Public Class UUIStream
     Private Sub mChannelFactory_Faulted(sender As Object, e As EventArgs) Handles mChannelFactory.Faulted
         ' A faulted factory makes no more channels, so the next attempt gets a new one.
         mChannelFactory.Abort()
-        mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, mBinding, mServiceAddress)
+        mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, CommsManager.WithoutTransactionFlow(mBinding), mServiceAddress)
         ServiceConnectionState = False
     End Sub
 
@@ -326,8 +326,8 @@ Public Class UUIStream
         mConnectToServiceTimer = New Timer()
         mConnectToServiceTimer.Interval = 2000
 
-        ' The binding every endpoint of the service uses.
-        mBinding = CommsManager.CreateBinding()
+        ' net.tcp without security, as every endpoint of the service.
+        mBinding = New NetTcpBinding(SecurityMode.None)
 
         ' The 5 second limit covers only open and close, so a missing service fails quickly and
         ' the timer retries.
@@ -526,7 +526,7 @@ Public Class UUIStream
         mServiceAddress = New EndpointAddress(CommsManager.GetTcpAddress("RuntimeUI_" & mStream.BaseStream.ID))
         ' Me is the callback instance, so the service calls the IUiCallbackEndpoint members of
         ' this control.
-        mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, mBinding, mServiceAddress)
+        mChannelFactory = New DuplexChannelFactory(Of IServiceUiEndpoint)(Me, CommsManager.WithoutTransactionFlow(mBinding), mServiceAddress)
 
         'RESUME 
         Me.ResumeLayout()
