@@ -140,7 +140,11 @@ Public Class frmService
         End If
         ' The controller takes the name only here, so ServiceName must be set before the form
         ' loads.
-        svcService.ServiceName = mServiceName
+        Try
+            svcService.ServiceName = mServiceName
+        Catch ex As NotImplementedException
+            ' Mono's controller has no services to name; the polling below shows it as not installed.
+        End Try
         ' ReSharper disable once UnusedVariable
         Dim x = Task.Factory.StartNew(New System.Action(Of Object)(AddressOf CheckServiceAsync), _cancelationToken, TaskCreationOptions.LongRunning)
 
@@ -197,12 +201,16 @@ Public Class frmService
     End Sub
 
     Private Sub cmdViewServices_Click(sender As Object, e As EventArgs) Handles cmdViewServices.Click
-        Using p As New Process()
-            p.StartInfo.FileName = "services.msc"
-            p.StartInfo.Verb = "runas"
-            p.StartInfo.UseShellExecute = True
-            p.Start()
-        End Using
+        Try
+            Using p As New Process()
+                p.StartInfo.FileName = "services.msc"
+                p.StartInfo.Verb = "runas"
+                p.StartInfo.UseShellExecute = True
+                p.Start()
+            End Using
+        Catch ex As Exception
+            ___BRDebug.ReportError("opening the services window", ex, True)
+        End Try
     End Sub
 
     ''' <summary>
