@@ -663,9 +663,9 @@ Public Class LogProcessor
                 outputstring = ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS) & IIf(ToArchiveFormat, " Archived     ", " Standardised ") & newFile
                 ModCommon.AppendLogMessageToFileLog(Now, LogInfo.RootDirectory, outputstring)
             Else
-                ' Exit code 700006 is not added to the problems or raised as an event; the file
-                ' still counts as not converted.
-                If exitCode <> 700006 Then
+                ' Exit code 700006 (102 where exit codes keep 8 bits) is not added to the problems
+                ' or raised as an event; the file still counts as not converted.
+                If exitCode <> 700006 AndAlso exitCode <> (700006 And &HFF) Then
                     Dim errMsg = ModCommon.ConverterErrorToString(exitCode)
                     outputstring = String.Format("Failed to {0} file {1}: {2}", IIf(ToArchiveFormat, "archive", "standardise"), newFile, errMsg)
                     _Problems.Value.Add("Failed to convert file " & newFile & " : " & errMsg)

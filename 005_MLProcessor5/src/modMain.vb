@@ -2,8 +2,8 @@ Imports System.Data.SqlClient
 Imports System.Threading
 Imports GaldeLio.Common5
 Imports GaldeLio.MLCore5
-Imports MLProcessor5.DatabaseFn
-Imports Debugger = MLProcessor5.___BRDebug
+Imports GaldeLio.MLCore5.DatabaseFn
+Imports Debugger = GaldeLio.Common5.___BRDebug
 Imports ML = GaldeLio.MLCore5.MLCore5Shared
 
 Module modMain
@@ -46,6 +46,8 @@ Module modMain
             Return 1
         End If
 
+        GetConnectionString()
+
         Dim db As New SQLDatabase(_connectionStr)
         Dim logs = db.GetLogNamesAndIds(_connectionStr)
 
@@ -82,8 +84,6 @@ Module modMain
         End Using
 
         'Check concurrency limit.
-        GetConnectionString()
-
         Dim maxProcessors As Integer = 2
 
         Try
@@ -185,8 +185,9 @@ Module modMain
     End Sub
 
     Private Function GetLogProcessors() As Process()
-        ' GetProcessesByName wants the name without ".exe", so this searches for "mlprocessor5".
-        Return Process.GetProcessesByName("MLProcessor5.exe".ToLower.Replace(".exe", ""))
+        ' GetProcessesByName wants the name without ".exe", so this searches for "mlprocessor5". The
+        ' WMIHelper one also finds the runs that Mono hosts under its own process name.
+        Return WMIHelper.GetProcessesByName("MLProcessor5.exe".ToLower.Replace(".exe", ""))
     End Function
 
     Private Function GetOtherProcessorId(logId As Integer) As Integer
