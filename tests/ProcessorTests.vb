@@ -111,12 +111,16 @@ Public Class ProcessorTests
                 ' The converter makes no MP2, so archiving fails.
                 Dim id = AddLog(LoggingAudioFormat.Default, New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP2, LoggingAudioFormat.AudioChannels.Stereo, 44100, 16, 128), root)
                 AddSegment(id, root, 4)
+                ' A missing source (the converter's 700006, 102 as an exit code) is no problem to report.
+                Dim missing = AddSegment(id, root, 5)
+                File.Delete(root & missing)
 
                 Assert.Equal(0, RunProcessor($"/LR={id}"))
 
                 Dim message = File.ReadAllText(Assert.Single(Directory.GetFiles(mail)))
                 Assert.Contains("Log Processor Errors", message)
                 Assert.Contains("admin@localhost", message)
+                Assert.DoesNotContain(Path.GetFileNameWithoutExtension(missing), message)
             Finally
                 smtp.Kill()
             End Try

@@ -267,6 +267,9 @@ Module modMain
             ' Failures are only logged, so a messaging error never stops log processing.
             Debugger.Append2(CType(5, DebugMode), "Error opening comms server: " & ex.Message)
         End Try
+        ' Mono's WCF leaves an ambient transaction on the thread that creates a channel, which the
+        ' processor's next SqlConnection would try to enlist in.
+        Transactions.Transaction.Current = Nothing
 
         Debugger.ExitMethod2(DebugMode.Normal, "")
     End Sub
