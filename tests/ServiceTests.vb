@@ -142,7 +142,7 @@ Public Class ServiceTests
         Dim id = AddLog(root, LogState.Stopped)
         Dim callback As New UiCallback
         Using log As New RuntimeStream(ConnStr, id, "Ui", root, LoggingAudioFormat.StreamType.NetworkStream, 3000), recorder = ServeRecorder(id, argsFile),
-              factory As New DuplexChannelFactory(Of IServiceUiEndpoint)(callback, CommsManager.CreateBinding(), CommsManager.GetTcpAddress("RuntimeUI_" & id))
+              factory As New DuplexChannelFactory(Of IServiceUiEndpoint)(callback, CommsManager.WithoutTransactionFlow(CommsManager.CreateBinding()), CommsManager.GetTcpAddress("RuntimeUI_" & id))
             log.Initialise()
             Dim ui = factory.CreateChannel()
             ui.Open()

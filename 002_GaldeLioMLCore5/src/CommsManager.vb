@@ -93,15 +93,16 @@ Public Class CommsManager
 
     ''' <summary>
     ''' The binding of every endpoint: net.tcp without security, sessions kept however long they idle.
+    ''' Hosts and factories take it through WithoutTransactionFlow.
     ''' </summary>
-    Public Shared Function CreateBinding() As Binding
-        Return WithoutTransactionFlow(New NetTcpBinding(SecurityMode.None) With {.ReceiveTimeout = TimeSpan.MaxValue})
+    Public Shared Function CreateBinding() As NetTcpBinding
+        Return New NetTcpBinding(SecurityMode.None) With {.ReceiveTimeout = TimeSpan.MaxValue}
     End Function
 
     ''' <summary>
     ''' The binding without its transaction flow element, which the endpoints don't use. Mono's net.tcp
     ''' always has one, and it leaves a transaction on the thread that opens a channel factory or a
-    ''' listener, which that thread's later SQL connections would join.
+    ''' listener, which that thread's later SQL connections would join (and fail on once it is complete).
     ''' </summary>
     Public Shared Function WithoutTransactionFlow(binding As Binding) As Binding
         Dim elements = binding.CreateBindingElements().Where(Function(element) TypeOf element IsNot TransactionFlowBindingElement)
@@ -136,7 +137,7 @@ Public Class CommsManager
         Dim tcpAddress = GetTcpAddress(address)
         Try
             host = New ServiceHost(Me, New Uri(tcpAddress))
-            host.AddServiceEndpoint(contract, CreateBinding(), tcpAddress)
+            host.AddServiceEndpoint(contract, WithoutTransactionFlow(CreateBinding()), tcpAddress)
             host.Open()
             ___BRDebug.ExitMethod(DebugMode.Normal, tcpAddress)
             Return True
@@ -189,7 +190,7 @@ Public Class CommsManager
     ''' it is closed or this object is disposed.
     ''' </summary>
     Private Function GetClient(Of T)(name As String, ByRef client As T) As Boolean
-        Dim factory As New ChannelFactory(Of T)(CreateBinding(), New EndpointAddress(GetTcpAddress(name)))
+        Dim factory As New ChannelFactory(Of T)(WithoutTransactionFlow(CreateBinding()), New EndpointAddress(GetTcpAddress(name)))
         Try
             Dim channel = factory.CreateChannel()
             DirectCast(channel, ICommunicationObject).Open()

@@ -107,6 +107,8 @@ Public Class RuntimeStream
         mTimer = New System.Timers.Timer()
         ' A tick every 500 ms; the tick arithmetic in RecorderExited depends on this interval.
         mTimer.Interval = 1000 / 2
+        ' Each tick starts the timer again when it ends, so no two ticks run at once.
+        mTimer.AutoReset = False
         AddHandler mTimer.Elapsed, AddressOf TimerTick
 
         mCheckAliveTimer = New System.Timers.Timer()
