@@ -11,6 +11,7 @@ Imports Xunit
 ''' 009's jobs against the SQL Server stand-in that .ci/run starts; the service reads its SQL settings from
 ''' the registry (MONO_REGISTRY_PATH). Behind the licence check the tests make the RuntimeStreams themselves.
 ''' </summary>
+<Collection("Mail")>
 Public Class ServiceTests
 
     Private Shared ReadOnly BinFolder As String = Path.GetDirectoryName(New Uri(GetType(ServiceTests).Assembly.CodeBase).LocalPath)

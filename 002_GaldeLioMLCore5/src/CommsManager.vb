@@ -25,7 +25,8 @@ Public Class CommsManager
     ''' <summary>
     ''' Under Mono each open listener and session of net.tcp holds a pool thread, and the pool adds
     ''' threads beyond its minimum (the number of processors) only rarely, so timers and calls would
-    ''' wait. The minimum is raised for every program that uses the endpoints.
+    ''' wait. The minimum is raised for every program that uses the endpoints; Mono takes it only
+    ''' before its pool has started (a test host needs MONO_THREADS_PER_CPU instead).
     ''' </summary>
     Shared Sub New()
         Dim workers, ports As Integer
