@@ -350,7 +350,7 @@ Partial Module ModMain
                     dtStartUTC = DateTime.SpecifyKind(dtStartUTC, DateTimeKind.Utc)
                     dtEndUTC = DateTime.SpecifyKind(dtEndUTC, DateTimeKind.Utc)
 
-                    strFilename = strSplit(2).Replace("{", "").Replace("}", "")
+                    strFilename = strSplit(2).Replace("{", "").Replace("}", "").Trim
 
                     info.StartTime = dtStartUTC
                     info.EndTime = dtEndUTC

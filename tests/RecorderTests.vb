@@ -1,0 +1,232 @@
+Imports System.Collections.Concurrent
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports GaldeLio.MLCore5
+Imports NAudio.Wave
+Imports Xunit
+
+''' <summary>
+''' The recorder (008) behind the licence check: each test runs the recorder's work for a log of its own in
+''' an application domain of its own (the recorder keeps its state in a module), with features of its own,
+''' against the SQL stand-in, with capture devices in a folder of the tests'. The three test classes run
+''' side by side.
+''' </summary>
+Friend Module RecorderRuns
+
+    Friend ReadOnly ConnStr As String = GetConnStr()
+    Private ReadOnly Devices As String = Path.Combine(Path.GetTempPath, "GaldeLioCaptureDevices")
+
+    Private Function GetConnStr() As String
+        Dim folder = Path.GetDirectoryName(New Uri(GetType(RecorderRun).Assembly.CodeBase).LocalPath)
+        Dim port = XDocument.Load(Path.Combine(folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
+        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
+    End Function
+
+    Friend Function Execute(sql As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand("USE MyriadLogging;" & sql, conn)
+            conn.Open()
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A log recording the device or URL into a new folder, with its settings.
+    ''' </summary>
+    Friend Function AddLog(streamType As Integer, source As String, settings As Dictionary(Of String, String)) As Integer
+        Dim root = Path.Combine(Path.GetTempPath, "Recorder " & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(root)
+        Dim id = CInt(Execute("INSERT INTO [Log] ([Name],[StreamType],[DeviceIDOrURL],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,@p1,@p2,3,@p3,1);SELECT SCOPE_IDENTITY()",
+                              Path.GetFileName(root), streamType, source, root))
+        Assert.True(New SQLDatabase(ConnStr).SetLogSettings(settings, id))
+        Return id
+    End Function
+
+    ''' <summary>
+    ''' A capture device: a WAV file of a 440 Hz tone at half level, silent from silentFrom seconds on.
+    ''' </summary>
+    Friend Function AddDevice(seconds As Integer, silentFrom As Integer) As String
+        Directory.CreateDirectory(Devices)
+        Dim name = Guid.NewGuid.ToString("N") & ".wav"
+        Using writer As New WaveFileWriter(Path.Combine(Devices, name), New WaveFormat(22050, 16, 1))
+            For i = 0 To 22050 * seconds - 1
+                writer.WriteSample(If(i < 22050 * silentFrom, CSng(0.5 * Math.Sin(i * 2 * Math.PI * 440 / 22050)), 0))
+            Next
+        End Using
+        Return name
+    End Function
+
+    ''' <summary>
+    ''' Runs the recorder's work for the log in a new application domain; the task ends with its exit code.
+    ''' </summary>
+    Friend Function StartRecorder(logId As Integer) As Task(Of Integer)
+        Environment.SetEnvironmentVariable("GALDELIO_CAPTURE_DEVICES", Devices)
+        Dim setup = AppDomain.CurrentDomain.SetupInformation
+        setup.ShadowCopyFiles = "false"
+        Dim domain = AppDomain.CreateDomain("Recorder " & logId, Nothing, setup)
+        Dim run = DirectCast(domain.CreateInstanceAndUnwrap(GetType(RecorderRun).Assembly.FullName, GetType(RecorderRun).FullName), RecorderRun)
+        Return Task.Run(Function() run.Record(logId, ConnStr))
+    End Function
+
+    Friend Sub Shutdown(comms As CommsManager, logId As Integer)
+        Dim recorder As IRecorderEndpoint = Nothing
+        Assert.True(comms.GetRuntimeToRecorderClient(logId, recorder))
+        recorder.Shutdown()
+    End Sub
+
+    Friend Function WaitFor(Of T)(read As Func(Of T), timeout As TimeSpan) As T
+        Dim waited = Stopwatch.StartNew
+        Do
+            Dim value = read()
+            If value IsNot Nothing OrElse waited.Elapsed > timeout Then Return value
+            Thread.Sleep(1000)
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' The recorder closes its first segment at the next minute; started at 45 seconds past, that comes
+    ''' soon, and the run stays short of its first status check (which measures the whole test host's memory).
+    ''' </summary>
+    Friend Sub WaitForSecond45()
+        If Now.Second < 45 Then Thread.Sleep((45 - Now.Second) * 1000)
+    End Sub
+
+End Module
+
+Public Class RecorderTests
+
+    <Fact>
+    Public Sub SegmentsAreConvertedInsertedAndReportedUntilTheServiceShutsTheRecorderDown()
+        Dim mp3 = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
+        Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"Audio.ProductionFormat", mp3.ToString}})
+        Dim segments As New BlockingCollection(Of String)
+        Dim exitCode As Integer
+        Using service As New CommsManager
+            AddHandler service.RuntimeRecorder_OnNewSegmentRecorded, Sub(sender, e) segments.Add(e.Data)
+            Assert.True(service.OpenRuntimeRecorderServer("RuntimeRecorder_" & id))
+            WaitForSecond45()
+            Dim recorder = StartRecorder(id)
+
+            Dim segment As String = Nothing
+            Assert.True(segments.TryTake(segment, TimeSpan.FromSeconds(50)), "no segment at the minute")
+            Assert.EndsWith(".mp3", segment)
+            Assert.True(File.Exists(segment))
+            Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
+            Assert.Equal(1, CInt(Execute("SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0 AND [Filename] = @p1", id, ModCommon.RelativePathFromSegmentPath(root, segment))))
+
+            Shutdown(service, id)
+            Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
+            exitCode = recorder.Result
+        End Using
+        Assert.Equal(0, exitCode)
+    End Sub
+
+End Class
+
+Public Class RecorderSilenceTests
+
+    <Fact>
+    Public Sub SilenceDetectionSwitchedOnWhileRecordingWritesASilenceEventAndSendsTheAlarm()
+        Dim mail = Path.Combine(Path.GetTempPath, "Recorder mail " & Guid.NewGuid.ToString("N"))
+        Dim recipient = Guid.NewGuid.ToString("N") & "@example.com"
+        For Each setting In {"Application.SMTPServer=127.0.0.1", "Application.EmailPort=2536", "Application.EnableSSLEmail=0",
+                             "Application.UseEmailCredentials=0", "Application.FromEmailAddress=recorder@example.com"}
+            Dim pair = setting.Split("="c)
+            Execute("DELETE FROM [SettingsV5] WHERE [Item] = @p0;INSERT INTO [SettingsV5] ([Item], [Value]) VALUES (@p0, @p1)", pair(0), pair(1))
+        Next
+        Dim id = AddLog(1, AddDevice(8, 3), New Dictionary(Of String, String) From {
+            {"SilenceDetector.Enabled", "0"}, {"SilenceDetector.Threshold", "10"}, {"SilenceDetector.StartTrigger", "1"},
+            {"SilenceDetector.EndTrigger", "1"}, {"SilenceDetector.SendEmail", "1"}, {"SilenceDetector.SendEmailTo", recipient}})
+        Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
+        Using smtp = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmtpStandIn.exe")}"" /PORT=2536 ""/FOLDER={mail}""") With {.UseShellExecute = False}),
+              service As New CommsManager
+            Try
+                Dim recorder = StartRecorder(id)
+                Assert.NotNull(WaitFor(Function() Directory.GetFiles(root, "*.log").FirstOrDefault, TimeSpan.FromSeconds(20)))
+                Thread.Sleep(3000)
+
+                Assert.True(New SQLDatabase(ConnStr).SetLogSettings(New Dictionary(Of String, String) From {{"SilenceDetector.Enabled", "1"}}, id))
+                Dim mails = Function() If(Directory.Exists(mail), Directory.GetFiles(mail).Select(AddressOf File.ReadAllText).Where(Function(m) m.Contains(recipient)).ToList, New List(Of String))
+                Assert.NotNull(WaitFor(Function() mails().FirstOrDefault(Function(m) m.Contains("Silence Stopped")), TimeSpan.FromSeconds(40)))
+                Assert.Contains(mails(), Function(m) m.Contains("Silence Detected"))
+
+                Shutdown(service, id)
+                Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
+                Assert.NotEqual(0, CInt(Execute("SELECT COUNT(*) FROM [Events] WHERE [LogId] = @p0 AND [Type] = 2 AND [EndTime] IS NOT NULL", id)))
+            Finally
+                If Not smtp.HasExited Then smtp.Kill()
+            End Try
+        End Using
+    End Sub
+
+End Class
+
+Public Class RecorderStreamTests
+
+    <Fact>
+    Public Sub AnIcyStreamTitleOfANetworkStreamBecomesAMetadataEvent()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim done As New ManualResetEvent(False)
+        Task.Run(Sub() ServeIcyStream(listener, "StreamTitle='Artist - Song';", done))
+        Dim id = AddLog(2, $"http://127.0.0.1:{DirectCast(listener.LocalEndpoint, IPEndPoint).Port}/live", New Dictionary(Of String, String) From {{"MetadataCapture.Enabled", "True"}})
+        Using service As New CommsManager
+            Dim recorder = StartRecorder(id)
+            Dim title = WaitFor(Function() Execute("SELECT [Description] FROM [Events] WHERE [LogId] = @p0 AND [Type] = 1 AND [SubType] = 4", id), TimeSpan.FromSeconds(30))
+            Assert.Equal("Artist - Song", title)
+
+            Shutdown(service, id)
+            Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
+        End Using
+        done.Set()
+        listener.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' Answers one request with a WAV stream (three seconds of tone) whose first ICY metadata block carries
+    ''' the title, then holds the connection open until done.
+    ''' </summary>
+    Private Shared Sub ServeIcyStream(listener As TcpListener, metadata As String, done As ManualResetEvent)
+        Const MetaInterval As Integer = 8192
+        Using client = listener.AcceptTcpClient, stream = client.GetStream
+            Dim request(4095) As Byte
+            stream.Read(request, 0, request.Length)
+            Dim header = Text.Encoding.ASCII.GetBytes($"HTTP/1.0 200 OK{vbCrLf}Content-Type: audio/wav{vbCrLf}icy-metaint: {MetaInterval}{vbCrLf}{vbCrLf}")
+            stream.Write(header, 0, header.Length)
+            Dim audio As New MemoryStream
+            Using writer As New WaveFileWriter(New NAudio.Utils.IgnoreDisposeStream(audio), New WaveFormat(44100, 16, 2))
+                For i = 0 To 2 * 44100 * 3 - 1
+                    writer.WriteSample(CSng(0.5 * Math.Sin((i \ 2) * 2 * Math.PI * 440 / 44100)))
+                Next
+            End Using
+            Dim title = Text.Encoding.UTF8.GetBytes(metadata)
+            Dim block(((title.Length + 15) \ 16) * 16) As Byte
+            block(0) = CByte((title.Length + 15) \ 16)
+            Array.Copy(title, 0, block, 1, title.Length)
+            Dim bytes = audio.ToArray
+            For position = 0 To bytes.Length - MetaInterval Step MetaInterval
+                stream.Write(bytes, position, MetaInterval)
+                If position = 0 Then stream.Write(block, 0, block.Length) Else stream.WriteByte(0)
+            Next
+            done.WaitOne(TimeSpan.FromMinutes(2))
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' The recorder's work in the application domain it is created in.
+''' </summary>
+Public Class RecorderRun
+    Inherits MarshalByRefObject
+
+    Public Function Record(logId As Integer, connStr As String) As Integer
+        Return ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.Standard})
+    End Function
+
+End Class
