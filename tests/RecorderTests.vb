@@ -62,22 +62,15 @@ Friend Module RecorderRuns
     End Function
 
     ''' <summary>
-    ''' Runs the recorder's work for the log in a new application domain; the task ends with its exit code.
+    ''' A new application domain for the log's recorder, with the capture devices of these tests.
     ''' </summary>
-    Friend Function StartRecorder(logId As Integer) As Task(Of Integer)
+    Friend Function NewRecorderRun(logId As Integer) As RecorderRun
         Environment.SetEnvironmentVariable("GALDELIO_CAPTURE_DEVICES", Devices)
         Dim setup = AppDomain.CurrentDomain.SetupInformation
         setup.ShadowCopyFiles = "false"
         Dim domain = AppDomain.CreateDomain("Recorder " & logId, Nothing, setup)
-        Dim run = DirectCast(domain.CreateInstanceAndUnwrap(GetType(RecorderRun).Assembly.FullName, GetType(RecorderRun).FullName), RecorderRun)
-        Return Task.Run(Function() run.Record(logId, ConnStr))
+        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(RecorderRun).Assembly.FullName, GetType(RecorderRun).FullName), RecorderRun)
     End Function
-
-    Friend Sub Shutdown(comms As CommsManager, logId As Integer)
-        Dim recorder As IRecorderEndpoint = Nothing
-        Assert.True(comms.GetRuntimeToRecorderClient(logId, recorder))
-        recorder.Shutdown()
-    End Sub
 
     Friend Function WaitFor(Of T)(read As Func(Of T), timeout As TimeSpan) As T
         Dim waited = Stopwatch.StartNew
@@ -104,37 +97,39 @@ Public Class RecorderTests
     Public Sub SegmentsAreConvertedInsertedAndReportedUntilTheServiceShutsTheRecorderDown()
         Dim mp3 = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
         Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"Audio.ProductionFormat", mp3.ToString}})
-        Dim segments As New BlockingCollection(Of String)
-        Dim exitCode As Integer
-        Using service As New CommsManager
-            AddHandler service.RuntimeRecorder_OnNewSegmentRecorded, Sub(sender, e) segments.Add(e.Data)
-            Assert.True(service.OpenRuntimeRecorderServer("RuntimeRecorder_" & id))
-            WaitForSecond45()
-            Dim recorder = StartRecorder(id)
+        Dim run = NewRecorderRun(id)
+        run.ServeRecorder(id)
+        WaitForSecond45()
+        run.Start(id, ConnStr)
 
-            Dim segment As String = Nothing
-            Assert.True(segments.TryTake(segment, TimeSpan.FromSeconds(50)), "no segment at the minute")
-            Assert.EndsWith(".mp3", segment)
-            Assert.True(File.Exists(segment))
-            Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
-            Assert.Equal(1, CInt(Execute("SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0 AND [Filename] = @p1", id, ModCommon.RelativePathFromSegmentPath(root, segment))))
+        Dim segment = run.TakeSegment(TimeSpan.FromSeconds(50))
+        Assert.NotNull(segment)
+        Assert.EndsWith(".mp3", segment)
+        Assert.True(File.Exists(segment))
+        Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
+        Assert.Equal(1, CInt(Execute("SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0 AND [Filename] = @p1", id, ModCommon.RelativePathFromSegmentPath(root, segment))))
 
-            Shutdown(service, id)
-            Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
-            exitCode = recorder.Result
-        End Using
-        Assert.Equal(0, exitCode)
+        Assert.Equal(0, run.Shutdown(id))
     End Sub
 
 End Class
 
+''' <summary>
+''' Tests that point the application's e-mail settings at an SMTP stand-in of their own share this collection,
+''' so that they do not run at the same time.
+''' </summary>
+<Collection("Application e-mail settings")>
 Public Class RecorderSilenceTests
 
     <Fact>
     Public Sub SilenceDetectionSwitchedOnWhileRecordingWritesASilenceEventAndSendsTheAlarm()
         Dim mail = Path.Combine(Path.GetTempPath, "Recorder mail " & Guid.NewGuid.ToString("N"))
         Dim recipient = Guid.NewGuid.ToString("N") & "@example.com"
-        For Each setting In {"Application.SMTPServer=127.0.0.1", "Application.EmailPort=2536", "Application.EnableSSLEmail=0",
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Dim port = DirectCast(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        For Each setting In {"Application.SMTPServer=127.0.0.1", $"Application.EmailPort={port}", "Application.EnableSSLEmail=0",
                              "Application.UseEmailCredentials=0", "Application.FromEmailAddress=recorder@example.com"}
             Dim pair = setting.Split("="c)
             Execute("DELETE FROM [SettingsV5] WHERE [Item] = @p0;INSERT INTO [SettingsV5] ([Item], [Value]) VALUES (@p0, @p1)", pair(0), pair(1))
@@ -143,10 +138,10 @@ Public Class RecorderSilenceTests
             {"SilenceDetector.Enabled", "0"}, {"SilenceDetector.Threshold", "10"}, {"SilenceDetector.StartTrigger", "1"},
             {"SilenceDetector.EndTrigger", "1"}, {"SilenceDetector.SendEmail", "1"}, {"SilenceDetector.SendEmailTo", recipient}})
         Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
-        Using smtp = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmtpStandIn.exe")}"" /PORT=2536 ""/FOLDER={mail}""") With {.UseShellExecute = False}),
-              service As New CommsManager
+        Using smtp = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SmtpStandIn.exe")}"" /PORT={port} ""/FOLDER={mail}""") With {.UseShellExecute = False})
             Try
-                Dim recorder = StartRecorder(id)
+                Dim run = NewRecorderRun(id)
+                run.Start(id, ConnStr)
                 Assert.NotNull(WaitFor(Function() Directory.GetFiles(root, "*.log").FirstOrDefault, TimeSpan.FromSeconds(20)))
                 Thread.Sleep(3000)
 
@@ -155,8 +150,7 @@ Public Class RecorderSilenceTests
                 Assert.NotNull(WaitFor(Function() mails().FirstOrDefault(Function(m) m.Contains("Silence Stopped")), TimeSpan.FromSeconds(40)))
                 Assert.Contains(mails(), Function(m) m.Contains("Silence Detected"))
 
-                Shutdown(service, id)
-                Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
+                Assert.Equal(0, run.Shutdown(id))
                 Assert.NotEqual(0, CInt(Execute("SELECT COUNT(*) FROM [Events] WHERE [LogId] = @p0 AND [Type] = 2 AND [EndTime] IS NOT NULL", id)))
             Finally
                 If Not smtp.HasExited Then smtp.Kill()
@@ -175,14 +169,12 @@ Public Class RecorderStreamTests
         Dim done As New ManualResetEvent(False)
         Task.Run(Sub() ServeIcyStream(listener, "StreamTitle='Artist - Song';", done))
         Dim id = AddLog(2, $"http://127.0.0.1:{DirectCast(listener.LocalEndpoint, IPEndPoint).Port}/live", New Dictionary(Of String, String) From {{"MetadataCapture.Enabled", "True"}})
-        Using service As New CommsManager
-            Dim recorder = StartRecorder(id)
-            Dim title = WaitFor(Function() Execute("SELECT [Description] FROM [Events] WHERE [LogId] = @p0 AND [Type] = 1 AND [SubType] = 4", id), TimeSpan.FromSeconds(30))
-            Assert.Equal("Artist - Song", title)
+        Dim run = NewRecorderRun(id)
+        run.Start(id, ConnStr)
+        Dim title = WaitFor(Function() Execute("SELECT [Description] FROM [Events] WHERE [LogId] = @p0 AND [Type] = 1 AND [SubType] = 4", id), TimeSpan.FromSeconds(30))
+        Assert.Equal("Artist - Song", title)
 
-            Shutdown(service, id)
-            Assert.True(recorder.Wait(TimeSpan.FromSeconds(40)), "the recorder did not stop")
-        End Using
+        Assert.Equal(0, run.Shutdown(id))
         done.Set()
         listener.Stop()
     End Sub
@@ -220,13 +212,50 @@ Public Class RecorderStreamTests
 End Class
 
 ''' <summary>
-''' The recorder's work in the application domain it is created in.
+''' The recorder's work in the application domain it is created in, with the service's side of its endpoints
+''' there too (the endpoints' ports are those of that domain).
 ''' </summary>
 Public Class RecorderRun
     Inherits MarshalByRefObject
 
-    Public Function Record(logId As Integer, connStr As String) As Integer
-        Return ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.Standard})
+    Private mRecording As Task(Of Integer)
+    Private mService As CommsManager
+    Private ReadOnly mSegments As New BlockingCollection(Of String)
+
+    ''' <summary>
+    ''' Records the log, as its licence allows with the features given here.
+    ''' </summary>
+    Public Sub Start(logId As Integer, connStr As String)
+        mRecording = Task.Run(Function() ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.Standard}))
+    End Sub
+
+    ''' <summary>
+    ''' Opens the service's endpoint for the log's recorder, keeping the segments it reports.
+    ''' </summary>
+    Public Sub ServeRecorder(logId As Integer)
+        mService = New CommsManager
+        AddHandler mService.RuntimeRecorder_OnNewSegmentRecorded, Sub(sender, e) mSegments.Add(e.Data)
+        Assert.True(mService.OpenRuntimeRecorderServer("RuntimeRecorder_" & logId))
+    End Sub
+
+    Public Function TakeSegment(timeout As TimeSpan) As String
+        Dim segment As String = Nothing
+        mSegments.TryTake(segment, timeout)
+        Return segment
+    End Function
+
+    ''' <summary>
+    ''' Asks the recorder to stop, as the service does; its exit code, or -1 when it has not stopped within
+    ''' 40 seconds.
+    ''' </summary>
+    Public Function Shutdown(logId As Integer) As Integer
+        Using comms As New CommsManager
+            Dim recorder As IRecorderEndpoint = Nothing
+            Assert.True(comms.GetRuntimeToRecorderClient(logId, recorder))
+            recorder.Shutdown()
+        End Using
+        mService?.Dispose()
+        Return If(mRecording.Wait(TimeSpan.FromSeconds(40)), mRecording.Result, -1)
     End Function
 
 End Class
