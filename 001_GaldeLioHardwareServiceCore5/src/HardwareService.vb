@@ -20,13 +20,17 @@ Public Class HardwareService
     End Function
 
     ''' <summary>
-    ''' net.tcp without security. A session stays open while idle; calls give up after 10 seconds.
+    ''' net.tcp without security. A session stays open while idle; calls give up after 10 seconds. Mono's
+    ''' net.tcp always has a transaction flow element, which leaves a transaction on the thread that opens a
+    ''' channel factory or a listener (that thread's later SQL connections would join it), so it is left out.
     ''' </summary>
-    Public Shared Function CreateBinding() As NetTcpBinding
-        Return New NetTcpBinding(SecurityMode.None) With {
+    Public Shared Function CreateBinding() As Channels.Binding
+        Dim tcp As New NetTcpBinding(SecurityMode.None) With {
             .OpenTimeout = TimeSpan.FromSeconds(10),
             .SendTimeout = TimeSpan.FromSeconds(10),
             .ReceiveTimeout = TimeSpan.FromDays(20)}
+        Return New Channels.CustomBinding(tcp.CreateBindingElements.Where(Function(element) TypeOf element IsNot Channels.TransactionFlowBindingElement)) With {
+            .OpenTimeout = tcp.OpenTimeout, .SendTimeout = tcp.SendTimeout, .ReceiveTimeout = tcp.ReceiveTimeout}
     End Function
 
     ''' <summary>
