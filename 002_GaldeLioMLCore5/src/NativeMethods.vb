@@ -14,26 +14,15 @@ Public Structure IO_COUNTERS
 End Structure
 
 ''' <summary>
-''' Windows API calls. Off Windows they do nothing and report failure.
+''' kernel32 calls of the programs built on this library; off Windows they do nothing.
 ''' </summary>
-Partial Public NotInheritable Class NativeMethods
+Partial Public Class NativeMethods
 
-    Private Shared ReadOnly Property IsWindows As Boolean
-        Get
-            Return Environment.OSVersion.Platform = PlatformID.Win32NT
-        End Get
-    End Property
+    Private Declare Function Kernel32SetErrorMode Lib "kernel32" Alias "SetErrorMode" (mode As UInteger) As UInteger
 
     <DllImport("kernel32.dll", EntryPoint:="GetProcessIoCounters", SetLastError:=True)>
     Private Shared Function Kernel32GetProcessIoCounters(hProcess As IntPtr, ByRef counters As IO_COUNTERS) As <MarshalAs(UnmanagedType.Bool)> Boolean
     End Function
-
-    Public Shared Function GetProcessIoCounters(hProcess As IntPtr, ByRef counters As IO_COUNTERS) As Boolean
-        If Not IsWindows Then Return False
-        Return Kernel32GetProcessIoCounters(hProcess, counters)
-    End Function
-
-    Private Declare Function Kernel32SetErrorMode Lib "kernel32" Alias "SetErrorMode" (mode As UInteger) As UInteger
 
     ''' <summary>
     ''' Sets which errors Windows handles itself with a message box and which it leaves to the program.
@@ -41,5 +30,13 @@ Partial Public NotInheritable Class NativeMethods
     Public Shared Sub SetErrorMode(mode As UInteger)
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then Kernel32SetErrorMode(mode)
     End Sub
+
+    ''' <summary>
+    ''' The process's I/O totals; False off Windows, where there are none to read.
+    ''' </summary>
+    Public Shared Function GetProcessIoCounters(hProcess As IntPtr, ByRef counters As IO_COUNTERS) As Boolean
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return False
+        Return Kernel32GetProcessIoCounters(hProcess, counters)
+    End Function
 
 End Class
