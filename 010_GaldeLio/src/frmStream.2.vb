@@ -1,7 +1,7 @@
 Partial Public Class frmStream
     Inherits System.Windows.Forms.Form
 
-    Private Sub frmStream_Load(sender As Object, e As EventArgs)
+    Private Sub frmStream_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         EnableDoubleBuffering(pnlDiskSpaceSize, True)
         EnableDoubleBuffering(pnlDiskSpaceTime, True)
@@ -36,7 +36,7 @@ Partial Public Class frmStream
             cmdSave.FlatStyle = Windows.Forms.FlatStyle.System
             ' The shield is drawn only on a system-styled button, so FlatStyle must be set to
             ' System before BCM_SETSHIELD is sent; a value of 1 turns the shield on.
-            ModCommon.NativeMethods.SendMessage(cmdSave.Handle, Globals.BCM_SETSHIELD, 0, New IntPtr(1))
+            NativeMethods.SendMessage(cmdSave.Handle, Globals.BCM_SETSHIELD, 0, New IntPtr(1))
         End If
 
     End Sub

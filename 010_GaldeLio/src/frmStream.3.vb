@@ -73,7 +73,7 @@ Partial Public Class frmStream
 
 
     Private Sub cboRecordChannels_SelectionChangeCommitted(ByVal sender As System.Object, ByVal e As System.EventArgs) _
-      Handles cboRecordChannels.SelectionChangeCommitted
+      Handles cboRecordChannels.SelectionChangeCommitted, cboSourceDevice.SelectionChangeCommitted
         Me.BeenEdited = True
     End Sub
 
@@ -93,8 +93,9 @@ Partial Public Class frmStream
         Me.BeenEdited = True
     End Sub
 
-    Private Sub tbSilenceVolumeThreshold_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tbSilenceVolumeThreshold.Scroll
-
+    Private Sub tbSilenceVolumeThreshold_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tbSilenceVolumeThreshold.Scroll, tbSilenceVolumeThreshold.ValueChanged
+        Me.lblSilenceVolume.Text = Me.tbSilenceVolumeThreshold.Value & "%"
+        Me.BeenEdited = True
     End Sub
 
     Private Sub txtPulseSilenceAlarm_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtPulseSilenceAlarm.TextChanged
@@ -151,7 +152,7 @@ Partial Public Class frmStream
         Me.BeenEdited = True
     End Sub
 
-    Private Sub frmStream_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmStream_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         Me.txtName.Focus()
     End Sub
 
@@ -188,7 +189,7 @@ Partial Public Class frmStream
         Me.BeenEdited = True
     End Sub
 
-    Private Sub txtStandardHours_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtStandardHours.TextChanged
+    Private Sub txtStandardHours_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtStandardHours.TextChanged, txtStandardDays.TextChanged, txtArchiveDays.TextChanged, txtArchiveHours.TextChanged
         Me.ShowSizeAndTimeSummary()
         Me.BeenEdited = True
     End Sub

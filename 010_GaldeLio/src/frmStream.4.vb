@@ -9,6 +9,14 @@ Partial Public Class frmStream
         <DllImport("NetApi32.dll", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)>
         Friend Shared Function NetShareAdd(<[In]> ByRef ServerName As String, Level As UInteger, buf As Byte(), <[In], Out> ByRef parm_err As UInteger) As UInteger
         End Function
+
+        ''' <summary>
+        ''' The window's calls find this nested class before the shared one, so it passes them on; nothing
+        ''' happens off Windows.
+        ''' </summary>
+        Friend Shared Sub SendMessage(hWnd As IntPtr, msg As UInteger, wParam As Integer, lParam As IntPtr)
+            ModCommon.NativeMethods.SendMessage(hWnd, msg, wParam, lParam)
+        End Sub
     End Class
 
     Private Structure StorageInfo
