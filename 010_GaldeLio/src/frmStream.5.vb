@@ -858,7 +858,7 @@ Partial Public Class frmStream
     ''' five seconds for a server; the status column and icon show the answer, and only a line that answered can
     ''' be edited.
     ''' </summary>
-    Private Async Sub CheckHardwareLines()
+    Private Sub CheckHardwareLines()
         Dim rows = lvwHardware.Items.Cast(Of ListViewItem).ToList
         If rows.Count = 0 Then Return
         lblQueryingServer.Visible = True
@@ -877,32 +877,40 @@ Partial Public Class frmStream
                                      If result = HardwareReturnCodeEnum.OK Then conn.Disconnect()
                                      Return result
                                  End Function)
-            checks.Add(Task.WhenAny(check, Task.Delay(5000)).ContinueWith(
-                Sub(t)
-                    If IsDisposed Then Return
-                    BeginInvoke(Sub()
-                                    For i = 0 To lines.Count - 1
-                                        Dim itm = items(i)
-                                        If Not check.IsCompleted Then
-                                            itm.ImageIndex = 2
-                                            itm.SubItems(HardwareColumnStatus).Text = "Timed out"
-                                        ElseIf check.Result <> HardwareReturnCodeEnum.OK Then
-                                            itm.ImageIndex = 2
-                                            itm.SubItems(HardwareColumnStatus).Text = "Unreachable"
-                                        ElseIf conn.LineConnections(i).Line.UpdateSourceID = 0 Then
-                                            itm.ImageIndex = 0
-                                            itm.SubItems(HardwareColumnStatus).Text = "Unavailable"
-                                        Else
-                                            itm.ImageIndex = 1
-                                            itm.SubItems(HardwareColumnStatus).Text = "OK"
-                                        End If
-                                    Next
-                                    EnableHardwareButtons()
-                                End Sub)
-                End Sub))
+            checks.Add(Task.WhenAny(check, Task.Delay(5000)).ContinueWith(Sub(t) ShowOnWindow(Sub() ShowLineStatus(items, conn, check))))
         Next
-        Await Task.WhenAll(checks)
-        If Not IsDisposed Then lblQueryingServer.Visible = False
+        Task.WhenAll(checks).ContinueWith(Sub(t) ShowOnWindow(Sub() lblQueryingServer.Visible = False))
+    End Sub
+
+    ''' <summary>
+    ''' Runs the action on the window's thread, unless the window has closed meanwhile.
+    ''' </summary>
+    Private Sub ShowOnWindow(action As Action)
+        Try
+            Invoke(action)
+        Catch ex As InvalidOperationException
+            ___BRDebug.Append("The Log settings window closed before the hardware answered.", DebugMode.Normal, DebugIndent.None)
+        End Try
+    End Sub
+
+    Private Sub ShowLineStatus(items As List(Of ListViewItem), conn As Connection, check As Task(Of HardwareReturnCodeEnum))
+        For i = 0 To items.Count - 1
+            Dim itm = items(i)
+            If Not check.IsCompleted Then
+                itm.ImageIndex = 2
+                itm.SubItems(HardwareColumnStatus).Text = "Timed out"
+            ElseIf check.Result <> HardwareReturnCodeEnum.OK Then
+                itm.ImageIndex = 2
+                itm.SubItems(HardwareColumnStatus).Text = "Unreachable"
+            ElseIf conn.LineConnections(i).Line.UpdateSourceID = 0 Then
+                itm.ImageIndex = 0
+                itm.SubItems(HardwareColumnStatus).Text = "Unavailable"
+            Else
+                itm.ImageIndex = 1
+                itm.SubItems(HardwareColumnStatus).Text = "OK"
+            End If
+        Next
+        EnableHardwareButtons()
     End Sub
 
     Private Sub EnableDabControls()
