@@ -468,13 +468,14 @@ Partial Public Class frmStream
     ''' <summary>
     ''' Opens the stream through the capture engine as a recorder does and closes it again: 0 when that worked,
     ''' else the engine's error code. The engine takes the stream's metadata from the same connection as its
-    ''' audio, so a metadata query (metadataOnly) tests the same connection.
+    ''' audio, so a metadata query (metadataOnly) tests the same connection. Log ID 0 is no log's, so the test
+    ''' reaches no recorder's messages.
     ''' </summary>
     Private Function TestUrl(url As String, metadataOnly As Boolean) As Integer
         Dim folder As String = Path.Combine(Path.GetTempPath, "MLRecorderUrlTest")
         mclsMFRecorder = New ClientRecorder(folder)
         Try
-            Return mclsMFRecorder.Initialise(mLogId, LoggingAudioFormat.StreamType.NetworkStream, url, LoggingAudioFormat.FileFormat.WAV,
+            Return mclsMFRecorder.Initialise(0, LoggingAudioFormat.StreamType.NetworkStream, url, LoggingAudioFormat.FileFormat.WAV,
                                              LogChannels.Both, LoggingAudioFormat.AudioFrequency.Hz44100, mStream.BaseStream.Name, folder, 0)
         Finally
             mclsMFRecorder.Terminate()
