@@ -6,7 +6,7 @@ Imports System.Net.Sockets
 ''' Takes in the DAB text (the label a station's playout sends for one DAB service) over TCP on its port. A
 ''' sender sends lines: "LOGIN &lt;service name&gt; &lt;password&gt;", answered "OK" or "ERR", then "TEXT &lt;label&gt;",
 ''' each of which raises TextUpdated. With pass-through on, each label also goes on to a second DAB server
-''' in the same lines. When no label arrives within UpdateTimeout, the late DAB e-mail is sent.
+''' in the same lines. When no label arrives within UpdateTimeout (when set), the late DAB e-mail is sent.
 ''' </summary>
 Public Class DabServer
     Implements IDisposable
@@ -83,8 +83,7 @@ Public Class DabServer
                     Dim line = reader.ReadLine
                     If line Is Nothing Then Exit Do
                     If line.StartsWith("LOGIN ") Then
-                        Dim parts = line.Split(" "c)
-                        loggedIn = parts.Length = 3 AndAlso parts(1) = mServiceName AndAlso parts(2) = mPassword
+                        loggedIn = line = $"LOGIN {mServiceName} {mPassword}"
                         writer.WriteLine(If(loggedIn, "OK", "ERR"))
                     ElseIf line.StartsWith("TEXT ") AndAlso loggedIn Then
                         RestartLateTimer()
@@ -101,10 +100,16 @@ Public Class DabServer
     End Sub
 
     Private Sub PassOn(text As String)
-        Using client As New TcpClient(PassThroughIP, PassThroughPort), writer As New StreamWriter(client.GetStream) With {.AutoFlush = True}
-            writer.WriteLine($"LOGIN {PassThroughServiceName} {PassThroughServicePassword}")
-            writer.WriteLine("TEXT " & text)
-        End Using
+        ' A pass-through server that cannot be reached or refuses the login is reported; the sender stays on.
+        Try
+            Using client As New TcpClient(PassThroughIP, PassThroughPort), reader As New StreamReader(client.GetStream), writer As New StreamWriter(client.GetStream) With {.AutoFlush = True}
+                writer.WriteLine($"LOGIN {PassThroughServiceName} {PassThroughServicePassword}")
+                If reader.ReadLine <> "OK" Then Throw New IOException($"The pass-through server refused service {PassThroughServiceName}")
+                writer.WriteLine("TEXT " & text)
+            End Using
+        Catch ex As Exception
+            RaiseEvent NetworkError(Me, New DabTextEventArgs With {.Text = ex.Message})
+        End Try
     End Sub
 
     Private Sub RestartLateTimer()

@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 ''' <summary>
 ''' Takes in a log's programme guide over TCP on its port: each connection sends one XML document,
 ''' &lt;EPG&gt;&lt;Programme Start="..." End="..." Title="..." Description="..."/&gt;...&lt;/EPG&gt; with UTC times,
-''' whose entries become [EPG] rows. When no entries arrive within UpdateTimeout, the late EPG e-mail is sent.
+''' whose entries become [EPG] rows. When no entries arrive within UpdateTimeout (when set), the late EPG e-mail is sent.
 ''' </summary>
 Public Class EpgReceiver
     Implements IDisposable

@@ -66,6 +66,10 @@ Partial Friend Module ModMain
     ''' 120,000 ms is two minutes.
     ''' </summary>
     Private WithEvents mTwitterTimer As New Timers.Timer(120000)
+    ''' <summary>
+    ''' The newest tweet id fetched for each account, and when the capture started.
+    ''' </summary>
+    Private mTwitterSinceIds As New Dictionary(Of String, Decimal)(StringComparer.OrdinalIgnoreCase), mTwitterCaptureStartUtc As Date
     Private WithEvents mRecorderMessageTimer As New Timers.Timer(5000)
     Private WithEvents mLogProcessorTimer As New Timers.Timer(60 * 1000) '1 minute
 
@@ -432,10 +436,56 @@ Partial Friend Module ModMain
     End Sub
 
     ''' <summary>
-    ''' The Twitter timer fetches the accounts' tweets every two minutes.
+    ''' The Twitter timer fetches the accounts' tweets every two minutes; the first fetch runs at once.
     ''' </summary>
     Private Sub InitialiseTwitterCapture()
+        mTwitterCaptureStartUtc = Date.UtcNow
         mTwitterTimer.Start()
+        Task.Run(AddressOf CaptureTweets)
+    End Sub
+
+    Private Sub mTwitterTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles mTwitterTimer.Elapsed
+        CaptureTweets()
+    End Sub
+
+    ''' <summary>
+    ''' Runs MLTwitter for the log's accounts (separated by commas, semicolons or spaces), each from the
+    ''' newest tweet already fetched, and writes what it fetched as Twitter events. Tweets from before the
+    ''' capture started only move the since-ids on, so that an account's history is not taken in.
+    ''' </summary>
+    Private Sub CaptureTweets()
+        SyncLock mTwitterSinceIds
+            Try
+                Dim accounts = mStream.CaptureTwitterAccounts.Split({",", ";", " ", vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(a) a.TrimStart("@"c))
+                If Not accounts.Any Then Exit Try
+                Dim fileName = "TwitterGrab-" & mLogReference
+                Dim tweetsFile = IO.Path.Combine(IO.Path.GetTempPath, fileName & ".tmp")
+                IO.File.Delete(tweetsFile)
+                Dim since = Function(account As String) If(mTwitterSinceIds.ContainsKey(account), mTwitterSinceIds(account), 0D)
+                Dim twitterArgs = $"/TWA={String.Join("||", accounts.Select(Function(a) $"{a}|{since(a)}"))} /FN={fileName}"
+                Using twitter = Process.Start(New ProcessStartInfo(IO.Path.Combine(My.Application.Info.DirectoryPath, "MLTwitter.exe"), twitterArgs) With {.UseShellExecute = False})
+                    twitter.WaitForExit()
+                    Append($"MLTwitter {twitterArgs} returned {twitter.ExitCode}")
+                End Using
+                ' MLTwitter writes no file when there are no new tweets.
+                If Not IO.File.Exists(tweetsFile) Then Exit Try
+                Dim tweets = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of MLTweet))(IO.File.ReadAllText(tweetsFile))
+                IO.File.Delete(tweetsFile)
+                For Each tweet In tweets
+                    mTwitterSinceIds(tweet.Username) = Math.Max(since(tweet.Username), tweet.Id)
+                    If tweet.DateTweeted.ToUniversalTime < mTwitterCaptureStartUtc Then Continue For
+                    Dim tweetEvent As New [Event](mstrConn) With {.LogId = mLogReference, .Type = [Event].EventTypeEnum.Metadata,
+                        .SubType = [Event].EventSubTypeEnum.Twitter, .Description = tweet.Text, .Artist = tweet.Username,
+                        .StartTimeUTC = tweet.DateTweeted.ToUniversalTime, .EndTimeUTC = tweet.DateTweeted.ToUniversalTime}
+                    tweetEvent.Insert()
+                    TrackEvent([Event].EventTypeEnum.Metadata, [Event].EventSubTypeEnum.Twitter, tweetEvent.StartTimeUTC)
+                    ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, $"Twitter: @{tweet.Username}: {tweet.Text}")
+                    SendEventToService($"Twitter: @{tweet.Username}: {tweet.Text}")
+                Next
+            Catch ex As Exception
+                AppendException(DebugMode.Normal, ex)
+            End Try
+        End SyncLock
     End Sub
 
     Private Sub InitialiseNowPlayingServer()
@@ -457,6 +507,27 @@ Partial Friend Module ModMain
 
     Private Sub mNowPlayingServer_Started(sender As Object, e As EventArgs) Handles mNowPlayingServer.Started
         Dim msg = $"Now Playing server started on port {mStream.NowPlayingPort}"
+        ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
+        SendEventToService(msg)
+    End Sub
+
+    ''' <summary>
+    ''' Each notice becomes a Now Playing event with the times it gives; one with only a title and artist
+    ''' is described by them, as the Log tile shows it.
+    ''' </summary>
+    Private Sub mNowPlayingServer_DataReceived(sender As Object, e As NowPlayingServer.DataReceivedEventArgs) Handles mNowPlayingServer.DataReceived
+        Dim nowPlaying As New [Event](mstrConn) With {.LogId = mLogReference, .Type = [Event].EventTypeEnum.Metadata,
+            .SubType = [Event].EventSubTypeEnum.NowPlaying, .Title = e.Title, .Artist = e.Artist,
+            .Description = If(e.Description.Trim <> "", e.Description, String.Join(" by ", {e.Title, e.Artist}.Where(Function(t) t.Trim <> ""))),
+            .StartTimeUTC = e.StartTimeUTC, .EndTimeUTC = e.EndTimeUTC}
+        nowPlaying.Insert()
+        TrackEvent([Event].EventTypeEnum.Metadata, [Event].EventSubTypeEnum.NowPlaying, e.StartTimeUTC)
+        ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, "Now Playing: " & nowPlaying.Description)
+        SendEventToService("Now Playing: " & nowPlaying.Description)
+    End Sub
+
+    Private Sub mNowPlayingServer_OnError(sender As Object, e As NowPlayingServer.ErrorEventArgs) Handles mNowPlayingServer.OnError
+        Dim msg = "Now Playing server error : " & e.ErrorMessage
         ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
         SendEventToService(msg)
     End Sub

@@ -509,6 +509,7 @@ Partial Module ModMain
         Dim x As New GaldeLio.MLCore5.SQLDatabase(mstrConn)
 
         mEPGServer.UpdateTimeout = TimeSpan.FromMinutes(mStream.EpgLateEmailMins)
+        If Not mStream.EpgSendLateEmail Then mEPGServer.UpdateTimeout = TimeSpan.Zero
 
         Try
             mEPGServer.Start()
@@ -590,7 +591,7 @@ Partial Module ModMain
                 .LogId = mLogReference
                 .LogName = mStream.Name
                 .ConnectionStr = mstrConn
-                .UpdateTimeout = mStream.DABEmailFrequency
+                .UpdateTimeout = If(mStream.DABSendLateEmail, mStream.DABEmailFrequency, TimeSpan.Zero)
                 .PassThroughEnabled = mStream.DABPassThruEnabled
 
                 'NB When ProductType is MCP and one of the streams has enabled DAB Pass Through, then set it
