@@ -10,7 +10,7 @@ Imports Xunit
 ''' </summary>
 Public Class CaptureTests
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim free As New TcpListener(IPAddress.Loopback, 0)
         free.Start()
         FreePort = DirectCast(free.LocalEndpoint, IPEndPoint).Port
@@ -158,6 +158,8 @@ Public Class CaptureRun
     End Function
 
     Public Sub Start(logId As Integer, connStr As String)
+        ' The endpoints on ports of their own, away from other test runs' logs of the same number.
+        CommsManager.BasePort = CaptureTests.FreePort() - 3 * logId
         mRecording = Task.Run(Function() ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.MultiChannelPlatform}))
     End Sub
 
