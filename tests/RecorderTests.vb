@@ -115,10 +115,9 @@ Public Class RecorderTests
 End Class
 
 ''' <summary>
-''' Tests that point the application's e-mail settings at an SMTP stand-in of their own share this collection,
-''' so that they do not run at the same time.
+''' In the Mail collection of the tests that set the shared SMTP settings, so that they do not run at once.
 ''' </summary>
-<Collection("Application e-mail settings")>
+<Collection("Mail")>
 Public Class RecorderSilenceTests
 
     <Fact>

@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization
 Imports System.ServiceModel
 Imports GaldeLio.HardwareServiceCore5
 
