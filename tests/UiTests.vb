@@ -82,9 +82,17 @@ Public Class UiTests
                           End Sub)
     End Function
 
+    ''' <summary>
+    ''' Starts the launch window and returns the main window it opens; a message on the way fails the test.
+    ''' </summary>
     Private Shared Function OpenMainWindow(launch As frmLaunchChecks) As frmMain
-        launch.Show()
-        Return WaitFor(Function() Application.OpenForms.OfType(Of frmMain).FirstOrDefault(Function(f) f.Visible AndAlso Not f.InvokeRequired))
+        Dim messages As New List(Of String)
+        Using answer = AnswerMessages(messages, DialogResult.OK)
+            launch.Show()
+            Dim main = WaitFor(Function() Application.OpenForms.OfType(Of frmMain).FirstOrDefault(Function(f) f.Visible AndAlso Not f.InvokeRequired))
+            Assert.Empty(messages)
+            Return main
+        End Using
     End Function
 
     <Fact>
@@ -162,8 +170,7 @@ Public Class UiTests
                                               If frm Is Nothing OrElse removing Then Exit Sub
                                               removing = True
                                               ' The list is read when it drops down.
-                                              frm.cboLog.DroppedDown = True
-                                              frm.cboLog.DroppedDown = False
+                                              GetType(ComboBox).GetMethod("OnDropDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm.cboLog, {EventArgs.Empty})
                                               frm.cboLog.SelectedValue = id
                                               Using answers = AnswerMessages(messages, DialogResult.Yes, DialogResult.OK)
                                                   frm.cmdRemove.PerformClick()
