@@ -10,7 +10,7 @@ Imports Xunit
 ''' in through its controls. Behind the licence check the tests hand the user interface licence features of their
 ''' own. They share the service tests' collection, as saving tells the service's global endpoint.
 ''' </summary>
-<Collection("Test collection for GaldeLio.Tests.ServiceTests")>
+<Collection("Mail")>
 Public Class LogSettingsTests
 
     Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(LogSettingsTests).Assembly.CodeBase).LocalPath)

@@ -10,6 +10,7 @@ Imports Xunit
 ''' 005 MLProcessor5 run as a program against the SQL Server stand-in that .ci/run starts; each run reads its
 ''' connection from a registry folder of its own (MONO_REGISTRY_PATH).
 ''' </summary>
+<Collection("Mail")>
 Public Class ProcessorTests
 
     Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(ProcessorTests).Assembly.CodeBase).LocalPath)

@@ -12,7 +12,7 @@ Imports Xunit
 ''' their own. They share the service tests' collection, as both use the service's endpoint ports and the
 ''' recorder's path in the registry.
 ''' </summary>
-<Collection("Test collection for GaldeLio.Tests.ServiceTests")>
+<Collection("Mail")>
 Public Class UiTests
 
     Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(UiTests).Assembly.CodeBase).LocalPath)
