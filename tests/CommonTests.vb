@@ -1,5 +1,8 @@
 Imports Xunit
 
+' Mono's Windows Forms and the WCF hosts of the tests don't bear running side by side.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class CommonTests
     <Fact>
     Public Sub ToRangeHoldsValuesBetweenTheirLimits()
