@@ -15,15 +15,22 @@ Public Class HardwareService
     Private mConnectionReference As String = ""
     Private ReadOnly mSubscriptions As New List(Of SubscribedLine)
 
+    ''' <summary>
+    ''' The service's address; a server address that names its own port (host:port) keeps that port.
+    ''' </summary>
     Public Shared Function ServiceUri(address As String, port As Integer) As Uri
+        If address.Contains(":") Then Return New Uri($"net.tcp://{address}/{ServicePath}")
         Return New Uri($"net.tcp://{address}:{port}/{ServicePath}")
     End Function
 
     ''' <summary>
-    ''' net.tcp without security. A session stays open while idle; calls give up after 10 seconds.
+    ''' net.tcp without security. A session stays open while idle; calls give up after 10 seconds. Mono's net.tcp
+    ''' transaction flow element, unused here, would leave a transaction on the thread that opens the channel, which
+    ''' that thread's later SQL connections would join, so it is left out.
     ''' </summary>
-    Public Shared Function CreateBinding() As NetTcpBinding
-        Return New NetTcpBinding(SecurityMode.None) With {
+    Public Shared Function CreateBinding() As Channels.Binding
+        Dim tcp As New NetTcpBinding(SecurityMode.None)
+        Return New Channels.CustomBinding(tcp.CreateBindingElements().Where(Function(element) TypeOf element IsNot Channels.TransactionFlowBindingElement)) With {
             .OpenTimeout = TimeSpan.FromSeconds(10),
             .SendTimeout = TimeSpan.FromSeconds(10),
             .ReceiveTimeout = TimeSpan.FromDays(20)}

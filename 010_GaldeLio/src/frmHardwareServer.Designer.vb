@@ -88,7 +88,6 @@ Partial Class frmHardwareServer
         Me.txtAddress.Name = "txtAddress"
         Me.txtAddress.Size = New System.Drawing.Size(342, 21)
         Me.txtAddress.TabIndex = 4
-        Me.txtAddress.Text = "localhost"
         Me.txtAddress.TextMode = GaldeLio.USelectTextBox.TextModeEnum.Normal
         '
         'txtDescription
@@ -100,7 +99,6 @@ Partial Class frmHardwareServer
         Me.txtDescription.Name = "txtDescription"
         Me.txtDescription.Size = New System.Drawing.Size(342, 21)
         Me.txtDescription.TabIndex = 2
-        Me.txtDescription.Text = "Local"
         Me.txtDescription.TextMode = GaldeLio.USelectTextBox.TextModeEnum.Normal
         '
         'lblBannerText

@@ -224,8 +224,8 @@ Public Class frmHardwareServer
     Private Sub EnableControls(ByRef bEnable As Boolean)
         lblDescription.Enabled = bEnable
         txtDescription.Enabled = bEnable
-        lblAddress.Enabled = bEnable
-        txtAddress.Enabled = bEnable
+        lblAddress.Enabled = bEnable AndAlso IsNew
+        txtAddress.Enabled = bEnable AndAlso IsNew
         cmdOK.Enabled = bEnable
         cmdCancel.Enabled = bEnable
     End Sub

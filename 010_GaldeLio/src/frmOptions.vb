@@ -82,7 +82,7 @@ Public Class frmOptions
 
 				cboPlaybackPathRoot.Text = sqlDb.GetDictionarySetting(dictAppSettings, "Playback.NetworkPathRoot", My.Computer.Name.ToLower)
 				'Remove trailing backslash from the Playback.NetworkPathRoot setting
-				If cboPlaybackPathRoot.Text.EndsWith(Path.DirectorySeparatorChar) Then
+				If cboPlaybackPathRoot.Text.EndsWith("\") Then
 					cboPlaybackPathRoot.Text = cboPlaybackPathRoot.Text.Substring(0, cboPlaybackPathRoot.Text.Length - 1)
 				End If
 
@@ -149,6 +149,13 @@ Public Class frmOptions
 
 				chkEmailRecorderFailedToStart.Checked = (Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EnableEmail.RecorderFailedToStart", True)) <> False)
 				chkEmailRecorderExit.Checked = (Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EnableEmail.RecorderExited", True)) <> False)
+
+                lNotificationThreshold = 15
+
+                chkLimitRecorderFailedToStart.Checked = (Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EmailThrottle.RecorderFailedToStart", True)) <> False)
+                lMinutes = Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EmailFrequency.RecorderFailedToStart", lNotificationThreshold))
+                dtLimitRecorderFailedToStart.Value = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 0).Add(TimeSpan.FromMinutes(lMinutes))
+                EnableEmailFrequency(chkEmailRecorderFailedToStart, chkLimitRecorderFailedToStart, dtLimitRecorderFailedToStart)
 
                 lNotificationThreshold = 30
 
@@ -248,7 +255,7 @@ Public Class frmOptions
             metrics.Add("logProcInterval", Val(cboLogProcessorInterval.Text) * 60 * 1000)
 
             Dim pri As ThreadPriority = ThreadPriority.Normal
-            [Enum].TryParse(Of ThreadPriority)(cboPriority.Text, pri)
+            [Enum].TryParse(Of ThreadPriority)(cboPriority.Text.Replace(" ", ""), pri)
             metrics.Add("logProcPriority", pri)
 
             metrics.Add("diskSpaceThreshold", Val(txtDiskSizeThreshold.Text))
@@ -483,7 +490,7 @@ Public Class frmOptions
 		___BRDebug.EnterMethod()
 		Dim bConfigured As Boolean, regView As Microsoft.Win32.RegistryView = Microsoft.Win32.RegistryView.Registry64
 		Using hklm As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, regView), regKey As Microsoft.Win32.RegistryKey = hklm.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", False)
-			bConfigured = regKey.GetValue("AutoAdminLogon")
+			bConfigured = regKey IsNot Nothing AndAlso regKey.GetValue("AutoAdminLogon")
 			If bConfigured Then
 				Dim sDomain As String = regKey.GetValue("DefaultDomainName")
 				Dim sUser As String = regKey.GetValue("DefaultUserName")
@@ -789,6 +796,8 @@ Public Class frmOptions
             Case MsgBoxResult.Yes
                 If SaveSettings() Then
                     DialogResult = Windows.Forms.DialogResult.Cancel
+                Else
+                    DialogResult = Windows.Forms.DialogResult.None
                 End If
             Case MsgBoxResult.No
                 DialogResult = Windows.Forms.DialogResult.Cancel
