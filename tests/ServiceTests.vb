@@ -11,6 +11,7 @@ Imports Xunit
 ''' 009's jobs against the SQL Server stand-in that .ci/run starts; the service reads its SQL settings from
 ''' the registry (MONO_REGISTRY_PATH). Behind the licence check the tests make the RuntimeStreams themselves.
 ''' </summary>
+<Collection("Mail")>
 Public Class ServiceTests
 
     Private Shared ReadOnly BinFolder As String = Path.GetDirectoryName(New Uri(GetType(ServiceTests).Assembly.CodeBase).LocalPath)
@@ -142,7 +143,7 @@ Public Class ServiceTests
         Dim id = AddLog(root, LogState.Stopped)
         Dim callback As New UiCallback
         Using log As New RuntimeStream(ConnStr, id, "Ui", root, LoggingAudioFormat.StreamType.NetworkStream, 3000), recorder = ServeRecorder(id, argsFile),
-              factory As New DuplexChannelFactory(Of IServiceUiEndpoint)(callback, CommsManager.CreateBinding(), CommsManager.GetTcpAddress("RuntimeUI_" & id))
+              factory As New DuplexChannelFactory(Of IServiceUiEndpoint)(callback, CommsManager.WithoutTransactionFlow(CommsManager.CreateBinding()), CommsManager.GetTcpAddress("RuntimeUI_" & id))
             log.Initialise()
             Dim ui = factory.CreateChannel()
             ui.Open()
