@@ -15,7 +15,11 @@ Public Class HardwareService
     Private mConnectionReference As String = ""
     Private ReadOnly mSubscriptions As New List(Of SubscribedLine)
 
+    ''' <summary>
+    ''' The service's address; a server address that names its own port (host:port) keeps that port.
+    ''' </summary>
     Public Shared Function ServiceUri(address As String, port As Integer) As Uri
+        If address.Contains(":") Then Return New Uri($"net.tcp://{address}/{ServicePath}")
         Return New Uri($"net.tcp://{address}:{port}/{ServicePath}")
     End Function
 
