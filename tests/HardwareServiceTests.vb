@@ -11,7 +11,7 @@ Imports Xunit
 ''' </summary>
 Public Class HardwareServiceTests
 
-    Private Class RunningService
+    Friend Class RunningService
         Implements IDisposable
 
         Public ReadOnly Port As Integer = FreePort(SocketType.Stream)
@@ -46,7 +46,7 @@ Public Class HardwareServiceTests
         End Sub
     End Class
 
-    Private Shared Function FreePort(type As SocketType) As Integer
+    Friend Shared Function FreePort(type As SocketType) As Integer
         Using probe As New Socket(AddressFamily.InterNetwork, type, If(type = SocketType.Stream, ProtocolType.Tcp, ProtocolType.Udp))
             probe.Bind(New IPEndPoint(IPAddress.Loopback, 0))
             Return CType(probe.LocalEndPoint, IPEndPoint).Port
@@ -59,7 +59,7 @@ Public Class HardwareServiceTests
         Return hwEvent
     End Function
 
-    Private Shared Function VirtualNetworkDevice(port As Integer, Optional mode As String = "Single", Optional onCommand As String = "") As XElement
+    Friend Shared Function VirtualNetworkDevice(port As Integer, Optional mode As String = "Single", Optional onCommand As String = "") As XElement
         Return <devices>
                    <device type="VirtualNetwork">
                        <additionalParameters>
@@ -72,7 +72,7 @@ Public Class HardwareServiceTests
                </devices>
     End Function
 
-    Private Shared Sub SendTcp(port As Integer, message As String)
+    Friend Shared Sub SendTcp(port As Integer, message As String)
         Using client As New TcpClient("127.0.0.1", port)
             client.GetStream.Write(Text.Encoding.ASCII.GetBytes(message), 0, message.Length)
             Threading.Thread.Sleep(200)

@@ -112,6 +112,28 @@ Public Class RecorderTests
         Assert.Equal(0, run.Shutdown(id))
     End Sub
 
+    <Fact>
+    Public Sub AHardwareLineSwitchedOnAtTheHardwareServiceIsWrittenAsTheLogsHardwareEvent()
+        Dim vndPort = HardwareServiceTests.FreePort(SocketType.Stream)
+        Using service As New HardwareServiceTests.RunningService(HardwareServiceTests.VirtualNetworkDevice(vndPort))
+            Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String))
+            Dim serverId = Execute("INSERT INTO [HardwareServers] ([Address],[Description]) VALUES (@p0,'Studio');SELECT SCOPE_IDENTITY()", "127.0.0.1:" & service.Port)
+            Dim lineId = Execute("INSERT INTO [HardwareSubs] ([LogId],[ServerID],[RemoteLineIndex],[LocalLineName],[CaptureEnabled]) VALUES (@p0,@p1,1,'Mic live',1);SELECT SCOPE_IDENTITY()", id, serverId)
+            Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
+            Dim fileLog = Function(text As String) Directory.GetFiles(root, "*.log").FirstOrDefault(Function(f) File.ReadAllText(f).Contains(text))
+            Dim run = NewRecorderRun(id)
+            run.ServeRecorder(id)
+            run.Start(id, ConnStr)
+            Assert.NotNull(WaitFor(Function() fileLog("Connected to Hardware Server Studio"), TimeSpan.FromSeconds(30)))
+
+            HardwareServiceTests.SendTcp(vndPort, "HWLINE {1} ON" & vbCr)
+            Assert.NotNull(WaitFor(Function() fileLog("Mic live went ON"), TimeSpan.FromSeconds(10)))
+
+            Assert.Equal(0, run.Shutdown(id))
+            Assert.Equal("Mic live", Execute("SELECT [Description] FROM [Events] WHERE [LogId] = @p0 AND [Type] = 4 AND [Source] = @p1", id, lineId))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -173,7 +173,8 @@ Public Class SQLDatabase
                 While reader.Read
                     Dim serverId = CInt(reader("ServerID"))
                     If current Is Nothing OrElse current.Server.Reference <> serverId Then
-                        current = New Connection(Guid.NewGuid.ToString) With {
+                        ' The key is the same wherever the log's hardware is loaded, so the UI finds the lines of the recorder's events.
+                        current = New Connection($"{logId}:{serverId}") With {
                             .Server = New ServerInfo With {.Reference = serverId, .Address = reader("Address").ToString, .Description = reader("Description").ToString}}
                         result.Connections.Add(current)
                     End If
