@@ -10,13 +10,6 @@ Imports Xunit
 ''' </summary>
 Public Class CaptureTests
 
-    Friend Shared Function FreePort() As Integer
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        FreePort = DirectCast(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
-    End Function
-
     ''' <summary>
     ''' A connection to the recorder's port, once it listens.
     ''' </summary>
@@ -159,7 +152,7 @@ Public Class CaptureRun
 
     Public Sub Start(logId As Integer, connStr As String)
         ' The endpoints on ports of their own, away from other test runs' logs of the same number.
-        CommsManager.BasePort = CaptureTests.FreePort() - 3 * logId
+        CommsManager.BasePort = FreePort() - 3 * logId
         mRecording = Task.Run(Function() ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.MultiChannelPlatform}))
     End Sub
 

@@ -12,9 +12,7 @@ Imports Xunit
 ''' </summary>
 Public Class CatalogueEditorTests
 
-    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(CatalogueEditorTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly Server As String = "Data Source=127.0.0.1," & XDocument.Load(Path.Combine(Folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value &
-                                               ";User ID=MyriadLoggingUser;Password=YOUR_DB_PASSWORD"
+    Private Shared ReadOnly Server As String = $"Data Source=127.0.0.1,{SqlPort};User ID=MyriadLoggingUser;Password=YOUR_DB_PASSWORD"
 
     Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
         Return CType(form.Controls.Find(name, True).First, T)

@@ -10,24 +10,6 @@ Imports Xunit
 ''' </summary>
 Public Class CoreTests
 
-    Private Shared ReadOnly ConnStr As String = GetConnStr()
-
-    Private Shared Function GetConnStr() As String
-        Dim folder = Path.GetDirectoryName(New Uri(GetType(CoreTests).Assembly.CodeBase).LocalPath)
-        Dim port = XDocument.Load(Path.Combine(folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
-        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
-    End Function
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
-
     Private Shared Function AddLog(name As String, streamType As Integer) As Integer
         Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[Channels],[RootDirectory],[MetadataFormat],[RequestedState]) VALUES (@p0,@p1,3,@p2,'%StreamTitle%',1);SELECT SCOPE_IDENTITY()",
                             name, streamType, Path.Combine(Path.GetTempPath, name)))

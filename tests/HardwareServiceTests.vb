@@ -20,7 +20,7 @@ Public Class HardwareServiceTests
         Public Sub New(devices As XElement)
             Dim file = Path.Combine(Path.GetTempPath, $"devices-{Guid.NewGuid}.xml")
             devices.Save(file)
-            Dim exe = Path.Combine(Path.GetDirectoryName(New Uri(GetType(HardwareServiceTests).Assembly.CodeBase).LocalPath), "BrHardCoreService5.exe")
+            Dim exe = Path.Combine(Folder, "BrHardCoreService5.exe")
             mProcess = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" /CONSOLE /PORT={Port} ""/DEVICES={file}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Assert.StartsWith("Hardware service on", mProcess.StandardOutput.ReadLine())
         End Sub

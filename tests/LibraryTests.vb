@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Windows.Forms
 Imports GaldeLio.MLCore5
@@ -10,24 +9,6 @@ Imports Xunit
 ''' against the SQL Server stand-in that .ci/run starts.
 ''' </summary>
 Public Class LibraryTests
-
-    Private Shared ReadOnly ConnStr As String = GetConnStr()
-
-    Private Shared Function GetConnStr() As String
-        Dim folder = Path.GetDirectoryName(New Uri(GetType(LibraryTests).Assembly.CodeBase).LocalPath)
-        Dim port = XDocument.Load(Path.Combine(folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
-        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
-    End Function
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
 
     Private Shared Function AddLog() As Integer
         Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[RequestedState]) VALUES ('Studio',1);SELECT SCOPE_IDENTITY()"))

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
@@ -13,25 +12,12 @@ Imports Xunit
 <Collection("Mail")>
 Public Class LogSettingsTests
 
-    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(LogSettingsTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly ConnStr As String = "Data Source=127.0.0.1," & XDocument.Load(Path.Combine(Folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value &
-                                                ";Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
     Private Const Url As String = "http://127.0.0.1:1/stream"
 
     Public Sub New()
         Using New frmLaunchChecks(New LicenseFeatures With {.ProductType = ProductTypeEnum.Pro, .AllowedDeviceLogs = 4, .AllowedNetLogs = 4})
         End Using
     End Sub
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
 
     ''' <summary>
     ''' Runs the action on the window of that type as soon as a modal loop shows it.

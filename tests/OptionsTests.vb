@@ -15,21 +15,11 @@ Imports Xunit
 <Collection("Test collection for GaldeLio.Tests.ServiceTests")>
 Public Class OptionsTests
 
-    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(OptionsTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly ConnStr As String = "Data Source=127.0.0.1," & XDocument.Load(Path.Combine(Folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value &
-                                                ";Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
 
     Shared Sub New()
         ' The licence features as the launch window hands them to the application.
         Call New frmLaunchChecks(New LicenseFeatures With {.ProductType = ProductTypeEnum.Pro}).Dispose()
     End Sub
-
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-    End Function
 
     Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
         Dim until = Date.Now.AddSeconds(30)

@@ -13,23 +13,10 @@ Imports Xunit
 <Collection("Mail")>
 Public Class ProcessorTests
 
-    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(ProcessorTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly ConnStr As String = $"Data Source=127.0.0.1,{XDocument.Load(Path.Combine(Folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
-
     Private Shared Function StartProcessor(arguments As String, Optional connStr As String = Nothing) As Process
         Dim registry = ___BRGeneral.GetTempFilename("reg"), key = Path.Combine(registry, "LocalMachine", "software", "galdelio", "myriad logging v5", "server")
         Directory.CreateDirectory(key)
-        File.WriteAllText(Path.Combine(key, "values.xml"), <values><value name="AdvancedSettingsString" type="string"><%= If(connStr, ProcessorTests.ConnStr) %></value></values>.ToString)
+        File.WriteAllText(Path.Combine(key, "values.xml"), <values><value name="AdvancedSettingsString" type="string"><%= If(connStr, TestEnvironment.ConnStr) %></value></values>.ToString)
         Dim psi As New ProcessStartInfo("mono", $"""{Path.Combine(Folder, "MLProcessor5.exe")}"" {arguments}") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
         Return Process.Start(psi)

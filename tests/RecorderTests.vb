@@ -16,24 +16,7 @@ Imports Xunit
 ''' </summary>
 Friend Module RecorderRuns
 
-    Friend ReadOnly ConnStr As String = GetConnStr()
     Private ReadOnly Devices As String = Path.Combine(Path.GetTempPath, "GaldeLioCaptureDevices")
-
-    Private Function GetConnStr() As String
-        Dim folder = Path.GetDirectoryName(New Uri(GetType(RecorderRun).Assembly.CodeBase).LocalPath)
-        Dim port = XDocument.Load(Path.Combine(folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
-        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
-    End Function
-
-    Friend Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand("USE MyriadLogging;" & sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
 
     ''' <summary>
     ''' A log recording the device or URL into a new folder, with its settings.
@@ -146,10 +129,7 @@ Public Class RecorderSilenceTests
     Public Sub SilenceDetectionSwitchedOnWhileRecordingWritesASilenceEventAndSendsTheAlarm()
         Dim mail = Path.Combine(Path.GetTempPath, "Recorder mail " & Guid.NewGuid.ToString("N"))
         Dim recipient = Guid.NewGuid.ToString("N") & "@example.com"
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        Dim port = DirectCast(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
+        Dim port = FreePort()
         For Each setting In {"Application.SMTPServer=127.0.0.1", $"Application.EmailPort={port}", "Application.EnableSSLEmail=0",
                              "Application.UseEmailCredentials=0", "Application.FromEmailAddress=recorder@example.com"}
             Dim pair = setting.Split("="c)

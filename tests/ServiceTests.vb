@@ -14,34 +14,10 @@ Imports Xunit
 <Collection("Mail")>
 Public Class ServiceTests
 
-    Private Shared ReadOnly BinFolder As String = Path.GetDirectoryName(New Uri(GetType(ServiceTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly ConnStr As String = GetConnStr()
 
     Shared Sub New()
         CommsManager.BasePort = FreePort()
     End Sub
-
-    Private Shared Function GetConnStr() As String
-        Dim port = XDocument.Load(Path.Combine(BinFolder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value
-        Return $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-    End Function
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
 
     Private Shared Function AddLog(root As String, state As LogState) As Integer
         Return CInt(Execute("USE MyriadLogging;INSERT INTO [Log] ([Name],[StreamType],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,2,3,@p1,@p2);SELECT SCOPE_IDENTITY()",
@@ -215,7 +191,7 @@ Public Class ServiceTests
                 WriteSettingToDatabase(conn, setting.Item1, setting.Item2, "")
             Next
         End Using
-        Using smtp = Process.Start(New ProcessStartInfo(Path.Combine(BinFolder, "SmtpStandIn.exe"), $"/PORT={port} /FOLDER=""{mail}""") With {.UseShellExecute = False}),
+        Using smtp = Process.Start(New ProcessStartInfo(Path.Combine(Folder, "SmtpStandIn.exe"), $"/PORT={port} /FOLDER=""{mail}""") With {.UseShellExecute = False}),
               runtime As New Runtime
             Try
                 Assert.True(runtime.Start())

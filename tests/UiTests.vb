@@ -15,20 +15,7 @@ Imports Xunit
 <Collection("Mail")>
 Public Class UiTests
 
-    Private Shared ReadOnly Folder As String = Path.GetDirectoryName(New Uri(GetType(UiTests).Assembly.CodeBase).LocalPath)
-    Private Shared ReadOnly ConnStr As String = "Data Source=127.0.0.1," & XDocument.Load(Path.Combine(Folder, "SqlServerStandIn.exe.config"))...<add>.First(Function(a) a.@key = "Port").@value &
-                                                ";Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
     Private Shared ReadOnly Features As New LicenseFeatures With {.ProductType = ProductTypeEnum.Pro, .AllowedDeviceLogs = 4, .AllowedNetLogs = 4}
-
-    Private Shared Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
-            conn.Open()
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteScalar
-        End Using
-    End Function
 
     ''' <summary>
     ''' A stopped internet log in a folder of its own.
