@@ -179,9 +179,8 @@ Partial Class frmMain
         '
         'imgVUMeter
         '
-        Me.imgVUMeter.ImageStream = CType(resources.GetObject("imgVUMeter.ImageStream"), System.Windows.Forms.ImageListStreamer)
         Me.imgVUMeter.TransparentColor = System.Drawing.Color.Transparent
-        Me.imgVUMeter.Images.SetKeyName(0, "VUMeter.png")
+        Me.imgVUMeter.Images.Add("VUMeter.png", CType(resources.GetObject("imgVUMeter.Image"), System.Drawing.Image))
         '
         'imgHardwareList
         '
