@@ -63,6 +63,14 @@ Public Class ServiceTests
         Return comms
     End Function
 
+    ''' <summary>
+    ''' The service's minute-by-minute disk-space check, run now.
+    ''' </summary>
+    Private Shared Sub CheckDiskSpace(runtime As Runtime)
+        Dim check = GetType(Runtime).GetMethod("DiskSpaceCheck", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        DirectCast(check.Invoke(runtime, {Nothing, Nothing}), Task).Wait()
+    End Sub
+
     <CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
     Private Class UiCallback
         Implements IUiCallbackEndpoint
@@ -179,6 +187,61 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ALogStoppedForItsChangedSettingsRunsAgainAfterTheDiskCheckAndOneStoppedInTheUiStaysStopped()
+        Dim argsFile As String = Nothing
+        Dim root = PlaceRecorder(argsFile)
+        Dim id = AddLog(root, LogState.Running)
+        Using runtime As New Runtime, recorder = ServeRecorder(id, argsFile)
+            Assert.True(runtime.Start())
+            Dim log As New RuntimeStream(ConnStr, id, "Edited", root, LoggingAudioFormat.StreamType.NetworkStream, 3000)
+            log.Initialise()
+            runtime.Logs.Add(log)
+            log.Start()
+            WaitFor(Function() log.IsRunning)
+
+            Using comms As New CommsManager
+                Dim client As IServiceEndpoint = Nothing
+                Assert.True(comms.GetGlobalClient(client))
+                client.LogSettingsChanged(id)
+            End Using
+            Assert.False(log.IsRunning)
+            CheckDiskSpace(runtime)
+            WaitFor(Function() log.IsRunning)
+
+            DirectCast(log, IServiceUiEndpoint).StopLog("tester")
+            WaitFor(Function() log.State = LogState.Stopped)
+            CheckDiskSpace(runtime)
+            Threading.Thread.Sleep(3000)
+            Assert.Equal(LogState.Stopped, log.State)
+            runtime.Stop(True)
+            runtime.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CacheClearingDeletesOldFilesOfTheListedExtensionsOnly()
+        Dim cache = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(cache, "sub"))
+        Dim files = {"old.mp3", Path.Combine("sub", "old.wav"), "old.txt", "new.mp3"}.Select(Function(f) Path.Combine(cache, f)).ToArray
+        For Each file In files
+            IO.File.WriteAllText(file, "")
+            If Not file.EndsWith("new.mp3") Then IO.File.SetLastWriteTimeUtc(file, Date.UtcNow.AddHours(-1))
+        Next
+        Using conn As New SqlConnection(ConnStr)
+            conn.Open()
+            WriteSettingToDatabase(conn, "LogProcessor.CachePath", cache, "")
+            WriteSettingToDatabase(conn, "LogProcessor.ClearCacheExtensions", "mp3|wav", "")
+        End Using
+        Using runtime As New Runtime
+            Assert.True(runtime.Start())
+            runtime.ClearInternetCache()
+            Assert.Equal({False, False, True, True}, files.Select(AddressOf IO.File.Exists))
+            runtime.Stop(True)
+            runtime.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DiskBelowTheThresholdSendsTheLowDiskEmail()
         Dim mail = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
         Dim port = FreePort()
@@ -187,7 +250,7 @@ Public Class ServiceTests
             For Each setting In {("Application.SMTPServer", "127.0.0.1"), ("Application.EmailPort", CStr(port)), ("Application.EnableSSLEmail", "0"),
                                  ("Application.UseEmailCredentials", "0"), ("Application.FromEmailAddress", "service@localhost"),
                                  ("Application.EmailAlertAddress.1", "admin@localhost"), ("Application.EmailThrottle.LowDiskSpace", "0"),
-                                 ("DiskSpace.Disks", "/"), ("DiskSpace.Threshold", "8796093022208")}
+                                 ("DiskSpace.Disks", "/"), ("DiskSpace.Threshold", CStr(New DriveInfo("/").AvailableFreeSpace \ 1048576 + 64))}
                 WriteSettingToDatabase(conn, setting.Item1, setting.Item2, "")
             Next
         End Using
@@ -196,10 +259,12 @@ Public Class ServiceTests
             Try
                 Assert.True(runtime.Start())
                 WaitFor(Function() Directory.Exists(mail))
-                Dim check = GetType(Runtime).GetMethod("DiskSpaceCheck", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                DirectCast(check.Invoke(runtime, {Nothing, Nothing}), Task).Wait()
+                CheckDiskSpace(runtime)
 
                 WaitFor(Function() Directory.GetFiles(mail).Any(Function(f) File.ReadAllText(f).Contains("Low Disk Space Warning")))
+                Dim message = File.ReadAllText(Directory.GetFiles(mail).First(Function(f) File.ReadAllText(f).Contains("Low Disk Space Warning")))
+                Assert.Contains("WARNING", message)
+                Assert.DoesNotContain("ERROR", message)
                 runtime.Stop(True)
                 runtime.Terminate()
             Finally

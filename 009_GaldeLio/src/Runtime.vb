@@ -13,6 +13,11 @@ Public Class Runtime : Implements IDisposable
 
     Private mConnStr As String = String.Empty
     Private WithEvents mLogs As New List(Of RuntimeStream)
+    ''' <summary>
+    ''' Running logs that the service stopped for a reason of its own (changed settings, low disk space);
+    ''' the disk-space check starts them again.
+    ''' </summary>
+    Private mLogsToRestart As New List(Of RuntimeStream)
     Private mbRunning As Boolean
     Private mStartTime As DateTime
 
@@ -594,11 +599,12 @@ returnValue:
                 If log.IsRunning Then
                     log.Stop()
                     ' Blocks the comms caller, polling every 500 ms until the log has stopped.
-                    ' Restarting is left to the disk-space check, which starts stopped logs whose
-                    ' requested state is Running when Autostart is set.
+                    ' Restarting is left to the disk-space check, which starts the stopped logs of
+                    ' mLogsToRestart when Autostart is set.
                     Do While log.IsRunning
                         Threading.Thread.Sleep(500)
                     Loop
+                    mLogsToRestart.Add(log)
                 End If
                 Exit For
             End If
@@ -726,7 +732,7 @@ returnValue:
 
     Private Sub DeleteDebugFiles()
         Dim fileTypes As New List(Of String)
-        Dim parentFolder As String = "C:\DebugFiles\"
+        Dim parentFolder As String = BRDebug.DebugFolder
 
         If _deleteDebugsMutex.WaitOne(0) Then
             BRDebug.EnterMethod()
@@ -870,7 +876,7 @@ returnValue:
                             Try
 
                                 ' Add the files from the root of the folder.
-                                Dim found = System.IO.Directory.GetFiles(path, "*", System.IO.SearchOption.TopDirectoryOnly)
+                                Dim found = extensions.SelectMany(Function(pattern) System.IO.Directory.GetFiles(path, pattern, System.IO.SearchOption.TopDirectoryOnly))
                                 For Each foundFile In found
                                     files.Add(foundFile)
                                     fileCount += 1
@@ -885,7 +891,7 @@ returnValue:
                                 If Not mbRunning Then Exit For
                                 Try
                                     ' Add the files in the folder.
-                                    Dim found = System.IO.Directory.GetFiles(folder, "*", System.IO.SearchOption.TopDirectoryOnly)
+                                    Dim found = extensions.SelectMany(Function(pattern) System.IO.Directory.GetFiles(folder, pattern, System.IO.SearchOption.TopDirectoryOnly))
                                     For Each foundFile In found
                                         files.Add(foundFile)
                                         fileCount += 1
@@ -1296,9 +1302,8 @@ returnValue:
             sendStopEmail = Val(ReadSettingFromDatabase(Of Integer)(conn, "Application.EnableEmail.LogsStoppedLowDiskSpace", -1)) <> 0
 
             disks = Split(ReadSettingFromDatabase(conn, "DiskSpace.Disks", ""), ",")
-            ' The threshold is in MB and never below 500. It is multiplied as a Long, so values
-            ' above 2047 MB do not overflow Int32.
-            threshold = ToRange(CLng(Val(ReadSettingFromDatabase(Of Long)(conn, "DiskSpace.Threshold", 500))), 500, 8796093022208)
+            ' The threshold is in MB, from 500 to the largest value whose bytes still fit in a Long.
+            threshold = ToRange(CLng(Val(ReadSettingFromDatabase(Of Long)(conn, "DiskSpace.Threshold", 500))), 500, 8796093022207)
         End Using
 
         Dim disksToCheck As New List(Of String)
@@ -1412,6 +1417,7 @@ returnValue:
                         '   Give the add message time to write the debug text to file!
                         Threading.Thread.Sleep(1000)
                         log.Stop()
+                        mLogsToRestart.Add(log)
                         CriticalLogNames.Add(log.Name)
                         tmpStr = "Sending Logs stopped email"
                         BRDebug.Append(tmpStr)
@@ -1445,7 +1451,7 @@ returnValue:
             For Each Log In mLogs
                 ' Stopped logs are restarted only when no checked drive is below the stop floor.
                 ' One full drive anywhere blocks restarts on all drives.
-                If Log.State = LogState.Stopped AndAlso Log.RequestedState = LogState.Running AndAlso Log.Autostart Then
+                If Log.State = LogState.Stopped AndAlso (Log.RequestedState = LogState.Running OrElse mLogsToRestart.Remove(Log)) AndAlso Log.Autostart Then
                     Log.Start()
                 End If
             Next

@@ -17,8 +17,8 @@ Public Enum DebugIndent
 End Enum
 
 ''' <summary>
-''' The programs' debug log: one text file per program (and custom part) in the temp folder's GaldeLio\Debug.
-''' Entries at a level above DebugMode are not written.
+''' The programs' debug log: one text file per program (and custom part), named as the service's debug clean-up
+''' expects (e.g. MLRecorderInstance5.-3.txt), in DebugFolder. Entries at a level above DebugMode are not written.
 ''' </summary>
 Public Module ___BRDebug
 
@@ -28,6 +28,12 @@ Public Module ___BRDebug
 
     Public Property DebugMode As DebugMode = DebugMode.Normal
     Public Property CustomFilePart As String = ""
+
+    ''' <summary>
+    ''' HKLM SOFTWARE\GaldeLio\ value DebugPath, or else the temp folder's GaldeLio\Debug.
+    ''' </summary>
+    Public ReadOnly Property DebugFolder As String = If(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\GaldeLio", "DebugPath", Nothing),
+                                                        Path.Combine(Path.GetTempPath, "GaldeLio", "Debug"))
 
     ''' <summary>
     ''' Sets the file part and reads /DEBUG=n from the arguments; errText gets a message when it fails.
@@ -48,9 +54,9 @@ Public Module ___BRDebug
             Dim name = Path.GetFileNameWithoutExtension(Process.GetCurrentProcess.MainModule.FileName)
             If name.StartsWith("mono", StringComparison.OrdinalIgnoreCase) Then name = AppDomain.CurrentDomain.FriendlyName.Replace(".exe", "")
             For Each part In {mFilePart, CustomFilePart}
-                If part <> "" Then name &= "_" & part
+                If part <> "" Then name &= "." & part
             Next
-            Return Path.Combine(Path.GetTempPath, "GaldeLio", "Debug", name & ".txt")
+            Return Path.Combine(DebugFolder, name & ".txt")
         End Get
     End Property
 

@@ -1,6 +1,6 @@
 ' Stands in for the licensing library (LicenseEngine.PSLicense), which was not shipped. It always refuses:
-' GetLicense answers that there is no licence, the features code is empty and no new licence can be
-' entered, so nothing passes the program's licence checks. Its events are never raised.
+' GetLicense answers that there is no licence, the features code grants nothing (all zero digits) and no
+' new licence can be entered, so nothing passes the program's licence checks. Its events are never raised.
 
 Namespace LicenseEngine
 
@@ -26,9 +26,9 @@ Namespace LicenseEngine
         Public Property ExpiryThreshold As Integer
 
         ''' <summary>
-        ''' The features code of the licence; empty, as there is none.
+        ''' The features code: eight characters that the program skips, then digits that grant nothing.
         ''' </summary>
-        Public ReadOnly Property FullFeaturesCode As String = ""
+        Public ReadOnly Property FullFeaturesCode As String = New String("0"c, 16)
 
         ''' <summary>
         ''' Looks for the product's licence. There is never one.
