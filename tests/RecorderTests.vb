@@ -102,12 +102,14 @@ Public Class RecorderTests
             Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String))
             Dim serverId = Execute("INSERT INTO [HardwareServers] ([Address],[Description]) VALUES (@p0,'Studio');SELECT SCOPE_IDENTITY()", "127.0.0.1:" & service.Port)
             Dim lineId = Execute("INSERT INTO [HardwareSubs] ([LogId],[ServerID],[RemoteLineIndex],[LocalLineName],[CaptureEnabled]) VALUES (@p0,@p1,1,'Mic live',1);SELECT SCOPE_IDENTITY()", id, serverId)
+            Execute("INSERT INTO [HardwareSubs] ([LogId],[ServerID],[RemoteLineIndex],[LocalLineName],[CaptureEnabled]) VALUES (@p0,@p1,999,'No such line',1)", id, serverId)
             Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
             Dim fileLog = Function(text As String) Directory.GetFiles(root, "*.log").FirstOrDefault(Function(f) File.ReadAllText(f).Contains(text))
             Dim run = NewRecorderRun(id)
             run.ServeRecorder(id)
             run.Start(id, ConnStr)
             Assert.NotNull(WaitFor(Function() fileLog("Connected to Hardware Server Studio"), TimeSpan.FromSeconds(30)))
+            Assert.NotNull(fileLog("Failed to connect to hardware line on hardware server Studio"))
 
             HardwareServiceTests.SendTcp(vndPort, "HWLINE {1} ON" & vbCr)
             Assert.NotNull(WaitFor(Function() fileLog("Mic live went ON"), TimeSpan.FromSeconds(10)))
@@ -115,6 +117,62 @@ Public Class RecorderTests
             Assert.Equal(0, run.Shutdown(id))
             Assert.Equal("Mic live", Execute("SELECT [Description] FROM [Events] WHERE [LogId] = @p0 AND [Type] = 4 AND [Source] = @p1", id, lineId))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARecorderWhoseDeviceIsMissingKeepsRetryingAndTellsTheService()
+        Dim id = AddLog(1, "missing.wav", New Dictionary(Of String, String))
+        Dim run = NewRecorderRun(id)
+        run.ServeRecorder(id)
+        run.Start(id, ConnStr)
+        ' Past the first status check, 10 s after a failed start. In the test host that check closes the recorder
+        ' for its memory (the whole host's), but it must not close it for want of segments.
+        Thread.Sleep(15000)
+
+        Assert.True(run.Messages.Count(Function(m) m.StartsWith("Recorder failed to Initialise")) > 1)
+        Assert.DoesNotContain(run.Messages, Function(m) m.Contains("no segment recorded"))
+    End Sub
+
+    ''' <summary>
+    ''' A database of its own (a second SQL stand-in) that goes away while the recorder records.
+    ''' </summary>
+    <Fact>
+    Public Sub ASegmentClosedWhileTheDatabaseIsAwayIsKeptAndInsertedAtTheNextStart()
+        Dim port = FreePort(), database = Path.Combine(Path.GetTempPath, "Outage " & Guid.NewGuid.ToString("N") & ".sqlite")
+        Dim outageConnStr = $"Data Source=127.0.0.1,{port};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
+        Dim startDatabase = Function()
+                                Dim server = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(Folder, "SqlServerStandIn.exe")}"" /PORT={port} ""/DB={database}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                                Do Until server.StandardOutput.ReadLine().Contains("stand-in on") : Loop
+                                Return server
+                            End Function
+        Dim sql = startDatabase()
+        Dim root = Path.Combine(Path.GetTempPath, "Recorder " & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(root)
+        Dim id = CInt(Execute("SELECT MAX([ID]) FROM [Log]")) + 1000
+        ExecuteOn(outageConnStr, "INSERT INTO [Log] ([ID],[Name],[StreamType],[DeviceIDOrURL],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,'Outage',1,@p1,3,@p2,1)", id, AddDevice(5, 5), root)
+        Dim run = NewRecorderRun(id)
+        run.ServeRecorder(id)
+        WaitForSecond45()
+        run.Start(id, outageConnStr)
+        Thread.Sleep(5000)
+        sql.Kill()
+
+        Dim segment = run.TakeSegment(TimeSpan.FromSeconds(50))
+        Assert.NotNull(segment)
+        Assert.NotNull(WaitFor(Function() If(File.Exists(Path.Combine(root, "failedInserts.txt")), "kept", Nothing), TimeSpan.FromSeconds(10)))
+        Assert.Equal(0, run.Shutdown(id))
+
+        sql = startDatabase()
+        Try
+            run = NewRecorderRun(id)
+            run.Start(id, outageConnStr)
+            Assert.NotNull(WaitFor(Function() If(File.Exists(Path.Combine(root, "failedInserts.txt")), Nothing, "replayed"), TimeSpan.FromSeconds(30)))
+            Assert.Equal(0, run.Shutdown(id))
+            SqlConnection.ClearAllPools()
+            Assert.Equal(1, CInt(ExecuteOn(outageConnStr, "SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0 AND [Filename] = @p1", id, ModCommon.RelativePathFromSegmentPath(root, segment))))
+        Finally
+            sql.Kill()
+        End Try
     End Sub
 
 End Class
@@ -149,7 +207,7 @@ Public Class RecorderSilenceTests
                 Assert.True(New SQLDatabase(ConnStr).SetLogSettings(New Dictionary(Of String, String) From {{"SilenceDetector.Enabled", "1"}}, id))
                 Dim mails = Function() If(Directory.Exists(mail), Directory.GetFiles(mail).Select(AddressOf File.ReadAllText).Where(Function(m) m.Contains(recipient)).ToList, New List(Of String))
                 Assert.NotNull(WaitFor(Function() mails().FirstOrDefault(Function(m) m.Contains("Silence Stopped")), TimeSpan.FromSeconds(40)))
-                Assert.Contains(mails(), Function(m) m.Contains("Silence Detected"))
+                Assert.Contains(mails(), Function(m) m.Contains("Silence Detected") AndAlso m.Contains("-ID: <embeddedImage>"))
 
                 Assert.Equal(0, run.Shutdown(id))
                 Assert.NotEqual(0, CInt(Execute("SELECT COUNT(*) FROM [Events] WHERE [LogId] = @p0 AND [Type] = 2 AND [EndTime] IS NOT NULL", id)))
@@ -222,6 +280,7 @@ Public Class RecorderRun
     Private mRecording As Task(Of Integer)
     Private mService As CommsManager
     Private ReadOnly mSegments As New BlockingCollection(Of String)
+    Private ReadOnly mMessages As New ConcurrentQueue(Of String)
 
     ''' <summary>
     ''' Records the log, as its licence allows with the features given here.
@@ -236,8 +295,16 @@ Public Class RecorderRun
     Public Sub ServeRecorder(logId As Integer)
         mService = New CommsManager
         AddHandler mService.RuntimeRecorder_OnNewSegmentRecorded, Sub(sender, e) mSegments.Add(e.Data)
+        AddHandler mService.RuntimeRecorder_OnRecorderEvent, Sub(sender, e) mMessages.Enqueue(e.Data.Item2)
         Assert.True(mService.OpenRuntimeRecorderServer("RuntimeRecorder_" & logId))
     End Sub
+
+    ''' <summary>
+    ''' What the recorder told the service's endpoint.
+    ''' </summary>
+    Public Function Messages() As String()
+        Return mMessages.ToArray
+    End Function
 
     Public Function TakeSegment(timeout As TimeSpan) As String
         Dim segment As String = Nothing

@@ -13,7 +13,11 @@ Friend Module TestEnvironment
     Friend ReadOnly ConnStr As String = $"Data Source=127.0.0.1,{SqlPort};Initial Catalog=MyriadLogging;User ID=GaldeLio;Password=GaldeLio"
 
     Friend Function Execute(sql As String, ParamArray values() As Object) As Object
-        Using conn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, conn)
+        Return ExecuteOn(ConnStr, sql, values)
+    End Function
+
+    Friend Function ExecuteOn(connStr As String, sql As String, ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(connStr), cmd As New SqlCommand(sql, conn)
             conn.Open()
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))

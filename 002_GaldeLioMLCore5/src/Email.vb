@@ -397,7 +397,7 @@ Public Class Email
                 End If
 
                 Append("Creating alternate email view", DebugMode.Normal, DebugIndent.None)
-                ' The body is carried only by this HTML view; message.Body itself is never set.
+                ' The body is carried by this HTML view; message.Body itself is never set.
                 htmlView = AlternateView.CreateAlternateViewFromString(EmailTemplate, Nothing, MediaTypeNames.Text.Html)
 
                 ' Do we have an image to embed in the email
@@ -416,6 +416,8 @@ Public Class Email
                     ImageLink.ContentId = "embeddedImage"
                     ImageLink.ContentType = ct
                     htmlView.LinkedResources.Add(ImageLink)
+                    ' A plain-text view first makes the message multipart, so the image goes with the HTML.
+                    message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(Subject, Nothing, MediaTypeNames.Text.Plain))
                 End If
 
                 message.AlternateViews.Add(htmlView)

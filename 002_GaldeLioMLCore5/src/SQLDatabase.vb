@@ -59,8 +59,15 @@ Public Class SQLDatabase
         Return [default]
     End Function
 
+    ''' <summary>
+    ''' The named setting of the log, or the default when it is not there or the database can't be read.
+    ''' </summary>
     Public Function GetLogSetting(logId As Integer, name As String, Optional [default] As Object = "") As Object
-        Return GetDictionarySetting(GetLogSettings(logId), name, [default])
+        Try
+            Return GetDictionarySetting(GetLogSettings(logId), name, [default])
+        Catch ex As SqlException
+            Return [default]
+        End Try
     End Function
 
     ''' <summary>

@@ -146,6 +146,8 @@ Partial Friend Module ModMain
         mStatusListener = New StatusListener(mLogReference)
 
         MoveOrDeleteTempFiles(False)
+        ' The status check's two minutes without a segment count from this start.
+        mLastSegmentTime = Now.ToUniversalTime
         If Not StartRecorder() Then mRecorderTimer.Start()
         mCheckStatusesTimer.Start()
 

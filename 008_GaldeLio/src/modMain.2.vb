@@ -722,8 +722,13 @@ Partial Module ModMain
 
         Try
 
-            ' Set before Connect so lines are subscribed as part of connecting.
+            ' Set before Connect so lines are subscribed as part of connecting; the lines and devices
+            ' that the server lacks are reported while it subscribes them.
             conn.AutoSubscribeToLines = True
+            RemoveHandler conn.DeviceUnavailable, AddressOf OnDeviceUnavailable
+            RemoveHandler conn.LineUnavailable, AddressOf OnHardwareLineUnavailable
+            AddHandler conn.DeviceUnavailable, AddressOf OnDeviceUnavailable
+            AddHandler conn.LineUnavailable, AddressOf OnHardwareLineUnavailable
             If conn.Connect <> HardwareReturnCodeEnum.OK Then
                 dLogAction("Failed to connect to Hardware Server " & conn.Server.Description & " : " & conn.LastError)
                 ___BRDebug.Append($"failed to connect to HW Server:{conn.LastError}")
@@ -735,15 +740,11 @@ Partial Module ModMain
                 ' Remove before add so repeated reconnects never attach a handler twice. Removing
                 ' a handler that was never attached does nothing.
                 RemoveHandler conn.OnHardwareEvents, AddressOf OnHardwareEventsEx
-                RemoveHandler conn.DeviceUnavailable, AddressOf OnDeviceUnavailable
-                RemoveHandler conn.LineUnavailable, AddressOf OnHardwareLineUnavailable
                 RemoveHandler conn.ConfigurationChanged, AddressOf OnHardwareConfigChanged
                 RemoveHandler conn.OnServiceTerminating, AddressOf OnHardwareServiceTerminating
                 RemoveHandler conn.Faulted, AddressOf OnHardwareConnectionFaulted
 
                 AddHandler conn.OnHardwareEvents, AddressOf OnHardwareEventsEx
-                AddHandler conn.DeviceUnavailable, AddressOf OnDeviceUnavailable
-                AddHandler conn.LineUnavailable, AddressOf OnHardwareLineUnavailable
                 AddHandler conn.ConfigurationChanged, AddressOf OnHardwareConfigChanged
                 AddHandler conn.OnServiceTerminating, AddressOf OnHardwareServiceTerminating
                 AddHandler conn.Faulted, AddressOf OnHardwareConnectionFaulted
