@@ -107,6 +107,7 @@ Public Class ProcessorTests
 
                 Dim message = File.ReadAllText(Assert.Single(Directory.GetFiles(mail)))
                 Assert.Contains("Log Processor Errors", message)
+                Assert.Contains($"<b>{Path.GetFileName(root.TrimEnd(Path.DirectorySeparatorChar))}</b>", message.Replace("=" & vbCrLf, ""))
                 Assert.Contains("admin@localhost", message)
                 Assert.DoesNotContain(Path.GetFileNameWithoutExtension(missing), message)
             Finally

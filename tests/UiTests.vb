@@ -197,14 +197,17 @@ Public Class UiTests
         Dim stored = CStr(Execute("USE MyriadLogging;SELECT [Value] FROM [SettingsV5] WHERE [Item] = 'Application.SettingsPassword'"))
         Assert.NotEqual("Studio 7", stored)
 
-        For Each typed In {"Studio 7", "studio 7"}
-            Using frm As New frmPassword(frmPassword.ModeEnum.Enter, stored, ConnStr), answer = AnswerMessages(messages, DialogResult.OK)
-                frm.Show()
-                frm.txtEnterPassword.Text = typed
-                frm.cmdOK.PerformClick()
-                Assert.Equal(If(typed = "Studio 7", DialogResult.OK, DialogResult.None), frm.DialogResult)
-            End Using
-        Next
+        ' The dialog stays open after a wrong password and closes with OK on the right one.
+        Dim typed As New Queue(Of String)({"studio 7", "Studio 7"})
+        Using frm As New frmPassword(frmPassword.ModeEnum.Enter, stored, ConnStr), answer = AnswerMessages(messages, DialogResult.OK),
+              typing = OnEachTick(Sub()
+                                      If Not frm.Visible OrElse Shown("MessageBoxForm") IsNot Nothing OrElse typed.Count = 0 Then Exit Sub
+                                      frm.txtEnterPassword.Text = typed.Dequeue
+                                      frm.cmdOK.PerformClick()
+                                  End Sub)
+            Assert.Equal(DialogResult.OK, frm.ShowDialog())
+        End Using
+        Assert.Empty(typed)
         Assert.Equal({"Incorrect password."}, messages)
     End Sub
 

@@ -215,6 +215,8 @@ Public Class LogProcessor
                     Dim SendEmail As New Email(ConnectionStr)
                     With SendEmail
                         .Subject = "Log Processor Errors"
+                        .LogId = _LogInfo.ID
+                        .LogName = _LogInfo.Name
                         .EnabledSettingName = "Application.EnableEmail.LogProcessorErrors"
                         .EmailBody = errorString
                         .EmailType = Email.EmailTypeEnum.LogProcessorErrors

@@ -57,13 +57,13 @@ Public Class FrmSqlBrowser
                             ByVal e As System.EventArgs) Handles cmdOK.Click
         If Not ctlConnection.CheckSettingsValid() Then
             MsgBox("You must enter valid SQL Server Connection settings.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
-            ' Clearing the result stops the OK button's DialogResult from closing the modal
-            ' dialog, so the user can correct the entries.
+            ' The dialog stays open, so the user can correct the entries.
             Me.DialogResult = DialogResult.None
             Return
         End If
 
         mbCancelled = False
+        Me.DialogResult = DialogResult.OK
 
         Hide()
 

@@ -156,7 +156,7 @@ Partial Class Log
 		Me.lblStream.Font = New System.Drawing.Font("Segoe UI", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.lblStream.Location = New System.Drawing.Point(335, 25)
 		Me.lblStream.Name = "lblStream"
-		Me.lblStream.Size = New System.Drawing.Size(231, 13)
+		Me.lblStream.Size = New System.Drawing.Size(231, 17)
 		Me.lblStream.TabIndex = 10
 		Me.lblStream.Text = "#"
 		'
@@ -166,7 +166,7 @@ Partial Class Log
 		Me.lblTwitter.Font = New System.Drawing.Font("Segoe UI", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.lblTwitter.Location = New System.Drawing.Point(335, 38)
 		Me.lblTwitter.Name = "lblTwitter"
-		Me.lblTwitter.Size = New System.Drawing.Size(231, 13)
+		Me.lblTwitter.Size = New System.Drawing.Size(231, 17)
 		Me.lblTwitter.TabIndex = 11
 		Me.lblTwitter.Text = "#"
 		'
@@ -176,7 +176,7 @@ Partial Class Log
 		Me.lblNowPlaying.Font = New System.Drawing.Font("Segoe UI", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.lblNowPlaying.Location = New System.Drawing.Point(108, 25)
 		Me.lblNowPlaying.Name = "lblNowPlaying"
-		Me.lblNowPlaying.Size = New System.Drawing.Size(170, 13)
+		Me.lblNowPlaying.Size = New System.Drawing.Size(170, 17)
 		Me.lblNowPlaying.TabIndex = 12
 		Me.lblNowPlaying.Text = "#"
 		'
@@ -186,7 +186,7 @@ Partial Class Log
 		Me.lblDAB.Font = New System.Drawing.Font("Segoe UI", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
 		Me.lblDAB.Location = New System.Drawing.Point(108, 38)
 		Me.lblDAB.Name = "lblDAB"
-		Me.lblDAB.Size = New System.Drawing.Size(170, 13)
+		Me.lblDAB.Size = New System.Drawing.Size(170, 17)
 		Me.lblDAB.TabIndex = 13
 		Me.lblDAB.Text = "#"
 		'

@@ -5,10 +5,11 @@ Public Class frmEmailAddress
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
 
-        ' None cancels the close that cmdOK's OK DialogResult would otherwise cause.
+        ' The window closes only on a valid address.
         If Not (New RegexUtils).IsValidEmail(txtAddress.Text) Then
             MsgBox("Please enter a valid email address.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
-            Me.DialogResult = Windows.Forms.DialogResult.None
+        Else
+            Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
 
     End Sub

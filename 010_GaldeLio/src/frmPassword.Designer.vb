@@ -186,7 +186,6 @@ Partial Class frmPassword
     ' cmdOK
     ' 
     Me.cmdOK.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-    Me.cmdOK.DialogResult = System.Windows.Forms.DialogResult.OK
     Me.cmdOK.Location = New System.Drawing.Point(216, 206)
     Me.cmdOK.Name = "cmdOK"
     Me.cmdOK.Size = New System.Drawing.Size(75, 23)

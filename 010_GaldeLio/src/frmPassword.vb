@@ -79,6 +79,7 @@ Public Class frmPassword
         Me.DialogResult = DialogResult.None
         Return
       End If
+      Me.DialogResult = DialogResult.OK
 
     Else
 
@@ -129,6 +130,7 @@ Public Class frmPassword
           conn.Open()
           DatabaseFn.WriteSettingToDatabase(conn, "Application.SettingsPassword", CryptoAES.Encrypt(txtNewPassword.Text, "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR"), "12345", False)
         End Using
+        Me.DialogResult = DialogResult.OK
       Catch ex As Exception
         ' The window stays open, so the caller does not take the password as changed.
         ___BRDebug.ReportError("saving the new password", ex, True)

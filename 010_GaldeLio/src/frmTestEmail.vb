@@ -4,10 +4,11 @@ Public Class frmTestEmail
                             ByVal e As System.EventArgs) _
     Handles cmdOK.Click
 
-        ' None cancels the close that cmdOK's OK DialogResult would otherwise cause.
+        ' The window closes only on an address.
         If String.IsNullOrWhiteSpace(txtAddress.Text) Then
             MsgBox("Please enter an email address.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
-            Me.DialogResult = Windows.Forms.DialogResult.None
+        Else
+            Me.DialogResult = Windows.Forms.DialogResult.OK
         End If
         
     End Sub
