@@ -46,7 +46,7 @@ Public Class CaptureTests
     Public Sub NowPlayingNoticesInXmlAndTextBecomeEventsAndMalformedXmlIsRefused()
         Dim port = FreePort()
         Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"NowPlayingMetadata.Enabled", "1"}, {"NowPlayingMetadata.Port", port.ToString}})
-        Dim run = CaptureRun.Create(id)
+        Dim run = NewRecorderRun(id, GetType(CaptureRun))
         run.Start(id, ConnStr)
 
         SendAndClose(port, "<nowPlaying><title>Song</title><artist>Band</artist><startTime>2024-05-01T10:00:00Z</startTime><endTime>2024-05-01T10:03:00Z</endTime></nowPlaying>")
@@ -71,7 +71,7 @@ Public Class CaptureTests
             {"DAB.ServicePassword", CryptoAES.Encrypt("pass word", "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")},
             {"DAB.PassThruEnabled", "True"}, {"DAB.PassThruIP", "127.0.0.1"}, {"DAB.PassThruPort", DirectCast(passThrough.LocalEndpoint, IPEndPoint).Port.ToString},
             {"DAB.PassThruServiceName", "Relay"}, {"DAB.PassThruServicePassword", CryptoAES.Encrypt("secret", "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")}})
-        Dim run = CaptureRun.Create(id)
+        Dim run = NewRecorderRun(id, GetType(CaptureRun))
         run.Start(id, ConnStr)
 
         Using refused = Connect(port), sender = Connect(port)
@@ -100,7 +100,7 @@ Public Class CaptureTests
     Public Sub AnEpgFeedBecomesEpgRows()
         Dim port = FreePort()
         Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"EPG.Enabled", "True"}, {"EPG.Port", port.ToString}})
-        Dim run = CaptureRun.Create(id)
+        Dim run = NewRecorderRun(id, GetType(CaptureRun))
         run.Start(id, ConnStr)
 
         SendAndClose(port, "<EPG><Programme Start=""2024-05-01T06:00:00Z"" End=""2024-05-01T09:00:00Z"" Title=""Breakfast"" Description=""News and music""/>" &
@@ -119,7 +119,7 @@ Public Class CaptureTests
                                     $"{{""StatusID"":6,""ScreenName"":""{account}"",""CreatedAt"":""{Date.UtcNow.AddMinutes(1):o}"",""FullText"":""On air now""}}]")
         Environment.SetEnvironmentVariable("GALDELIO_TWITTER_TIMELINE", timeline)
         Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"MetadataCapture.CaptureTweets", "1"}, {"MetadataCapture.CaptureTwitterAccounts", "@" & account}})
-        Dim run = CaptureRun.Create(id)
+        Dim run = NewRecorderRun(id, GetType(CaptureRun))
         run.Start(id, ConnStr)
 
         Assert.NotNull(WaitForEvent(id, [Event].EventSubTypeEnum.Twitter, "On air now"))
@@ -138,31 +138,12 @@ End Class
 ''' features.
 ''' </summary>
 Public Class CaptureRun
-    Inherits MarshalByRefObject
+    Inherits RecorderRun
 
-    Private mRecording As Task(Of Integer)
-
-    Friend Shared Function Create(logId As Integer) As CaptureRun
-        Environment.SetEnvironmentVariable("GALDELIO_CAPTURE_DEVICES", Path.Combine(Path.GetTempPath, "GaldeLioCaptureDevices"))
-        Dim setup = AppDomain.CurrentDomain.SetupInformation
-        setup.ShadowCopyFiles = "false"
-        Dim domain = AppDomain.CreateDomain("Capture " & logId, Nothing, setup)
-        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(CaptureRun).Assembly.FullName, GetType(CaptureRun).FullName), CaptureRun)
-    End Function
-
-    Public Sub Start(logId As Integer, connStr As String)
+    Public Overrides Sub Start(logId As Integer, connStr As String)
         ' The endpoints on ports of their own, away from other test runs' logs of the same number.
         CommsManager.BasePort = FreePort() - 3 * logId
         mRecording = Task.Run(Function() ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.MultiChannelPlatform}))
     End Sub
-
-    Public Function Shutdown(logId As Integer) As Integer
-        Using comms As New CommsManager
-            Dim recorder As IRecorderEndpoint = Nothing
-            Assert.True(comms.GetRuntimeToRecorderClient(logId, recorder))
-            recorder.Shutdown()
-        End Using
-        Return If(mRecording.Wait(TimeSpan.FromSeconds(40)), mRecording.Result, -1)
-    End Function
 
 End Class

@@ -45,14 +45,15 @@ Friend Module RecorderRuns
     End Function
 
     ''' <summary>
-    ''' A new application domain for the log's recorder, with the capture devices of these tests.
+    ''' A new application domain for the log's recorder (a RecorderRun or one that inherits it), with the capture
+    ''' devices of these tests.
     ''' </summary>
-    Friend Function NewRecorderRun(logId As Integer) As RecorderRun
+    Friend Function NewRecorderRun(logId As Integer, Optional runType As Type = Nothing) As RecorderRun
         Environment.SetEnvironmentVariable("GALDELIO_CAPTURE_DEVICES", Devices)
         Dim setup = AppDomain.CurrentDomain.SetupInformation
         setup.ShadowCopyFiles = "false"
         Dim domain = AppDomain.CreateDomain("Recorder " & logId, Nothing, setup)
-        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(RecorderRun).Assembly.FullName, GetType(RecorderRun).FullName), RecorderRun)
+        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(RecorderRun).Assembly.FullName, If(runType, GetType(RecorderRun)).FullName), RecorderRun)
     End Function
 
     Friend Function WaitFor(Of T)(read As Func(Of T), timeout As TimeSpan) As T
@@ -277,7 +278,7 @@ End Class
 Public Class RecorderRun
     Inherits MarshalByRefObject
 
-    Private mRecording As Task(Of Integer)
+    Protected mRecording As Task(Of Integer)
     Private mService As CommsManager
     Private ReadOnly mSegments As New BlockingCollection(Of String)
     Private ReadOnly mMessages As New ConcurrentQueue(Of String)
@@ -285,7 +286,7 @@ Public Class RecorderRun
     ''' <summary>
     ''' Records the log, as its licence allows with the features given here.
     ''' </summary>
-    Public Sub Start(logId As Integer, connStr As String)
+    Public Overridable Sub Start(logId As Integer, connStr As String)
         mRecording = Task.Run(Function() ModMain.RecordLog(logId, 3000, connStr, New LicenseFeatures With {.ProductType = ProductTypeEnum.Standard}))
     End Sub
 

@@ -262,7 +262,7 @@ Public Class ServiceTests
                 CheckDiskSpace(runtime)
 
                 WaitFor(Function() Directory.GetFiles(mail).Any(Function(f) File.ReadAllText(f).Contains("Low Disk Space Warning")))
-                Dim message = File.ReadAllText(Directory.GetFiles(mail).First(Function(f) File.ReadAllText(f).Contains("Low Disk Space Warning")))
+                Dim message = File.ReadAllText(Directory.GetFiles(mail).First)
                 Assert.Contains("WARNING", message)
                 Assert.DoesNotContain("ERROR", message)
                 runtime.Stop(True)
