@@ -199,20 +199,35 @@ Public Class ServiceTests
             log.Start()
             WaitFor(Function() log.IsRunning)
 
-            Using comms As New CommsManager
-                Dim client As IServiceEndpoint = Nothing
-                Assert.True(comms.GetGlobalClient(client))
-                client.LogSettingsChanged(id)
-            End Using
+            Dim settingsChanged = Sub()
+                                      Using comms As New CommsManager
+                                          Dim client As IServiceEndpoint = Nothing
+                                          Assert.True(comms.GetGlobalClient(client))
+                                          client.LogSettingsChanged(id)
+                                      End Using
+                                  End Sub
+            Dim ui = DirectCast(log, IServiceUiEndpoint)
+            Dim stopStays = Sub()
+                                ui.StopLog("tester")
+                                WaitFor(Function() log.State = LogState.Stopped)
+                                CheckDiskSpace(runtime)
+                                Threading.Thread.Sleep(3000)
+                                Assert.Equal(LogState.Stopped, log.State)
+                            End Sub
+            settingsChanged()
             Assert.False(log.IsRunning)
             CheckDiskSpace(runtime)
             WaitFor(Function() log.IsRunning)
+            stopStays()
 
-            DirectCast(log, IServiceUiEndpoint).StopLog("tester")
-            WaitFor(Function() log.State = LogState.Stopped)
+            ' Restarted by the user before the check that finds space: the check still takes it off the list.
+            ui.StartLog()
+            WaitFor(Function() log.IsRunning)
+            settingsChanged()
+            ui.StartLog()
+            WaitFor(Function() log.IsRunning)
             CheckDiskSpace(runtime)
-            Threading.Thread.Sleep(3000)
-            Assert.Equal(LogState.Stopped, log.State)
+            stopStays()
             runtime.Stop(True)
             runtime.Terminate()
         End Using

@@ -1451,10 +1451,12 @@ returnValue:
             For Each Log In mLogs
                 ' Stopped logs are restarted only when no checked drive is below the stop floor.
                 ' One full drive anywhere blocks restarts on all drives.
-                If Log.State = LogState.Stopped AndAlso (Log.RequestedState = LogState.Running OrElse mLogsToRestart.Remove(Log)) AndAlso Log.Autostart Then
+                If Log.State = LogState.Stopped AndAlso (Log.RequestedState = LogState.Running OrElse mLogsToRestart.Contains(Log)) AndAlso Log.Autostart Then
                     Log.Start()
                 End If
             Next
+            ' Every listed log leaves the list at the first check with space, restarted or not.
+            mLogsToRestart.Clear()
         End If
 
         mDiskSpaceTimer.Start()
