@@ -149,7 +149,7 @@ Public Class RecorderTests
         Dim sql = startDatabase()
         Dim root = Path.Combine(Path.GetTempPath, "Recorder " & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(root)
-        Dim id = CInt(Execute("SELECT MAX([ID]) FROM [Log]")) + 1000
+        Dim id = CInt(Execute("SELECT COALESCE(MAX([ID]), 0) FROM [Log]")) + 1000
         ExecuteOn(outageConnStr, "INSERT INTO [Log] ([ID],[Name],[StreamType],[DeviceIDOrURL],[Channels],[RootDirectory],[RequestedState]) VALUES (@p0,'Outage',1,@p1,3,@p2,1)", id, AddDevice(5, 5), root)
         Dim run = NewRecorderRun(id)
         run.ServeRecorder(id)
