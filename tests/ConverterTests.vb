@@ -28,10 +28,10 @@ Public Class ConverterTests
         Return Ffmpeg("ffprobe", $"-show_entries stream=codec_name,sample_rate,channels -of csv=p=0 ""{file}""")
     End Function
 
-    ' A second of 440 Hz stereo tone in the file's format (by its extension).
-    Private Function MakeSource(name As String) As String
+    ' Seconds (one unless given) of 440 Hz stereo tone in the file's format (by its extension).
+    Private Function MakeSource(name As String, Optional seconds As Integer = 1) As String
         Dim file = Path.Combine(mDir, name)
-        Ffmpeg("ffmpeg", $"-f lavfi -i sine=d=1 -ac 2 -ar {If(name.EndsWith(".opus"), 48000, 44100)} ""{file}""")
+        Ffmpeg("ffmpeg", $"-f lavfi -i sine=d={seconds} -ac 2 -ar {If(name.EndsWith(".opus"), 48000, 44100)} ""{file}""")
         Return file
     End Function
 
@@ -51,6 +51,7 @@ Public Class ConverterTests
 
     <Theory>
     <InlineData("in.wav", 1, "out.wav", 1, 22050, 1, 0, "pcm_s16le,22050,1")>
+    <InlineData("in.wav", 1, "out.wav", 1, 44100, 2, 0, "pcm_s16le,44100,2")>
     <InlineData("in.wav", 1, "out.mp3", 2, 44100, 2, 128, "mp3,44100,2")>
     <InlineData("in.wav", 1, "out.wav", 6, 22050, 1, 0, "adpcm_ima_wav,22050,1")>
     <InlineData("in.mp3", 2, "out.wav", 1, 48000, 2, 0, "pcm_s16le,48000,2")>
@@ -94,6 +95,34 @@ Public Class ConverterTests
         ' Converted in place: the source is the new file and stays.
         Assert.Equal(0, Convert(job, "SOURCE=" & dst, "DEST=" & dst, "INFORMAT=1", "OUTFORMAT=1", "OUTFREQUENCY=8000", "OUTCHANNELS=1", "DELETESRC=1"))
         Assert.Equal("pcm_s16le,8000,1", Probe(dst))
+    End Sub
+
+    <Fact>
+    Public Sub CtrlCEndsTheRunAndKeepsTheSource()
+        Dim job = Path.Combine(mDir, "a.job"), src = MakeSource("in.wav", 120), dst = Path.Combine(mDir, "out.opus")
+        File.WriteAllText(dst, "earlier run")
+        File.WriteAllLines(job, {"SOURCE=" & src, "DEST=" & dst, "INFORMAT=1", "OUTFORMAT=5", "OUTFREQUENCY=48000", "OUTCHANNELS=2", "OUTKBPS=64", "DELETESRC=1", "INFREQUENCY=44100", "INCHANNELS=2"})
+        ' script runs the converter on a terminal, where Ctrl+C is typed while it encodes.
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MLConverter5.exe")
+        Using p = Process.Start(New ProcessStartInfo("script", $"-qc ""mono '{exe}' '/JOB={job}'"" /dev/null") With {.UseShellExecute = False, .RedirectStandardInput = True})
+            Threading.Thread.Sleep(3000)
+            p.StandardInput.Write(ChrW(3))
+            p.StandardInput.Flush()
+            Assert.True(p.WaitForExit(5000))
+        End Using
+        Assert.True(File.Exists(src))
+        Assert.Equal("earlier run", File.ReadAllText(dst))
+    End Sub
+
+    <Fact>
+    Public Sub FileConverterTimesTheConversion()
+        Dim converter As New MLCore5.FileConverter With {.ConverterPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MLConverter5.exe")}
+        Dim args As New MLCore5.FileConverter.FileConverterParams With {.SourceFile = MakeSource("in.wav", 60), .DestFile = Path.Combine(mDir, "out.opus"),
+            .RootDir = mDir & Path.DirectorySeparatorChar, .IsLogProcessorConversion = False, .InFrequency = 44100, .InChannels = 2,
+            .OutFormat = New MLCore5.LoggingAudioFormat(MLCore5.LoggingAudioFormat.FileFormat.OPUS, MLCore5.LoggingAudioFormat.AudioChannels.Stereo, 48000, 16, 64)}
+        Dim watch = Stopwatch.StartNew
+        Assert.Equal(0, converter.Convert(args))
+        Assert.InRange(converter.TimeTakenSs, Math.Floor(watch.Elapsed.TotalSeconds) - 1, Math.Ceiling(watch.Elapsed.TotalSeconds))
     End Sub
 
     <Fact>

@@ -10,6 +10,8 @@ Public Class FileConverter
     End Property
     Public Function Convert(ByVal params As FileConverterParams) As Integer
         EnterMethod()
+        mStartTime = Now
+        mEndTime = mStartTime
         Dim convRetCode As ConverterReturnCodeEnum = ConverterReturnCodeEnum.ConverterError
         Dim mProcess As Process = Nothing
         Dim procExitCode As Integer
@@ -152,6 +154,7 @@ Public Class FileConverter
             Append("Error in conversion: " & ex.Message, DebugMode.Normal, DebugIndent.None)
             convRetCode = ConverterReturnCodeEnum.Exception
         Finally
+            mEndTime = Now
             Try
                 mProcess.Dispose()
             Catch ex As Exception

@@ -28,4 +28,8 @@ Public Class ConverterParams
     Public Property DeleteSource As Boolean
     Public Property DeleteJob As Boolean
     Public Property OutputFilenameIsSame As Boolean
+    ''' <summary>
+    ''' True once the converted file has been copied to the destination.
+    ''' </summary>
+    Public Property DestinationWritten As Boolean
 End Class

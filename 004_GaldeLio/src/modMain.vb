@@ -206,8 +206,8 @@ Module modMain
         ' run goes on to a real conversion.
         Dim lainFmt As LoggingAudioFormat = LoggingAudioFormat.FromString(sFmt)
 
-        ' If the output and input formats are identical there is nothing to do, so what a dandy shortcut we have here, no?
-        If Object.Equals(lainFmt, laoutFmt) Then
+        ' If the output and input formats are identical and the file is converted in place there is nothing to do, so what a dandy shortcut we have here, no?
+        If Object.Equals(lainFmt, laoutFmt) AndAlso mParams.OutputFilenameIsSame Then
             ' Nothing to do
             ___BRDebug.Append("Souce & Dest formats are the same, nothing to do", DebugMode.Normal)
             ' Returning here bypasses Cleanup, as every early Return does, so the job file is kept
@@ -413,6 +413,7 @@ Module modMain
             Try
                 ' This is a copy, not a move. The temp file is removed in Cleanup.
                 My.Computer.FileSystem.CopyFile(mParams.TempFile, mParams.DestinationFile)
+                mParams.DestinationWritten = True
             Catch ex As Exception
                 ___BRDebug.Append("Failed to move temp file: " & ex.Message, DebugMode.Normal)
                 ret = ModCommon.ConverterReturnCodeEnum.RenameFailed
@@ -519,8 +520,8 @@ Cleanup:
     End Sub
 
     ''' <summary>
-    ''' Deletes the job file (when asked) and the temp file, and removes the source only if the
-    ''' destination exists and is another file. It does not end the process.
+    ''' Deletes the job file (when asked) and the temp file, and removes the source only if this
+    ''' run has written the destination and it is another file. It does not end the process.
     ''' </summary>
     Private Sub CleanupAndExit(ByRef str As String)
 
@@ -528,7 +529,7 @@ Cleanup:
         If mParams.DeleteJob Then DeleteFile(mParams.JobFile)
         DeleteFile(mParams.TempFile)
 
-        If ___BRGeneral.CheckFileExists(mParams.DestinationFile) Then
+        If mParams.DestinationWritten Then
             If mParams.DeleteSource AndAlso Not mParams.OutputFilenameIsSame Then DeleteFile(mParams.SourceFile)
         End If
 
@@ -587,12 +588,12 @@ Cleanup:
     End Sub
 
     ''' <summary>
-    ''' Returning True marks the event as handled, so the default handler that ends the process does
-    ''' not run for Ctrl+C or Ctrl+Break.
+    ''' Returning False leaves the event to the default handler, which ends the process after this
+    ''' cleanup for Ctrl+C or Ctrl+Break.
     ''' </summary>
     Public Function ConsoleHandler(ctrlType As ModCommon.CtrlTypes) As Boolean
         CleanupAndExit($"Exiting due to console event:{ctrlType.ToString}")
-        Return True
+        Return False
     End Function
 
 #End Region
