@@ -116,6 +116,11 @@ Public Class CoreTests
         Assert.Equal("\\srv2\news", back.Items(0).ClientOverridePath)
         Assert.Equal("127.0.0.1 {SQL Server Auth}", back.Items(1).ConnectionStrShort)
         Assert.False(back.BeenEdited)
+
+        ' A file that can't be written leaves the edits marked unsaved.
+        back.Items.RemoveAt(0)
+        Assert.False(back.Write(Path.Combine(file & ".none", "a.cat")))
+        Assert.True(back.BeenEdited)
     End Sub
 
     <Fact>
@@ -163,8 +168,14 @@ Public Class CoreTests
         Using server As New NowPlayingServer With {.Port = CUShort(port)}
             Dim received As String = Nothing
             AddHandler server.DataReceived, Sub(sender, e) received = e.Description
+            ' A start on a port in use fails, and starts once the port is free.
+            Dim blocker As New TcpListener(IPAddress.Loopback, port)
+            blocker.Start()
+            Assert.ThrowsAny(Of SocketException)(Sub() server.Start())
+            blocker.Stop()
             server.Start()
-            Using client As New TcpClient("127.0.0.1", port)
+            ' A client that connects and sends nothing doesn't hold up the next one.
+            Using idle As New TcpClient("127.0.0.1", port), client As New TcpClient("127.0.0.1", port)
                 Dim bytes = Text.Encoding.UTF8.GetBytes("Café del Mar" & vbCrLf & vbCrLf)
                 client.GetStream.Write(bytes, 0, bytes.Length)
                 Threading.SpinWait.SpinUntil(Function() received IsNot Nothing, 5000)

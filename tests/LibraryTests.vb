@@ -70,6 +70,8 @@ Public Class LibraryTests
             AddNowPlaying(id, startUtc, $"Song {i}", "Band", "Now Playing")
         Next
 
+        Dim reportAtEnd As String = Nothing
+        AddHandler compiler.ExportCompleted, Sub(sender, e) reportAtEnd = compiler.CompilationReport
         Assert.True(compiler.Run)
 
         Using reader As New WaveFileReader(compiler.TempFilename)
@@ -82,7 +84,21 @@ Public Class LibraryTests
         Assert.Contains("TITLE Song 1", cue)
         Assert.Contains("Studio", compiler.CompilationReport)
         Assert.EndsWith("</html>", compiler.CompilationReport)
+        Assert.Equal(compiler.CompilationReport, reportAtEnd)
         compiler.Terminate()
+        Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub CompilerThatFailsLetsStopAsyncReturn()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N"))).FullName
+        ' Without LogInfo the report can't be built, so Run fails.
+        Using compiler As New LoggingCompiler With {.TempFilename = Path.Combine(folder, "out.wav")}
+            compiler.Initialise(44100, 2)
+            Assert.ThrowsAny(Of Exception)(Function() compiler.Run)
+            Assert.True(compiler.StopAsync.Wait(5000))
+            compiler.Terminate()
+        End Using
         Directory.Delete(folder, True)
     End Sub
 
@@ -92,7 +108,7 @@ Public Class LibraryTests
         Dim cat As New Catalogue
         cat.Items.Add(New Catalogue.CatalogueEntry(id, "Studio", ConnStr))
         cat.Items.Add(New Catalogue.CatalogueEntry(id + 1000000, "Gone", ConnStr))
-        cat.Filter()
+        Assert.Contains("Gone", cat.Filter())
         Assert.Equal("Studio", Assert.Single(cat.Items).Name)
     End Sub
 

@@ -89,8 +89,9 @@ Public Class Catalogue
            mFilename = Filename
        End Sub
 
-       'Connects to each CatalogueEntry to compile a list of those that are no longer valid
-       Public Sub Filter()
+       'Connects to each CatalogueEntry to compile a list of those that are no longer valid,
+       'removes them and returns the report of what was removed and what is left ("" when all are valid)
+       Public Function Filter() As String
 
            'List of invalid CatalogueEntries
            Dim lInvalidCatalogueEntries As Lazy(Of List(Of CatalogueEntry)) = New Lazy(Of List(Of CatalogueEntry))()
@@ -140,7 +141,7 @@ Public Class Catalogue
 
                If mItems.Count = 0 Then
                    sb &= Environment.NewLine & "No Logs in the Catalogue file '" & mFilename & " could be opened."
-                   Return
+                   Return sb
                End If
 
 
@@ -154,8 +155,10 @@ Public Class Catalogue
                For Each validatedEntry As CatalogueEntry In l
                    sb &= validatedEntry.Name & Environment.NewLine
                Next
+               Return sb
            End If
-       End Sub
+           Return ""
+       End Function
 
 
        ''' <summary>
@@ -277,7 +280,7 @@ Public Class Catalogue
                    Write = True
                Catch _
                        ex As Exception
-                   Write = False
+                   Throw
                End Try
 			s = "Written " & CStr(iLoop - 1) & " items"
 			___BRDebug.Append(s)

@@ -117,9 +117,14 @@ Public Class CryptoAES
                                 ' Since at this point we don't know what the size of decrypted data
                                 ' will be, allocate the buffer long enough to hold ciphertext;
                                 ' plaintext is never longer than ciphertext.
-                                ' Start decrypting.
-                                byteCount = cryptoStream.Read(plainTextBytes, 0,
-                                                              plainTextBytes.Length)
+                                ' Start decrypting; a read may return fewer bytes than asked, so
+                                ' read until the stream ends.
+                                Dim bytesRead As Integer
+                                Do
+                                    bytesRead = cryptoStream.Read(plainTextBytes, byteCount,
+                                                                  plainTextBytes.Length - byteCount)
+                                    byteCount += bytesRead
+                                Loop While bytesRead > 0
                                 ' Convert decrypted data into a text string.
                                 Return Encoding.UTF8.GetString(plainTextBytes, 0, byteCount)
                             End Using

@@ -139,7 +139,7 @@ Public Class [Event]
                             .Add(New SqlParameter("@SubType", CInt(SubType)))
                             .Add(New SqlParameter("@Source", Source))
                             .Add(New SqlParameter("@StartTime", StartTimeUTC))
-                            .Add(New SqlParameter("@EndTime", EndTimeUTC))
+                            If EndTimeUTC Is Nothing Then .Add(New SqlParameter("@EndTime", DBNull.Value)) Else .Add(New SqlParameter("@EndTime", EndTimeUTC))
                         End With
 
                         '' Get our new ID
@@ -152,7 +152,7 @@ Public Class [Event]
                 ' leaves the result False.
                 blnResult = True
 
-                ___BRDebug.Append($"Inserted event: Event ID:{EventId} LogID:{LogId} Description:{Description} Type:{Type } Subtype:{SubType } Source:{Source } Start:{ToFixedFormat(StartTimeUTC, DateFormatEnum.dfYYYYMMDDHHMMSSFFF)} End:{ToFixedFormat(EndTimeUTC.Value, DateFormatEnum.dfYYYYMMDDHHMMSSFFF)}",
+                ___BRDebug.Append($"Inserted event: Event ID:{EventId} LogID:{LogId} Description:{Description} Type:{Type } Subtype:{SubType } Source:{Source } Start:{ToFixedFormat(StartTimeUTC, DateFormatEnum.dfYYYYMMDDHHMMSSFFF)} End:{If(EndTimeUTC.HasValue, ToFixedFormat(EndTimeUTC.Value, DateFormatEnum.dfYYYYMMDDHHMMSSFFF), "")}",
                                   DebugMode.Normal, DebugIndent.None)
 
 

@@ -222,237 +222,238 @@ Public Class LoggingCompiler
 
         ' Initialise the manual reset event so that "n" waits on it.
         mEvent.Reset()
+        Dim opf As ILoggingAudioReader = Nothing
+        Try
 
-        Me.CompletedItems = 0
+            Me.CompletedItems = 0
 
-        Dim dCompiled As Double
-        Dim item As CompilationItem
+            Dim dCompiled As Double
+            Dim item As CompilationItem
 
-        'Calculate total duration of all events to export
-        Dim totalTimeCompiled As TimeSpan '## When all items are done, this should be equal to the log duration.
+            'Calculate total duration of all events to export
+            Dim totalTimeCompiled As TimeSpan '## When all items are done, this should be equal to the log duration.
 
-        Dim iOffset As Integer
+            Dim iOffset As Integer
 
-        RaiseEvent ExportStarted(Me, EventArgs.Empty)
+            RaiseEvent ExportStarted(Me, EventArgs.Empty)
 
-        ' Each item's end time is rounded up to the next whole second and written back to its
-        ' EngineItem before anything is compiled, so GetNowPlayingItems later sees the rounded
-        ' ends. For example, 10.3 s becomes 11 s. The sum of these lengths is where the whole run
-        ' stops writing.
-        For Each citem In Me.Items
-            Dim tgtItemDuration As TimeSpan = citem.CompileEngineItem.EndTimeUTC - citem.CompileEngineItem.StartTimeUTC
-            Dim truncate As Boolean = citem.CompileEngineItem.FileOffset > TimeSpan.Zero
-            Dim lDuration As Long = tgtItemDuration.Ticks
-            If tgtItemDuration.Ticks Mod TimeSpan.TicksPerSecond > 0 Then
-                Dim adjustUp As Long = TimeSpan.TicksPerSecond - tgtItemDuration.Ticks Mod TimeSpan.TicksPerSecond
-                lDuration = TimeSpan.FromTicks(tgtItemDuration.Ticks + adjustUp).Ticks
-                citem.CompileEngineItem.EndTimeUTC = citem.CompileEngineItem.StartTimeUTC + TimeSpan.FromTicks(lDuration)
-            End If
-            ' A zero or negative duration adds nothing to the total. A negative remainder from Mod
-            ' never triggers the rounding above.
-            If lDuration > 0 Then
-                totalTimeCompiled += TimeSpan.FromTicks(lDuration)
-            End If
-        Next
-
-        For i = 0 To Me.Items.Count - 1
-            item = Me.Items(i)
-
-            dCompiled = 0
-
-            'Sept 16 If compiled logs exist, look to preview file first
-            Dim opf As ILoggingAudioReader
-            Dim dsource As String = ""
-            Dim status As Integer = -1
-            ' The preview file is tried only when it is asked for and present. If it will not
-            ' open, the main filename is tried instead.
-            If UsePreviewAudio AndAlso CheckFileExists(item.CompileEngineItem.PreviewFilename) Then
-
-                ' The reader is chosen by extension, ignoring case. Anything not ending in .opus
-                ' goes to NctAudioReader.
-                If item.CompileEngineItem.PreviewFilename.ToLower.EndsWith(".opus") Then
-                    opf = New OpusAudioReader
-                Else
-                    opf = New NctAudioReader
+            ' Each item's end time is rounded up to the next whole second and written back to its
+            ' EngineItem before anything is compiled, so GetNowPlayingItems later sees the rounded
+            ' ends. For example, 10.3 s becomes 11 s. The sum of these lengths is where the whole run
+            ' stops writing.
+            For Each citem In Me.Items
+                Dim tgtItemDuration As TimeSpan = citem.CompileEngineItem.EndTimeUTC - citem.CompileEngineItem.StartTimeUTC
+                Dim truncate As Boolean = citem.CompileEngineItem.FileOffset > TimeSpan.Zero
+                Dim lDuration As Long = tgtItemDuration.Ticks
+                If tgtItemDuration.Ticks Mod TimeSpan.TicksPerSecond > 0 Then
+                    Dim adjustUp As Long = TimeSpan.TicksPerSecond - tgtItemDuration.Ticks Mod TimeSpan.TicksPerSecond
+                    lDuration = TimeSpan.FromTicks(tgtItemDuration.Ticks + adjustUp).Ticks
+                    citem.CompileEngineItem.EndTimeUTC = citem.CompileEngineItem.StartTimeUTC + TimeSpan.FromTicks(lDuration)
                 End If
+                ' A zero or negative duration adds nothing to the total. A negative remainder from Mod
+                ' never triggers the rounding above.
+                If lDuration > 0 Then
+                    totalTimeCompiled += TimeSpan.FromTicks(lDuration)
+                End If
+            Next
 
-                dsource = item.CompileEngineItem.PreviewFilename
-                status = opf.OpenFile(dsource)
+            For i = 0 To Me.Items.Count - 1
+                item = Me.Items(i)
 
-                If status <> 0 Then
+                dCompiled = 0
+
+                'Sept 16 If compiled logs exist, look to preview file first
+                Dim dsource As String = ""
+                Dim status As Integer = -1
+                ' The preview file is tried only when it is asked for and present. If it will not
+                ' open, the main filename is tried instead.
+                If UsePreviewAudio AndAlso CheckFileExists(item.CompileEngineItem.PreviewFilename) Then
+
+                    ' The reader is chosen by extension, ignoring case. Anything not ending in .opus
+                    ' goes to NctAudioReader.
+                    If item.CompileEngineItem.PreviewFilename.ToLower.EndsWith(".opus") Then
+                        opf = New OpusAudioReader
+                    Else
+                        opf = New NctAudioReader
+                    End If
+
+                    dsource = item.CompileEngineItem.PreviewFilename
+                    status = opf.OpenFile(dsource)
+
+                    If status <> 0 Then
+                        dsource = item.CompileEngineItem.Filename
+                        status = opf.OpenFile(dsource)
+                    End If
+                Else
+                    If item.CompileEngineItem.Filename.ToLower.EndsWith(".opus") Then
+                        opf = New OpusAudioReader
+                    Else
+                        opf = New NctAudioReader
+                    End If
+
                     dsource = item.CompileEngineItem.Filename
                     status = opf.OpenFile(dsource)
                 End If
-            Else
-                If item.CompileEngineItem.Filename.ToLower.EndsWith(".opus") Then
-                    opf = New OpusAudioReader
-                Else
-                    opf = New NctAudioReader
-                End If
 
-                dsource = item.CompileEngineItem.Filename
-                status = opf.OpenFile(dsource)
-            End If
-
-            ' A file that cannot be opened adds no audio. The shortfall shows in the report as
-            ' missing audio, along with this message.
-            If status <> 0 Then
-                item.DidCompile = False
-                item.Information = "Could not open file " & dsource
-                Continue For
-            End If
-
-            'The file has been opened, now reset all the buffers
-            mNCTCompress.SetFormatArray(PSqAUDIOCOMPRESS2Lib.FrequencyConstants.FQ_48_KHZ, PSqAUDIOCOMPRESS2Lib.ChannelsConstants.STEREO)
-            mNCTCompress.SetFormatPCM(mOutputFrequency, mOutputChannels, PSqAUDIOCOMPRESS2Lib.BitsPerSampleConstants.BPS_16_BIT)
-            mNCTCompress.InitEncoder(PSqAUDIOCOMPRESS2Lib.FormatTypeConstants.WAV)
-
-            'If no file offset then there shouldn't be an offset based on start/end times
-            If item.CompileEngineItem.FileOffset > TimeSpan.Zero Then
-
-                ' FileOffset in seconds, scaled by the reader's Frequency for the seek. For
-                ' example, 2.5 s at 48000 Hz seeks to 120000. An offset at or past the file's end
-                ' skips the item.
-                Dim dStartPos = item.CompileEngineItem.FileOffset.Ticks / TimeSpan.TicksPerSecond
-                If dStartPos >= opf.Duration.TotalSeconds Then
-                    opf.CloseFile()
+                ' A file that cannot be opened adds no audio. The shortfall shows in the report as
+                ' missing audio, along with this message.
+                If status <> 0 Then
                     item.DidCompile = False
-                    item.Information = "File " & dsource & " starts before the required time."
+                    item.Information = "Could not open file " & dsource
                     Continue For
                 End If
-                opf.SeekFile(CLng(dStartPos * opf.Frequency))
 
-            End If
-            ' Records where this item's audio begins in the output, taken from the seconds written
-            ' before it.
-            item.TimeRange.PositionInFile = TimeSpan.FromSeconds(mSecondsWritten)
-            Dim bytesRead As Integer
-            bytesRead = opf.ReadFile(btSource, iOffset)
+                'The file has been opened, now reset all the buffers
+                mNCTCompress.SetFormatArray(PSqAUDIOCOMPRESS2Lib.FrequencyConstants.FQ_48_KHZ, PSqAUDIOCOMPRESS2Lib.ChannelsConstants.STEREO)
+                mNCTCompress.SetFormatPCM(mOutputFrequency, mOutputChannels, PSqAUDIOCOMPRESS2Lib.BitsPerSampleConstants.BPS_16_BIT)
+                mNCTCompress.InitEncoder(PSqAUDIOCOMPRESS2Lib.FormatTypeConstants.WAV)
 
-            Do While bytesRead > 0
-                ' bytesRead counts Short samples here, as the copy of bytesRead * 2 bytes shows.
-                ' Only that many are passed on, so a short last read carries no stale tail.
-                Dim btSourceCopy(bytesRead - 1) As Short
-                Buffer.BlockCopy(btSource, 0, btSourceCopy, 0, bytesRead * 2)
+                'If no file offset then there shouldn't be an offset based on start/end times
+                If item.CompileEngineItem.FileOffset > TimeSpan.Zero Then
 
-                ' Compress the byte data
-                Dim Arr As Array = mNCTCompress.EncodeArray(btSourceCopy)
-
-                ' ...the Arr array is now encoded.
-
-                ' The encoded data is an array of bytes.
-                Dim btBytes As Byte() = DirectCast(Arr, Byte())
-                Dim btSourceBytes(CInt(btBytes.Length / 2 - 1)) As Short
-                ' Now change the array of bytes into a fixed size array of shorts.
-                Buffer.BlockCopy(btBytes, 0, btSourceBytes, 0, btBytes.Length)
-
-                ' The nct.AudioFile2 does require a multiple of 2 size of written data.
-
-                ' We must write the array as appended onto the existing file data.
-                mNCTDest.WriteFile(btSourceBytes)
-
-                ' ??? If we send a byte array of <size> 10000 then the AudioFile gobbles it up and the audio length is gradually added.
-                ' If we send a byte array of < size> 20000 then the AudioFile gobbles it up but the audio length is increased by twice as much.
-                ' Instead (same as in compile version 4) the actual number of bytes read must be added to the end so that the Audio File
-                ' does not increase in size.
-                mSecondsWritten = TimeSpan.FromMilliseconds(mNCTDest.Duration).TotalSeconds
-
-                ' The division by 2 treats the data as two channels. For example, 96000 shorts at
-                ' 48000 Hz adds 1 second.
-                item.SecondsCompiled += btSourceBytes.Count / 2 / mNCTDest.Frequency
-
-                ' Reports the total seconds in the output, not this item's seconds.
-                RaiseEvent ProgressUpdate(Me, New ProgressEventArgs(dsource, CULng(mSecondsWritten)))
-
-                If mbCancelled Then
-                    item.DidCompile = True
-                    item.Information = "This item may have been truncated as the Compilation was cancelled."
-                    Exit Do
-                End If
-
-                '###################################################################################################
-                '### This is where we implement the intelligence of the method to truncate items if they're too long.
-                '### Note: We always compile at least one second of the item, but once the item length\s is matched
-                '### we can stop adding more audio.
-                dCompiled += ModCommon.GetAudioBufferDuration(bytesRead * 2, 48000, 2).TotalSeconds
-                ' This limit is for the whole run, not for this item. Once the output reaches the
-                ' summed item lengths, the remaining buffers and items stop early. The check runs
-                ' after a buffer is written, so each opened item gets at least one buffer.
-                If TimeSpan.FromSeconds(mSecondsWritten) >= totalTimeCompiled Then
-                    'We have compiled ENOUGH.
-                    Exit Do
-                Else
-                    ' Only truncated items stop at their own AudioLength. Others run to the end of
-                    ' the source file unless the run limit is reached first.
-                    If item.CompileEngineItem.IsTruncated Then
-                        If dCompiled >= item.CompileEngineItem.AudioLength.TotalSeconds Then
-                            Exit Do
-                        End If
+                    ' FileOffset in seconds, scaled by the reader's Frequency for the seek. For
+                    ' example, 2.5 s at 48000 Hz seeks to 120000. An offset at or past the file's end
+                    ' skips the item.
+                    Dim dStartPos = item.CompileEngineItem.FileOffset.Ticks / TimeSpan.TicksPerSecond
+                    If dStartPos >= opf.Duration.TotalSeconds Then
+                        opf.CloseFile()
+                        item.DidCompile = False
+                        item.Information = "File " & dsource & " starts before the required time."
+                        Continue For
                     End If
-                    'Keep compiling
+                    opf.SeekFile(CLng(dStartPos * opf.Frequency))
+
                 End If
-                'End of new intelligence
-                '###################################################################################################
-
-                '###################################################################################################
-                '### This is the normal read and compile logic.
-                'Read the nct file and write it to the destination file.
-                '## 18/1/2019 Zero the btSource array here. This should allow the last buffer
-                '## to be less than the buffer size and NOT pad with silence.
-                '## This is covered by the new intelligence code above and ensures that
-                '## the audio is truncated correctly.
-                Array.Clear(btSource, 0, btSource.Length)
+                ' Records where this item's audio begins in the output, taken from the seconds written
+                ' before it.
+                item.TimeRange.PositionInFile = TimeSpan.FromSeconds(mSecondsWritten)
+                Dim bytesRead As Integer
                 bytesRead = opf.ReadFile(btSource, iOffset)
-                '###################################################################################################
 
-            Loop
+                Do While bytesRead > 0
+                    ' bytesRead counts Short samples here, as the copy of bytesRead * 2 bytes shows.
+                    ' Only that many are passed on, so a short last read carries no stale tail.
+                    Dim btSourceCopy(bytesRead - 1) As Short
+                    Buffer.BlockCopy(btSource, 0, btSourceCopy, 0, bytesRead * 2)
 
-            opf.CloseFile()
-            opf.Close()
+                    ' Compress the byte data
+                    Dim Arr As Array = mNCTCompress.EncodeArray(btSourceCopy)
 
-            ' Leaving here skips the reset below, so the cancelled item keeps its truncation
-            ' warning and is not counted in CompletedItems.
-            If mbCancelled Then Exit For
+                    ' ...the Arr array is now encoded.
 
-            item.Information = ""
-            item.DidCompile = True
+                    ' The encoded data is an array of bytes.
+                    Dim btBytes As Byte() = DirectCast(Arr, Byte())
+                    Dim btSourceBytes(CInt(btBytes.Length / 2 - 1)) As Short
+                    ' Now change the array of bytes into a fixed size array of shorts.
+                    Buffer.BlockCopy(btBytes, 0, btSourceBytes, 0, btBytes.Length)
 
-            Me.CompletedItems += 1
-            RaiseEvent ItemCompleted(Me, EventArgs.Empty)
-        Next i
+                    ' The nct.AudioFile2 does require a multiple of 2 size of written data.
 
-        'Finally, close the remaining object handles.
-        mNCTDest.CloseFile()
+                    ' We must write the array as appended onto the existing file data.
+                    mNCTDest.WriteFile(btSourceBytes)
 
-        ' 15 Jan 2020 Don't always create a CUE file.
-        If mbCancelled OrElse Not CreateCueFile Then
-            ' No cue file is written after a cancel or when none was requested.
-            _CueFile = Nothing
-        Else
-            Dim nowPlayingItems = GetNowPlayingItems()
-            If nowPlayingItems.Count > 0 Then
-                Try
-                    ' The cue file sits beside TempFilename with the same base name, so log.tmp
-                    ' gives log.cue. A failure here is reported through OnError and does not fail
-                    ' the run.
-                    _CueFile = IO.Path.Combine(My.Computer.FileSystem.GetParentPath(TempFilename), IO.Path.GetFileNameWithoutExtension(TempFilename) & ".cue")
-                    WriteCueFile(_CueFile, nowPlayingItems)
-                Catch ex As Exception
-                    RaiseEvent OnError(Me, New ProgressEventArgs("Error creating CUE file: " & ex.Message, 0UL))
-                End Try
+                    ' ??? If we send a byte array of <size> 10000 then the AudioFile gobbles it up and the audio length is gradually added.
+                    ' If we send a byte array of < size> 20000 then the AudioFile gobbles it up but the audio length is increased by twice as much.
+                    ' Instead (same as in compile version 4) the actual number of bytes read must be added to the end so that the Audio File
+                    ' does not increase in size.
+                    mSecondsWritten = TimeSpan.FromMilliseconds(mNCTDest.Duration).TotalSeconds
 
+                    ' The division by 2 treats the data as two channels. For example, 96000 shorts at
+                    ' 48000 Hz adds 1 second.
+                    item.SecondsCompiled += btSourceBytes.Count / 2 / mNCTDest.Frequency
+
+                    ' Reports the total seconds in the output, not this item's seconds.
+                    RaiseEvent ProgressUpdate(Me, New ProgressEventArgs(dsource, CULng(mSecondsWritten)))
+
+                    If mbCancelled Then
+                        item.DidCompile = True
+                        item.Information = "This item may have been truncated as the Compilation was cancelled."
+                        Exit Do
+                    End If
+
+                    '###################################################################################################
+                    '### This is where we implement the intelligence of the method to truncate items if they're too long.
+                    '### Note: We always compile at least one second of the item, but once the item length\s is matched
+                    '### we can stop adding more audio.
+                    dCompiled += ModCommon.GetAudioBufferDuration(bytesRead * 2, 48000, 2).TotalSeconds
+                    ' This limit is for the whole run, not for this item. Once the output reaches the
+                    ' summed item lengths, the remaining buffers and items stop early. The check runs
+                    ' after a buffer is written, so each opened item gets at least one buffer.
+                    If TimeSpan.FromSeconds(mSecondsWritten) >= totalTimeCompiled Then
+                        'We have compiled ENOUGH.
+                        Exit Do
+                    Else
+                        ' Only truncated items stop at their own AudioLength. Others run to the end of
+                        ' the source file unless the run limit is reached first.
+                        If item.CompileEngineItem.IsTruncated Then
+                            If dCompiled >= item.CompileEngineItem.AudioLength.TotalSeconds Then
+                                Exit Do
+                            End If
+                        End If
+                        'Keep compiling
+                    End If
+                    'End of new intelligence
+                    '###################################################################################################
+
+                    '###################################################################################################
+                    '### This is the normal read and compile logic.
+                    'Read the nct file and write it to the destination file.
+                    '## 18/1/2019 Zero the btSource array here. This should allow the last buffer
+                    '## to be less than the buffer size and NOT pad with silence.
+                    '## This is covered by the new intelligence code above and ensures that
+                    '## the audio is truncated correctly.
+                    Array.Clear(btSource, 0, btSource.Length)
+                    bytesRead = opf.ReadFile(btSource, iOffset)
+                    '###################################################################################################
+
+                Loop
+
+                opf.CloseFile()
+                opf.Close()
+
+                ' Leaving here skips the reset below, so the cancelled item keeps its truncation
+                ' warning and is not counted in CompletedItems.
+                If mbCancelled Then Exit For
+
+                item.Information = ""
+                item.DidCompile = True
+
+                Me.CompletedItems += 1
+                RaiseEvent ItemCompleted(Me, EventArgs.Empty)
+            Next i
+
+            'Finally, close the remaining object handles.
+            mNCTDest.CloseFile()
+
+            ' 15 Jan 2020 Don't always create a CUE file.
+            If mbCancelled OrElse Not CreateCueFile Then
+                ' No cue file is written after a cancel or when none was requested.
+                _CueFile = Nothing
+            Else
+                Dim nowPlayingItems = GetNowPlayingItems()
+                If nowPlayingItems.Count > 0 Then
+                    Try
+                        ' The cue file sits beside TempFilename with the same base name, so log.tmp
+                        ' gives log.cue. A failure here is reported through OnError and does not fail
+                        ' the run.
+                        _CueFile = IO.Path.Combine(My.Computer.FileSystem.GetParentPath(TempFilename), IO.Path.GetFileNameWithoutExtension(TempFilename) & ".cue")
+                        WriteCueFile(_CueFile, nowPlayingItems)
+                    Catch ex As Exception
+                        RaiseEvent OnError(Me, New ProgressEventArgs("Error creating CUE file: " & ex.Message, 0UL))
+                    End Try
+
+                End If
             End If
-        End If
 
-        ' CompilationReport is only built after this event, so handlers still see the value from
-        ' before this run.
-        RaiseEvent ExportCompleted(Me, EventArgs.Empty)
+            ' 04 Nov 2020 Generate the final report on the compilation run.
+            Me.CompilationReport = GenerateCompilationReport()
 
-        ' 04 Nov 2020 Generate the final report on the compilation run.
-        Me.CompilationReport = GenerateCompilationReport()
-
-        'Set the RESUME event
-        mEvent.Set()
+            RaiseEvent ExportCompleted(Me, EventArgs.Empty)
+        Finally
+            ' A reader left open by an exception is closed, and the RESUME event is set.
+            opf?.CloseFile()
+            mEvent.Set()
+        End Try
 
         Return True
 

@@ -121,6 +121,7 @@ Public Class NowPlayingServer
 
         Catch exn As Exception
             AppendException(DebugMode.Normal, exn)
+            mbActive = False
             Throw
         Finally
             ExitMethod()
@@ -160,7 +161,7 @@ Public Class NowPlayingServer
                     Dim clnt As TcpClient = mServer.AcceptTcpClient()
                     ' Clients are handled one at a time on this thread, so a client that
                     ' connects but sends nothing holds up every later client until Read
-                    ' returns.
+                    ' times out.
                     OnClientConnection(clnt)
                 Catch ioExn As InvalidOperationException
                 Catch sockExn As SocketException
@@ -202,7 +203,8 @@ Public Class NowPlayingServer
                     ' Only one Read is made, so a notice must arrive within the first read of
                     ' at most BufferSize bytes. Later bytes on the connection are never read.
                     ' A Read of 0 bytes yields an empty string, which matches neither branch,
-                    ' so no event is raised.
+                    ' so no event is raised. A client that sends nothing for a second is dropped.
+                    stream.ReadTimeout = 1000
                     iRead = stream.Read(buf, 0, buf.Length)
                     sXml = System.Text.Encoding.Default.GetString(buf, 0, iRead)
 

@@ -135,12 +135,13 @@ Public Class OpusFileEncoder
     Dim sampleIndex As Long = 0
     Dim lastBlock As Boolean
 
-    If startOffsetSamples > 0 Or endOffsetSamples > 0 Then
+    If endOffsetSamples > 0 Then
       ' Holds milliseconds despite the name, to match Duration and the seconds * 1000 in the
       ' progress formula. For example, 96000 samples at 48000 Hz give 2000 ms.
       secondsTotal = CDbl(endOffsetSamples - startOffsetSamples) / CInt(audioFile2.Frequency) * 1000 'Range ms.
     Else
-      secondsTotal = audioFile2.Duration
+      ' Without an end, reading runs from the start offset to the end of the file.
+      secondsTotal = audioFile2.Duration - CDbl(startOffsetSamples) / CInt(audioFile2.Frequency) * 1000
     End If
 
     If requireAudioCompressorPCM Then
