@@ -107,6 +107,15 @@ Public Class LogSettingsTests
             Assert.Equal(25, frm.tbSilenceVolumeThreshold.Value)
             Assert.Equal("Studio door", frm.lvwHardware.Items.Cast(Of ListViewItem).Single.SubItems(4).Text)
             Assert.False(frm.cmdSave.Enabled)
+
+            ' A hardware line that another user removed meanwhile can't be saved: the save says so and stays open.
+            Execute("USE MyriadLogging;DELETE FROM [HardwareSubs] WHERE [LogId] = @p0", id)
+            frm.txtStandardDays.Text = "4"
+            Dim messages As New List(Of String)
+            AnswerMessage(messages)
+            frm.cmdSave.PerformClick()
+            Assert.Equal(DialogResult.None, frm.DialogResult)
+            Assert.StartsWith("The Log could not be saved:", messages.Single)
         End Using
     End Sub
 

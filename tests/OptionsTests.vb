@@ -145,16 +145,20 @@ Public Class OptionsTests
             Try
                 Assert.StartsWith("Hardware service on", service.StandardOutput.ReadLine())
                 Dim name = "Studio " & port
+                Dim okWithoutDescription = True
                 Using dialog = WhenShown("frmHardwareServer", Sub(f)
                                                                   Dim server = CType(f, frmHardwareServer)
-                                                                  server.txtDescription.Text = name
+                                                                  server.txtDescription.Text = ""
                                                                   server.txtAddress.Text = "127.0.0.1:" & port
                                                                   server.cmdTestConnection.PerformClick()
+                                                                  okWithoutDescription = server.cmdOK.Enabled
+                                                                  server.txtDescription.Text = name
                                                                   server.cmdOK.PerformClick()
                                                               End Sub)
                     Click(frm.cmdAddHardware)
                 End Using
                 Assert.Equal({"Successfully connected to Hardware Server.  Test succeeded."}, messages)
+                Assert.False(okWithoutDescription)
                 ' The service's tests leave a disk threshold beyond the Int32 that the window saves.
                 frm.txtDiskSizeThreshold.Text = "2048"
                 frm.cmdApply.PerformClick()

@@ -130,11 +130,32 @@ Public Class UiTests
                 Assert.True(WaitFor(Function() File.Exists(recorder & ".args") AndAlso panel.cmdStop.Enabled), "The log did not start.")
                 Assert.Contains($"/LR={id} /CS=3000", File.ReadAllText(recorder & ".args"))
                 Assert.Equal("Recording", panel.tipMain.GetToolTip(panel.pnlStatus))
+
+                ' A pending state comes from the service on a WCF thread; the framework's own check refuses a cross-thread call.
+                Dim check = Control.CheckForIllegalCrossThreadCalls
+                Control.CheckForIllegalCrossThreadCalls = True
+                Try
+                    Task.Run(Sub() panel.LogStateChanged(LogState.StopPending)).Wait()
+                Finally
+                    Control.CheckForIllegalCrossThreadCalls = check
+                End Try
+                Assert.True(WaitFor(Function() Not panel.cmdStop.Enabled), "The pending state did not show.")
             Finally
                 main.Close()
                 log.Stop()
                 log.Terminate()
             End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PeakBarWiderThanItsImageIsColouredToItsRightEdge()
+        Using image As New Drawing.Bitmap(16, 16), drawn As New Drawing.Bitmap(40, 100), bar As New MLRecorderPeakBar With {.Size = drawn.Size, .VUImage = image, .Value = 1}
+            Using g = Drawing.Graphics.FromImage(image)
+                g.Clear(Drawing.Color.Lime)
+            End Using
+            bar.DrawToBitmap(drawn, New Drawing.Rectangle(Drawing.Point.Empty, drawn.Size))
+            Assert.Equal(Drawing.Color.Lime.ToArgb, drawn.GetPixel(30, 50).ToArgb)
         End Using
     End Sub
 

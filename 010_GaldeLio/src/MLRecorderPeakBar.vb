@@ -109,8 +109,8 @@ Public Class MLRecorderPeakBar
 
                     'DestRect defines how much the cropped bar is shown/ stretched out on screen
                     .Y = (ClientSize.Height - fHeight)
-                    ' Width matches the image width, so the bar is never stretched sideways.
-                    .Width = mSourceRect.Width
+                    ' Width matches the control's width, as the background below is stretched.
+                    .Width = ClientSize.Width
                     .Height = fHeight
                 End With
 

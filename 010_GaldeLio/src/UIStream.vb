@@ -194,6 +194,7 @@ Public Class UIStream
 			SaveHardware = True
 		Catch ex As Exception
 			SaveHardware = False
+			mLastError = ex.Message
 			AppendException(DebugMode.Normal, ex)
 		End Try
 		ExitMethod()
@@ -323,9 +324,8 @@ Public Class UIStream
 						' stream name.
 						lc.ConnectionReference = GetHardwareConnectionReference(mBaseStream.Name)
 					Next
-					' Its result is not checked. Save's result depends only on the settings
-					' write below.
-					SaveHardware(conn, mBaseStream.ID, mBaseStream.Hardware)
+					' A failed hardware save ends the save with its error.
+					If Not SaveHardware(conn, mBaseStream.ID, mBaseStream.Hardware) Then Throw New DataException(mLastError)
 				End If
 
 				'Save any settings not held in the Log table (they probably should be getting moved into here more)

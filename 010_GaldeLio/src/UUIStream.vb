@@ -1536,7 +1536,8 @@ Public Class UUIStream
 
     Public Sub LogStateChanged(state As LogState) Implements IUiCallbackEndpoint.LogStateChanged
 
-        SetLogState(state)
+        ' The callback comes on a WCF thread; the buttons are set on the UI thread.
+        BeginInvoke(Sub() SetLogState(state))
 
     End Sub
 
@@ -1571,8 +1572,8 @@ Public Class UUIStream
                 Catch ex As Exception
 
                     Call ___BRDebug.AppendException(DebugMode.Normal, ex)
-                    ' A failed fetch restarts the reconnect timer.
-                    mConnectToServiceTimer.Start()
+                    ' A failed fetch restarts the reconnect timer, on the UI thread where it ticks.
+                    mSyncContext.Post(Sub(o) mConnectToServiceTimer.Start(), Nothing)
 
                 End Try
 

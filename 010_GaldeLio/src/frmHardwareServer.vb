@@ -167,18 +167,20 @@ Public Class frmHardwareServer
 
         ' WaitAll returns after HardwareServerTimeoutMs even if Connect is still running. The task
         ' is not cancelled, so bCompleted is still False at the check below and a timeout is
-        ' reported.
-        System.Threading.Tasks.Task.WaitAll(New System.Threading.Tasks.Task() { _
-            System.Threading.Tasks.Task.Factory.StartNew( _
-            Sub()
-                rCode = oConnection.Connect()
-                oConnection.Disconnect()
-                bCompleted = True
-            End Sub)}, HardwareServerTimeoutMs)
+        ' reported. An exception in the task is rethrown here, after the controls are back.
+        Try
+            System.Threading.Tasks.Task.WaitAll(New System.Threading.Tasks.Task() { _
+                System.Threading.Tasks.Task.Factory.StartNew( _
+                Sub()
+                    rCode = oConnection.Connect()
+                    oConnection.Disconnect()
+                    bCompleted = True
+                End Sub)}, HardwareServerTimeoutMs)
+        Finally
+            Me.Cursor = Cursors.Default
 
-        Me.Cursor = Cursors.Default
-
-        EnableControls(True)
+            EnableControls(True)
+        End Try
 
         If (bCompleted = True) Then
             If rCode <> HardwareReturnCodeEnum.e_Ok Then
@@ -227,6 +229,7 @@ Public Class frmHardwareServer
         lblAddress.Enabled = bEnable AndAlso IsNew
         txtAddress.Enabled = bEnable AndAlso IsNew
         cmdOK.Enabled = bEnable
+        If bEnable Then EnableOKButton()
         cmdCancel.Enabled = bEnable
     End Sub
 

@@ -605,23 +605,26 @@ Public Class frmOptions
             Dim sMsg As String = ""
             Dim lMsgResult As Integer = -1
             Dim sw As New Stopwatch
+            ' The thread works on copies of the entries, as the controls belong to this thread.
+            Dim sTo As String = f.txtAddress.Text, sFrom As String = txtFromEmail.Text, sServer As String = txtMailServer.Text, sPort As String = txtEmailPort.Text
+            Dim bCredentials As Boolean = chkUseEmailCredentials.Checked, sUser As String = txtEmailUsername.Text, sPassword As String = txtEmailPassword.Text, bSsl As Boolean = chkEmailSSL.Checked
             Dim thread As New Thread( _
                 Sub()
                     Try
                         Using mailMessage As New MailMessage
-                            mailMessage.To.Add(f.txtAddress.Text)
-                            mailMessage.From = New MailAddress(txtFromEmail.Text)
+                            mailMessage.To.Add(sTo)
+                            mailMessage.From = New MailAddress(sFrom)
 
                             Using smtpClient As New SmtpClient
-                                smtpClient.Host = txtMailServer.Text
-                                If Val(txtEmailPort.Text) > 0 Then smtpClient.Port = CType(Val(txtEmailPort.Text), Integer)
+                                smtpClient.Host = sServer
+                                If Val(sPort) > 0 Then smtpClient.Port = CType(Val(sPort), Integer)
 
-                                If chkUseEmailCredentials.Checked Then
+                                If bCredentials Then
                                     smtpClient.UseDefaultCredentials = False
-                                    smtpClient.Credentials = New NetworkCredential(txtEmailUsername.Text, txtEmailPassword.Text)
+                                    smtpClient.Credentials = New NetworkCredential(sUser, sPassword)
                                 End If
 
-                                smtpClient.EnableSsl = chkEmailSSL.Checked
+                                smtpClient.EnableSsl = bSsl
 
                                 mailMessage.Subject = "GaldeLio Myriad Logging v5 Test Email"
                                 mailMessage.Body = "This is a test email from GaldeLio Myriad Logging v5"

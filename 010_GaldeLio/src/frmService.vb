@@ -184,8 +184,8 @@ Public Class frmService
         Catch ex As Exception
             ___BRDebug.ReportError("connecting to the service", ex, False)
             ___BRDebug.Append(ex.Message, DebugMode.Normal, DebugIndent.None)
-            ' Both buttons stay disabled until the polled status next changes.
-            Clear()
+            ' The buttons are drawn again from the last polled status, so the user can try again.
+            UpdateDisplay()
         End Try
 
         Me.Cursor = Cursors.Default

@@ -6,8 +6,8 @@ Partial Public Class frmStream
     Inherits System.Windows.Forms.Form
 
     Private Class NativeMethods
-        <DllImport("NetApi32.dll", CharSet:=CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)>
-        Friend Shared Function NetShareAdd(<[In]> ByRef ServerName As String, Level As UInteger, buf As Byte(), <[In], Out> ByRef parm_err As UInteger) As UInteger
+        <DllImport("NetApi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True, ExactSpelling:=True)>
+        Friend Shared Function NetShareAdd(<[In], MarshalAs(UnmanagedType.LPWStr)> ServerName As String, Level As UInteger, buf As Byte(), <[In], Out> ByRef parm_err As UInteger) As UInteger
         End Function
 
         ''' <summary>
