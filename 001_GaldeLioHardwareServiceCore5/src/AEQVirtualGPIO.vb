@@ -96,7 +96,7 @@ Public Class ReceiveAEQVirtualGPO
          _UdpClient.Close()
          ' This waits up to DeviceBaseIndexXKeys milliseconds for ReceiveThread to finish, so
          ' Close cannot hang on a thread that never signals.
-         _ThreadEvent.WaitOne(DeviceBaseIndexXKeys)
+         _ThreadEvent?.WaitOne(DeviceBaseIndexXKeys)
 
          Try
             _UdpClient.Dispose()
@@ -108,7 +108,8 @@ Public Class ReceiveAEQVirtualGPO
 
       End If
 
-      If _ThreadEvent IsNot Nothing Then
+      ' A receive thread that has not ended yet still sets the event, so it is left to that thread.
+      If _ThreadEvent IsNot Nothing AndAlso _ThreadEvent.WaitOne(0) Then
          Try
             _ThreadEvent.Dispose()
          Catch ex As Exception
@@ -178,8 +179,11 @@ Public Class ReceiveAEQVirtualGPO
                Dim currLine As Line = Lines.Where(Function(l) l.LineIndex = digitalRelay).FirstOrDefault()
                If currLine IsNot Nothing Then
                   ' An unchanged line leaves WasOn and PreviousState as they were, so a
-                  ' repeated message raises no new event.
-                  ChangeLineState(currLine, state, If(state, HardwareLineStateEnum.On, HardwareLineStateEnum.Clear))
+                  ' repeated message raises no new event. The server's poll pass holds this lock from
+                  ' GetEvents to the reset, so a change is not reset before it is reported.
+                  SyncLock Me
+                     ChangeLineState(currLine, state, If(state, HardwareLineStateEnum.On, HardwareLineStateEnum.Clear))
+                  End SyncLock
                End If
             End If
          End If
@@ -388,6 +392,11 @@ Public Class SendAEQVirtualGPI
    ''' </summary>
    Private _isConnected As Boolean
 
+   ''' <summary>
+   ''' Lines whose command a failed send lost; they are sent again on the next write.
+   ''' </summary>
+   Private _unsentLines As New HashSet(Of Line)
+
 #End Region
 
 #Region "Properties"
@@ -503,10 +512,11 @@ Public Class SendAEQVirtualGPI
          Dim line As Line = Lines.Item(i)
 
          ' A line counts as changed until ResetOutputLineStates copies the current values into
-         ' WasOn and PreviousState. That reset has to come after this write, or the change is
-         ' never sent.
-         If line.State <> line.PreviousState OrElse line.IsOn <> line.WasOn Then
+         ' WasOn and PreviousState. That reset has to come after this write, so a change whose
+         ' send fails is kept in _unsentLines.
+         If line.State <> line.PreviousState OrElse line.IsOn <> line.WasOn OrElse _unsentLines.Contains(line) Then
             allCommands.AddRange(GetOutputCommand(line.LineIndex, line.IsOn))
+            _unsentLines.Add(line)
          End If
       Next
 
@@ -515,6 +525,7 @@ Public Class SendAEQVirtualGPI
             ' Send without an endpoint uses the default remote set by ConnectThread. If no
             ' connect has happened yet, it throws and lands in the catch below.
             _udpClient.Send(allCommands.ToArray(), allCommands.Count)
+            _unsentLines.Clear()
          Catch ex As Exception
             ' On error set _isConnected to false to reconnect on next iteration.
             _isConnected = False
@@ -567,9 +578,9 @@ Public Class SendAEQVirtualGPI
             ___BRDebug.AppendException2(ex)
          End Try
 
-         ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
-
          _IsRunning = True
+
+         ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
 
          'Enter a log entry
          HardwareServer.Instance.AddServerLogEntry(Nothing, String.Format("{0}: Device opened", Description), HardwareServerLogEntry.StatusEnum.OK)

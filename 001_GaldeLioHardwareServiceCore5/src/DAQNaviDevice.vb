@@ -22,8 +22,8 @@ Imports GaldeLio.Common5
 			HardwareServer.Instance.AddServerLogEntry(Nothing, String.Format("{0}: Device opened", Me.Description), HardwareServerLogEntry.StatusEnum.OK)
 		Catch ex As Exception
 			HardwareServer.Instance.AddServerLogEntry(Nothing, String.Format("{0}: Failed to open Device: {1}", Me.Description, ex.Message), HardwareServerLogEntry.StatusEnum.Error)
+			Return False
 		End Try
-		' Returns True even when GetDeviceInfo throws; the failure only appears in the server log.
 		Return True
 	End Function
 	Public Overrides Sub Close()
@@ -64,7 +64,7 @@ Imports GaldeLio.Common5
 
 	Public Overrides Sub ReadInputs()
 		'NOTE: This routine only reads from an 8 bit port. You can modify it to work with up to 16 bits.
-		Dim NumOfInputPorts As Double = InputLineCount / 8 - 1
+		Dim NumOfInputPorts As Double = Math.Ceiling(InputLineCount / 8) - 1
 		Dim res As Integer
 		Dim theLine As Line
 		Dim val As Byte
@@ -114,7 +114,7 @@ Imports GaldeLio.Common5
 
 
 		' With 8 outputs this gives 0, so only port 0 is written.
-		NumOfOutputPorts = CInt(OutputLineCount / 8 - 1)
+		NumOfOutputPorts = CInt(Math.Ceiling(OutputLineCount / 8) - 1)
 		For PortNum As Integer = 0 To NumOfOutputPorts
 			val = 0
 			For i As Integer = 1 To 8

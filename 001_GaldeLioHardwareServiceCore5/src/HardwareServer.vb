@@ -147,24 +147,26 @@ Public Class HardwareServer
     ''' read as events, and only then are the changes reset.
     ''' </summary>
     Private Function PollDevice(device As DeviceBase) As List(Of HardwareEvent)
-        ' A VirtualNetworkDevice changes its lines on its own threads under its Mutex; holding it over the whole pass
-        ' keeps a change from being reset before it is reported.
+        ' A VirtualNetworkDevice changes its lines on its own threads under its Mutex, the AEQ receive device under a
+        ' lock on itself; holding them over the whole pass keeps a change from being reset before it is reported.
         Dim mutex = TryCast(device, VirtualNetworkDevice)?.Mutex
         mutex?.WaitOne()
-        Try
-            device.TurnOffPulses()
-            device.ReadInputs()
-            device.WriteOutputs()
-            Dim events = device.GetEvents()
-            device.ResetInputLineStates()
-            device.ResetOutputLineStates()
-            Return events
-        Catch ex As Exception
-            ___BRDebug.AppendException(DebugMode.Normal, ex)
-            Return New List(Of HardwareEvent)
-        Finally
-            mutex?.ReleaseMutex()
-        End Try
+        SyncLock device
+            Try
+                device.TurnOffPulses()
+                device.ReadInputs()
+                device.WriteOutputs()
+                Dim events = device.GetEvents()
+                device.ResetInputLineStates()
+                device.ResetOutputLineStates()
+                Return events
+            Catch ex As Exception
+                ___BRDebug.AppendException(DebugMode.Normal, ex)
+                Return New List(Of HardwareEvent)
+            Finally
+                mutex?.ReleaseMutex()
+            End Try
+        End SyncLock
     End Function
 
     Private ReadOnly Property Clients As List(Of HardwareService)

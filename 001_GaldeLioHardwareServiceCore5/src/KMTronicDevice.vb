@@ -127,9 +127,11 @@ Public Class KMTronicDevice
                 _IsOpen = OpenLan()
         End Select
 
-        HardwareServer.Instance.AddServerLogEntry(Nothing,
-                                                  String.Format("{0}: Device opened", Me.Description),
-                                                  HardwareServerLogEntry.StatusEnum.OK)
+        If _IsOpen Then
+            HardwareServer.Instance.AddServerLogEntry(Nothing,
+                                                      String.Format("{0}: Device opened", Me.Description),
+                                                      HardwareServerLogEntry.StatusEnum.OK)
+        End If
 
         ___BRDebug.ExitMethod()
 
@@ -289,9 +291,14 @@ Public Class KMTronicDevice
                 Try
                     _SerialPort.Write(msg, 0, msg.Length)
                     Dim received(7) As Byte
-                    ' Expects one byte per relay, where non-zero means on. A shorter reply leaves
-                    ' the lines as they were, but the read still counts as done.
-                    If _SerialPort.Read(received, 0, 8) = 8 Then
+                    ' Expects one byte per relay, where non-zero means on. Read returns the bytes
+                    ' that have arrived so far, so it is repeated until all 8 are in; a reply that
+                    ' stops short times out.
+                    Dim count As Integer = 0
+                    Do While count < 8
+                        count += _SerialPort.Read(received, count, 8 - count)
+                    Loop
+                    If count = 8 Then
 
                         Dim newByte As Byte = 0
                         For outputLineNo As Integer = 1 To OutputLineCount

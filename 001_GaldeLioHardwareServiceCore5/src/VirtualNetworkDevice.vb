@@ -224,7 +224,9 @@ Public Class VirtualNetworkDevice
 
     Public ReadOnly Property ConnectedClients() As List(Of Socket)
         Get
-            Return mConnectedTcpClients.ToList
+            SyncLock mConnectedTcpClients
+                Return mConnectedTcpClients.ToList
+            End SyncLock
         End Get
     End Property
 
@@ -338,7 +340,7 @@ Public Class VirtualNetworkDevice
 
     Private Function TcpConnectClientIsConnected() As Boolean
         Try
-            Return ((mTcpConnectClient IsNot Nothing) AndAlso mTcpConnectClient.Connected AndAlso Not mTcpConnectClient.Poll(50000, SelectMode.SelectRead) AndAlso mTcpConnectClient.Poll(50000, SelectMode.SelectWrite))
+            Return ((mTcpConnectClient IsNot Nothing) AndAlso mTcpConnectClient.Connected AndAlso Not (mTcpConnectClient.Poll(50000, SelectMode.SelectRead) AndAlso mTcpConnectClient.Available = 0) AndAlso mTcpConnectClient.Poll(50000, SelectMode.SelectWrite))
         Catch ex As Exception
             Return False
         End Try
@@ -401,7 +403,7 @@ Public Class VirtualNetworkDevice
 			mTcpConnectClientTimer.Stop()
 		End If
 
-		If UseComPort Then
+		If UseComPort AndAlso _serialPort IsNot Nothing AndAlso _serialPort.IsOpen Then
             _serialPort?.DiscardInBuffer()
             _serialPort?.DiscardOutBuffer()
             _serialPort?.Dispose()
@@ -461,7 +463,7 @@ Public Class VirtualNetworkDevice
                 Append(sMsg, DebugMode.Normal, DebugIndent.None)
 
 				Dim removeSockets As New List(Of Socket)
-				For Each client In mConnectedTcpClients
+				For Each client In ConnectedClients
 					Dim removeSocket As Boolean = False
 					Try
                         If (client Is Nothing) OrElse (client.RemoteEndPoint Is Nothing) OrElse (Not client.Connected) Then
@@ -582,7 +584,9 @@ Public Class VirtualNetworkDevice
     Private Sub RemoveTcpClient(sock As Socket)
         EnterMethod()
         If sock IsNot Nothing Then
-            mConnectedTcpClients.Remove(sock)
+            SyncLock mConnectedTcpClients
+                mConnectedTcpClients.Remove(sock)
+            End SyncLock
             Try
                 sock.Shutdown(SocketShutdown.Both)
             Catch ex As Exception
@@ -652,7 +656,9 @@ Public Class VirtualNetworkDevice
     End Sub
 
     Private Sub ReadSocket(clientSocket As Socket)
-        mConnectedTcpClients.Add(clientSocket)
+        SyncLock mConnectedTcpClients
+            mConnectedTcpClients.Add(clientSocket)
+        End SyncLock
         ReadTcpSocketThread(clientSocket)
     End Sub
 
@@ -748,7 +754,7 @@ Public Class VirtualNetworkDevice
     Private Sub CloseTcpListener()
         EnterMethod()
 
-        For Each sock In mConnectedTcpClients
+        For Each sock In ConnectedClients
             Try
                 sock.Shutdown(SocketShutdown.Both)
                 sock.Close()
@@ -987,7 +993,7 @@ Public Class VirtualNetworkDevice
                     If theStart < TimeSpan.FromDays(1) AndAlso theEnd < theStart Then
                         theEnd = theEnd.Add(TimeSpan.FromDays(1))
                     End If
-                    If IsInRange(timeOfDay, theStart, theEnd) Then Return True
+                    If IsInRange(timeOfDay, theStart, theEnd) OrElse IsInRange(timeOfDay.Add(TimeSpan.FromDays(1)), theStart, theEnd) Then Return True
                 Next
             Case VNDLineCommand.LineTimeEnum.Never
                 Return False
@@ -1179,13 +1185,15 @@ Public Class VirtualNetworkDevice
                 End If
             End If
         Next
-        If updateStates.IsValueCreated Then Write(updateStates.Value)
+        Try
+            If updateStates.IsValueCreated Then Write(updateStates.Value)
+        Finally
+            For Each theLine In Lines
+                theLine.Tag = Nothing
+            Next
 
-        For Each theLine In Lines
-            theLine.Tag = Nothing
-        Next
-
-        Mutex.ReleaseMutex()
+            Mutex.ReleaseMutex()
+        End Try
     End Sub
 
     Protected Friend Overrides Sub ResetInputLineStates()
