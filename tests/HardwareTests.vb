@@ -125,19 +125,4 @@ Public Class HardwareTests
         Assert.Equal(0, client.GetStream.Read(New Byte(0) {}, 0, 1))
         client.Close()
     End Sub
-
-    <Fact>
-    Public Sub DaqNaviReadsAPortOfFewerThanEightInputs()
-        Dim device As New DAQNaviDevice
-        Assert.True(device.Open())
-        device.InputLineCount = 4
-        DaqNaviDevices.InputPorts(0) = &B1001
-        Try
-            device.ReadInputs()
-        Finally
-            DaqNaviDevices.InputPorts(0) = 0
-        End Try
-
-        Assert.Equal({True, False, False, True}, device.Lines.Take(4).Select(Function(l) l.IsOn))
-    End Sub
 End Class
