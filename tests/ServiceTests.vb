@@ -121,6 +121,33 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ARecorderThatKeepsExitingPausesItsRelaunchesAfterTenQuickExits()
+        Dim argsFile As String = Nothing
+        Dim root = PlaceRecorder(argsFile)
+        File.WriteAllText(Path.ChangeExtension(argsFile, Nothing), "#!/bin/sh" & vbLf & "echo $$ >> ""$0.args""" & vbLf)
+        Dim id = AddLog(root, LogState.Stopped)
+        Using log As New RuntimeStream(ConnStr, id, "Exiting", root, LoggingAudioFormat.StreamType.NetworkStream, 3000)
+            ' Its last ten exits lie further apart than the 120 seconds of a crash loop.
+            Dim exitTimes = DirectCast(GetType(RuntimeStream).GetField("mExitTimes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(log), Queue(Of Date))
+            For minutes = 10 To 1 Step -1
+                exitTimes.Enqueue(Date.Now.AddMinutes(-minutes))
+            Next
+            log.Initialise()
+            log.Start()
+
+            ' Ten quick exits more, and the relaunches pause.
+            Dim counted = 0, since = Date.Now
+            WaitFor(Function()
+                        Dim launches = If(File.Exists(argsFile), File.ReadAllLines(argsFile).Length, 0)
+                        If launches <> counted Then counted = launches : since = Date.Now
+                        Return counted >= 10 AndAlso Date.Now - since > TimeSpan.FromSeconds(3)
+                    End Function)
+            log.Stop()
+            log.Terminate()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UiEndpointAnswersTheLogStateAndStartsAndStopsTheLog()
         Dim argsFile As String = Nothing
         Dim root = PlaceRecorder(argsFile)
@@ -257,7 +284,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub DiskBelowTheThresholdSendsTheLowDiskEmail()
+    Public Sub DiskBelowTheThresholdSendsTheLowDiskEmailUntilTheServiceStops()
         Dim mail = Path.Combine(Path.GetTempPath, "svc" & Guid.NewGuid.ToString("N"))
         Dim port = FreePort()
         Using conn As New SqlConnection(ConnStr)
@@ -280,7 +307,11 @@ Public Class ServiceTests
                 Dim message = File.ReadAllText(Directory.GetFiles(mail).First)
                 Assert.Contains("WARNING", message)
                 Assert.DoesNotContain("ERROR", message)
+
+                ' What a check still does after the service has stopped doesn't start the checks again.
                 runtime.Stop(True)
+                CheckDiskSpace(runtime)
+                Assert.False(DirectCast(GetType(Runtime).GetField("_mDiskSpaceTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(runtime), Timers.Timer).Enabled)
                 runtime.Terminate()
             Finally
                 smtp.Kill()

@@ -1213,15 +1213,17 @@ returnValue:
 
         CheckDatabaseSize()
 
-        mLogProcessorTimer.Start()
+        If mbRunning Then mLogProcessorTimer.Start()
         BRDebug.ExitMethod()
     End Sub
 
     Private Async Function LaunchNextLogProcessorAsync() As Task
         BRDebug.EnterMethod()
         ' The process snapshot is taken once per pass, so processors launched in this pass are not
-        ' in it. It is disposed in the Finally block.
+        ' in it; running counts them too, against the concurrency setting. The snapshot is disposed
+        ' in the Finally block.
         Dim procs = GetLogProcessors()
+        Dim running As Integer = procs.Count
         Try
 
             Try
@@ -1246,6 +1248,9 @@ returnValue:
                     If IsLogProcessorRunning(log.ID, procs) Then
                         Continue For
                     End If
+                    If running >= _maxProcessors Then
+                        Exit For
+                    End If
 
                     Try
                         Dim log_processor As New Process
@@ -1260,6 +1265,7 @@ returnValue:
                         log_processor.StartInfo.UseShellExecute = False
                         BRDebug.Append(5, $"Launching processor for Log {log.ID}({log.Name})")
                         log_processor.Start()
+                        running += 1
                         ' Launches are spaced 4 seconds apart. A pass that starts ten processors
                         ' keeps the timer handler busy for about 40 seconds before the cleanup
                         ' work is queued.
@@ -1280,8 +1286,8 @@ returnValue:
 
     Private Async Function DiskSpaceCheck(sender As Object, e As Timers.ElapsedEventArgs) As Task
         BRDebug.EnterMethod()
-        ' The timer stays stopped for the whole check and is started again at the end, so a slow
-        ' check never overlaps the next tick.
+        ' The timer stays stopped for the whole check and is started again at the end while the
+        ' service runs, so a slow check never overlaps the next tick.
         mDiskSpaceTimer.Stop()
         ' The database last-accessed time is updated once per disk check, that is, every minute.
         Await SQLDatabase.UpdateDatabaseLastAccessedTime(mConnStr)
@@ -1459,7 +1465,7 @@ returnValue:
             mLogsToRestart.Clear()
         End If
 
-        mDiskSpaceTimer.Start()
+        If mbRunning Then mDiskSpaceTimer.Start()
         BRDebug.ExitMethod()
     End Function
 
@@ -1471,8 +1477,9 @@ returnValue:
             SubmitLogTracking()
         Catch ex As Exception : End Try
 
-        ' The timer is restarted even if the disk check or tracking throws.
-        mDiskSpaceTimer.Start()
+        ' The timer is restarted even if the disk check or tracking throws, unless the service
+        ' stopped meanwhile.
+        If mbRunning Then mDiskSpaceTimer.Start()
     End Sub
 
 End Class

@@ -317,10 +317,12 @@ Public Class RuntimeStream
         End Try
 
         If mOpenRetries < 10 Then
+            ' Counted before the attempt: a host that fails to open faults, which brings it back
+            ' here before OpenUIServer returns. An attempt that opens the host is not counted.
+            mOpenRetries += 1
             Try
-                OpenUIServer()
+                If OpenUIServer() Then mOpenRetries -= 1
             Catch ex As Exception
-                mOpenRetries += 1
                 ___BRDebug.AppendException(DebugMode.Normal, ex)
             End Try
         End If
@@ -733,7 +735,8 @@ Public Class RuntimeStream
             Catch ex As Exception
 
             End Try
-        ElseIf Me.mExitTimes.Count = 10 Then
+        End If
+        If Me.mExitTimes.Count = 10 Then
             ' The queue holds at most the last 10 exit times, so this compares the oldest of them
             ' with the newest.
             If DateDiff(DateInterval.Second, Me.mExitTimes.ElementAtOrDefault(0), Me.mExitTimes.ElementAtOrDefault(9)) <= (120) Then
