@@ -126,6 +126,14 @@ Public Class CaptureTests
         Assert.Equal(account, Execute("SELECT [Artist] FROM [Events] WHERE [LogId] = @p0", id))
         Assert.Equal(1, CountEvents(id, [Event].EventSubTypeEnum.Twitter))
 
+        ' Capture switched off, and on again once the recorder has seen it off (it looks every 5 seconds), takes the new tweets in.
+        Dim capture = Sub(enabled As String) Assert.True(New SQLDatabase(ConnStr).SetLogSettings(New Dictionary(Of String, String) From {{"MetadataCapture.CaptureTweets", enabled}}, id))
+        capture("0")
+        Threading.Thread.Sleep(8000)
+        File.WriteAllText(timeline, File.ReadAllText(timeline).TrimEnd("]"c) & $",{{""StatusID"":7,""ScreenName"":""{account}"",""CreatedAt"":""{Date.UtcNow.AddMinutes(1):o}"",""FullText"":""Back on air""}}]")
+        capture("1")
+        Assert.NotNull(WaitForEvent(id, [Event].EventSubTypeEnum.Twitter, "Back on air"))
+
         Assert.Equal(0, run.Shutdown(id))
         Environment.SetEnvironmentVariable("GALDELIO_TWITTER_TIMELINE", Nothing)
         File.Delete(timeline)

@@ -80,11 +80,13 @@ Public Class RecorderTests
     <Fact>
     Public Sub SegmentsAreConvertedInsertedAndReportedUntilTheServiceShutsTheRecorderDown()
         Dim mp3 = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.MP3, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
-        Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"Audio.ProductionFormat", mp3.ToString}})
-        Dim run = NewRecorderRun(id)
-        run.ServeRecorder(id)
+        Dim wav = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.WAV, LoggingAudioFormat.AudioChannels.Stereo, LoggingAudioFormat.AudioFrequency.Hz44100, LoggingAudioFormat.AudioBitsPerSample.br16Bit, LoggingAudioFormat.AudioBitRate.Kbps_128)
+        Dim id = AddLog(1, AddDevice(5, 5), New Dictionary(Of String, String) From {{"Audio.ProductionFormat", mp3.ToString}, {"Audio.CreatePreviews", "1"}, {"Audio.PreviewFormat", wav.ToString}})
+        ' A professional licence's features, with which the recorder makes previews.
+        Dim run = NewRecorderRun(id, GetType(CaptureRun))
         WaitForSecond45()
         run.Start(id, ConnStr)
+        run.ServeRecorder(id)
 
         Dim segment = run.TakeSegment(TimeSpan.FromSeconds(50))
         Assert.NotNull(segment)
@@ -92,6 +94,10 @@ Public Class RecorderTests
         Assert.True(File.Exists(segment))
         Dim root = Execute("SELECT [RootDirectory] FROM [Log] WHERE [ID] = @p0", id).ToString
         Assert.Equal(1, CInt(Execute("SELECT COUNT(*) FROM [Segment] WHERE [LogID] = @p0 AND [Filename] = @p1", id, ModCommon.RelativePathFromSegmentPath(root, segment))))
+        ' A preview in the format of the recording keeps its file.
+        Dim preview = Execute("SELECT [PreviewFilename] FROM [Segment] WHERE [LogID] = @p0", id).ToString
+        Assert.EndsWith("-preview.wav", preview)
+        Assert.True(File.Exists(Path.Combine(root, preview)))
 
         Assert.Equal(0, run.Shutdown(id))
     End Sub

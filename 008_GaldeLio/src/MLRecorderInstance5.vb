@@ -74,6 +74,7 @@ Public Class RecorderMappedFileInterface
             If mFiles(count).IsOpen Then
                 If mFiles(count).ViewStream IsNot Nothing Then mFiles(count).ViewStream.Dispose()
                 If mFiles(count).MappedFile IsNot Nothing Then mFiles(count).MappedFile.Dispose()
+                mFiles(count).IsOpen = False
             End If
         Next
 

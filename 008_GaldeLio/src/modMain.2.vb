@@ -38,109 +38,115 @@ Partial Module ModMain
 
         ___BRDebug.EnterMethod(___BRDebug.DebugMode, "Initialising recorder")
 
-        ' Flags are cleared before any work so StopRecorder only stops or terminates the stages
-        ' that actually succeeded this time.
-        mStartupState.RecorderInitialised = False
-        mStartupState.RecorderStarted = False
+        Try
+            ' Flags are cleared before any work so StopRecorder only stops or terminates the stages
+            ' that actually succeeded this time.
+            mStartupState.RecorderInitialised = False
+            mStartupState.RecorderStarted = False
 
 
-        ' The previous recorder is replaced without being terminated here, so callers must call
-        ' StopRecorder first, as both restart paths do.
-        mRecorder = New ClientRecorder(mStream.RootDirectory)
-        Dim lngErrorCode = mRecorder.Initialise(mStream.ID,
-                                                mStream.StreamType,
-                                                mStream.DeviceIDOrURL,
-                                                LoggingAudioFormat.FileFormat.WAV,
-                                                mStream.AudioChannels,
-                                                CInt(mStream.ProductionFormat.Frequency),
-                                                mStream.Name,
-                                                mStream.RootDirectory,
-                                                mRecordCacheSizeMs)
-        mStartupState.RecorderInitialised = (lngErrorCode = 0)
-        If Not mStartupState.RecorderInitialised Then
-            Dim msg = "Recorder failed to Initialise : " &
-                       ClientRecorder.GetErrorDescription(lngErrorCode)
-            ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
-            WriteConsoleLine(msg, ConsoleColor.White)
-            SendEventToService(msg)
-
-            ' The body is HTML. Hex(255) gives "FF", so the line reads "0xFF".
-            Dim strBody As New StringBuilder("Exit Code:&nbsp;&nbsp;0x")
-            strBody.Append(Hex(lngErrorCode)).Append("<br/><br/>")
-            strBody.Append("Exit Code Description:&nbsp;&nbsp;").Append(ClientRecorder.GetErrorDescription(lngErrorCode)).Append("<br/><br/>")
-
-            strBody.Append("Log Source:&nbsp;&nbsp;")
-
-            Dim AudioDevName As String = ""
-            If mStream.StreamType = LoggingAudioFormat.StreamType.DirectShow Then
-                ' If no device ID matches, AudioDevName stays empty.
-                For count = 0 To ClientRecorder.EnumerateCaptureDevices() - 1
-                    If ClientRecorder.GetCaptureDeviceID(count) = mStream.DeviceIDOrURL Then
-                        AudioDevName = ClientRecorder.GetDeviceName(count)
-                        Exit For
-                    End If
-                Next count
-                strBody.Append(String.Format("<Unknown Audio Device>&nbsp;&nbsp;{0}&nbsp;&nbsp;Check the device is plugged in and switched on.", AudioDevName))
-            Else
-                strBody.Append(String.Format("Could not connect to {0}", mStream.DeviceIDOrURL))
-            End If
-
-            Dim strError As String = "Recorder Initialisation Failure (" & mStream.Name & ")"
-            Dim MyEmail As New Email(mstrConn)
-
-            MyEmail.Subject = strError
-            MyEmail.EnabledSettingName = "Application.EnableEmail.RecorderFailedToStart"
-            ' Throttled through the named settings so a repeatedly failing start does not flood
-            ' the administrators.
-            MyEmail.UseThrottling = True
-            MyEmail.ThrottleSettingName = "Application.EmailThrottle.RecorderFailedToStart"
-            MyEmail.FrequencySettingName = "Application.EmailFrequency.RecorderFailedToStart"
-            MyEmail.LastSentSettingName = "Email.LastSent.RecorderFailedToStart"
-            MyEmail.EmailBody = strBody.ToString
-            MyEmail.EmailType = Email.EmailTypeEnum.RecorderError
-            MyEmail.SendToAdminList = True
-            MyEmail.DefaultFrequency = 15
-            MyEmail.LogId = mStream.ID
-            MyEmail.LogName = mStream.Name
-            MyEmail.SendEmail()
-
-        End If
-
-        If mStartupState.RecorderInitialised Then
-            lngErrorCode = mRecorder.Start
-            mStartupState.RecorderStarted = (lngErrorCode = 0)
-            If Not mStartupState.RecorderStarted Then
-                Dim msg = "Failed to start Recorder: " & ClientRecorder.GetErrorDescription(lngErrorCode)
+            ' The previous recorder is replaced without being terminated here, so callers must call
+            ' StopRecorder first, as both restart paths do.
+            mRecorder = New ClientRecorder(mStream.RootDirectory)
+            Dim lngErrorCode = mRecorder.Initialise(mStream.ID,
+                                                    mStream.StreamType,
+                                                    mStream.DeviceIDOrURL,
+                                                    LoggingAudioFormat.FileFormat.WAV,
+                                                    mStream.AudioChannels,
+                                                    CInt(mStream.ProductionFormat.Frequency),
+                                                    mStream.Name,
+                                                    mStream.RootDirectory,
+                                                    mRecordCacheSizeMs)
+            mStartupState.RecorderInitialised = (lngErrorCode = 0)
+            If Not mStartupState.RecorderInitialised Then
+                Dim msg = "Recorder failed to Initialise : " &
+                           ClientRecorder.GetErrorDescription(lngErrorCode)
                 ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
                 WriteConsoleLine(msg, ConsoleColor.White)
+                SendEventToService(msg)
+
+                ' The body is HTML. Hex(255) gives "FF", so the line reads "0xFF".
+                Dim strBody As New StringBuilder("Exit Code:&nbsp;&nbsp;0x")
+                strBody.Append(Hex(lngErrorCode)).Append("<br/><br/>")
+                strBody.Append("Exit Code Description:&nbsp;&nbsp;").Append(ClientRecorder.GetErrorDescription(lngErrorCode)).Append("<br/><br/>")
+
+                strBody.Append("Log Source:&nbsp;&nbsp;")
+
+                Dim AudioDevName As String = ""
+                If mStream.StreamType = LoggingAudioFormat.StreamType.DirectShow Then
+                    ' If no device ID matches, AudioDevName stays empty.
+                    For count = 0 To ClientRecorder.EnumerateCaptureDevices() - 1
+                        If ClientRecorder.GetCaptureDeviceID(count) = mStream.DeviceIDOrURL Then
+                            AudioDevName = ClientRecorder.GetDeviceName(count)
+                            Exit For
+                        End If
+                    Next count
+                    strBody.Append(String.Format("<Unknown Audio Device>&nbsp;&nbsp;{0}&nbsp;&nbsp;Check the device is plugged in and switched on.", AudioDevName))
+                Else
+                    strBody.Append(String.Format("Could not connect to {0}", mStream.DeviceIDOrURL))
+                End If
+
+                Dim strError As String = "Recorder Initialisation Failure (" & mStream.Name & ")"
+                Dim MyEmail As New Email(mstrConn)
+
+                MyEmail.Subject = strError
+                MyEmail.EnabledSettingName = "Application.EnableEmail.RecorderFailedToStart"
+                ' Throttled through the named settings so a repeatedly failing start does not flood
+                ' the administrators.
+                MyEmail.UseThrottling = True
+                MyEmail.ThrottleSettingName = "Application.EmailThrottle.RecorderFailedToStart"
+                MyEmail.FrequencySettingName = "Application.EmailFrequency.RecorderFailedToStart"
+                MyEmail.LastSentSettingName = "Email.LastSent.RecorderFailedToStart"
+                MyEmail.EmailBody = strBody.ToString
+                MyEmail.EmailType = Email.EmailTypeEnum.RecorderError
+                MyEmail.SendToAdminList = True
+                MyEmail.DefaultFrequency = 15
+                MyEmail.LogId = mStream.ID
+                MyEmail.LogName = mStream.Name
+                MyEmail.SendEmail()
+
             End If
-        End If
 
-        If mStartupState.RecorderStarted Then
-            Try
-                mVUTimer.Start()
-                mStartupState.VuTimerStarted = True
-            Catch ex As Exception
-                ___BRDebug.Append("Error starting VU timer: " & ex.Message)
-            End Try
-
-            ' Reset the stall watchdog so the two-minute no-segment check in
-            ' CheckStatusesTimerTick measures from this start, not from before the restart.
-            mLastSegmentTime = Now.ToUniversalTime
-
-            ' The first status check waits 70 seconds, giving the new recorder time to write its
-            ' first segment. Each tick then drops the interval to 10 seconds.
-            mCheckStatusesTimer.Interval = 70000
-
-            Dim msg = "Recorder Started"
-            ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
-            WriteConsoleLine(msg, ConsoleColor.White)
-
-            If mStream.EnableSilenceDetector Then
-                InitialiseSilenceDetector()
+            If mStartupState.RecorderInitialised Then
+                lngErrorCode = mRecorder.Start
+                mStartupState.RecorderStarted = (lngErrorCode = 0)
+                If Not mStartupState.RecorderStarted Then
+                    Dim msg = "Failed to start Recorder: " & ClientRecorder.GetErrorDescription(lngErrorCode)
+                    ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
+                    WriteConsoleLine(msg, ConsoleColor.White)
+                End If
             End If
 
-        End If
+            If mStartupState.RecorderStarted Then
+                Try
+                    mVUTimer.Start()
+                    mStartupState.VuTimerStarted = True
+                Catch ex As Exception
+                    ___BRDebug.Append("Error starting VU timer: " & ex.Message)
+                End Try
+
+                ' Reset the stall watchdog so the two-minute no-segment check in
+                ' CheckStatusesTimerTick measures from this start, not from before the restart.
+                mLastSegmentTime = Now.ToUniversalTime
+
+                ' The first status check waits 70 seconds, giving the new recorder time to write its
+                ' first segment. Each tick then drops the interval to 10 seconds.
+                mCheckStatusesTimer.Interval = 70000
+
+                Dim msg = "Recorder Started"
+                ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, msg)
+                WriteConsoleLine(msg, ConsoleColor.White)
+
+                If mStream.EnableSilenceDetector Then
+                    InitialiseSilenceDetector()
+                End If
+
+            End If
+        Catch ex As Exception
+            ' A start that throws, e.g. with the database unreachable, fails like any other, so the
+            ' starting flag is cleared below and the callers retry.
+            AppendException(DebugMode.Normal, ex)
+        End Try
 
         mStartingRecorder = False
 
@@ -325,10 +331,11 @@ Partial Module ModMain
 
                     ___BRDebug.Append("It has, reloading Twitter info...")
 
-                    ' Disabling capture only stops the timer. Enabling it copies the accounts and
-                    ' re-initialises capture.
+                    ' Disabling capture stops the timer and notes it, so enabling it again counts as
+                    ' a change. Enabling it copies the accounts and re-initialises capture.
                     If Not NewStream.CaptureTweets Then
                         mTwitterTimer.Stop()
+                        mStream.CaptureTweets = NewStream.CaptureTweets
                     ElseIf NewStream.CaptureTweets Then
 
                         mStream.CaptureTweets = NewStream.CaptureTweets

@@ -83,10 +83,11 @@ Partial Module ModMain
 
         If conversionResult = ModCommon.ConverterReturnCodeEnum.OK Then
             OutPath = OutFilePath
-            ' The input is deleted again after success, and any error, such as the file already
-            ' being gone, is ignored.
+            ' The input is deleted again after success unless it is the output (a preview format
+            ' with the input's extension), and any error, such as the file already being gone, is
+            ' ignored.
             Try
-                My.Computer.FileSystem.DeleteFile(InPath)
+                If String.Compare(InPath, OutFilePath, True) <> 0 Then My.Computer.FileSystem.DeleteFile(InPath)
             Catch ex As Exception
             End Try
         Else
