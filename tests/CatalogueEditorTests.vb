@@ -13,6 +13,7 @@ Imports Xunit
 Public Class CatalogueEditorTests
 
     Private Shared ReadOnly Server As String = $"Data Source=127.0.0.1,{SqlPort};User ID=MyriadLoggingUser;Password=YOUR_DB_PASSWORD"
+    Private Shared ReadOnly Editor As Assembly = Assembly.LoadFrom(Path.Combine(Folder, "MLCatalogueEditor5.exe"))
 
     Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
         Return CType(form.Controls.Find(name, True).First, T)
@@ -25,7 +26,7 @@ Public Class CatalogueEditorTests
     ''' <summary>
     ''' Runs the action on the form of that name (or type name) as soon as a modal loop shows it.
     ''' </summary>
-    Private Shared Sub WhenShown(name As String, action As Action(Of Form))
+    Private Shared Function WhenShown(name As String, action As Action(Of Form)) As Timer
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
                                    Dim form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso (f.Name = name OrElse f.GetType.Name = name))
@@ -34,23 +35,24 @@ Public Class CatalogueEditorTests
                                    action(form)
                                End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
     ''' <summary>
     ''' Answers the next message box, keeping its text.
     ''' </summary>
-    Private Shared Sub AnswerMessage(answer As DialogResult, texts As List(Of String))
-        WhenShown("MessageBoxForm", Sub(box)
-                                        texts.Add(CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                                        box.DialogResult = answer
-                                    End Sub)
-    End Sub
+    Private Shared Function AnswerMessage(answer As DialogResult, texts As List(Of String)) As Timer
+        Return WhenShown("MessageBoxForm", Sub(box)
+                                               texts.Add(CStr(box.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                                               box.DialogResult = answer
+                                           End Sub)
+    End Function
 
     Private Shared Function OpenEditor(entries As IEnumerable(Of Catalogue.CatalogueEntry), catFile As String) As Form
         Dim cat As New Catalogue
         entries.ToList.ForEach(AddressOf cat.Items.Add)
         cat.Write(catFile)
-        Dim main = CType(Activator.CreateInstance(Assembly.LoadFrom(Path.Combine(Folder, "MLCatalogueEditor5.exe")).GetType("GaldeLio.frmMain")), Form)
+        Dim main = CType(Activator.CreateInstance(Editor.GetType("GaldeLio.frmMain")), Form)
         main.Show()
         ' As File > Open does once its dialog has given the file name.
         main.GetType.GetMethod("OpenCatalogueFile", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {catFile})
@@ -139,6 +141,94 @@ Public Class CatalogueEditorTests
             Assert.Contains("User ID=other", CType(list.Items(1).Tag, Catalogue.CatalogueEntry).ConnectionStr)
         End Using
         File.Delete(catFile)
+    End Sub
+
+    <Fact>
+    Public Sub OpeningAnotherCatalogueOffersToSaveTheEditsAndCancelKeepsThem()
+        Dim catFile = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N") & ".cat"), otherFile = Path.ChangeExtension(catFile, ".other.cat")
+        Dim other As New Catalogue
+        other.Items.Add(New Catalogue.CatalogueEntry(9, "Other", Server))
+        other.Write(otherFile)
+        Dim messages As New List(Of String)
+        Using main = OpenEditor({New Catalogue.CatalogueEntry(1, "A", Server), New Catalogue.CatalogueEntry(2, "B", Server)}, catFile)
+            Dim list = Find(Of ListView)(main, "lvwItems")
+            SelectRow(list, 0)
+            Find(Of Button)(main, "cmdMoveDown").PerformClick()
+            WhenShown("DialogForm", Sub(dlg)
+                                        dlg.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = otherFile
+                                        dlg.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                                    End Sub)
+            AnswerMessage(DialogResult.Cancel, messages)
+            main.GetType.GetMethod("mnuFileOpen_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {main, EventArgs.Empty})
+            Assert.Contains("has been edited", messages.Single)
+            Assert.Equal({"B", "A"}, list.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+        End Using
+        File.Delete(catFile)
+        File.Delete(otherFile)
+    End Sub
+
+    <Fact>
+    Public Sub SavingACatalogueThatWasOpenedEmptyWatchesItsOwnFile()
+        Dim catFile = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N") & ".cat"), emptyFile = Path.ChangeExtension(catFile, ".empty.cat")
+        Call New Catalogue().Write(emptyFile)
+        Dim messages As New List(Of String)
+        Using main = OpenEditor({New Catalogue.CatalogueEntry(1, "A", Server)}, catFile)
+            AnswerMessage(DialogResult.OK, messages)
+            main.GetType.GetMethod("OpenCatalogueFile", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {emptyFile})
+            main.GetType.GetMethod("mnuFileSave_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {main, EventArgs.Empty})
+            ' The catalogue opened first changes; the open one does not.
+            File.AppendAllText(catFile, Environment.NewLine)
+            Using AnswerMessage(DialogResult.No, messages)
+                Dim until = Date.Now.AddSeconds(3)
+                Do While Date.Now < until
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(50)
+                Loop
+            End Using
+        End Using
+        Assert.Contains("does not contain any items", messages.Single)
+        File.Delete(catFile)
+        File.Delete(emptyFile)
+    End Sub
+
+    <Fact>
+    Public Sub LogListFromAServerWithoutTheLogTableReportsTheError()
+        ' A second SQL stand-in on an empty database.
+        Dim port = FreePort(), database = Path.Combine(Path.GetTempPath, Guid.NewGuid.ToString("N") & ".sqlite")
+        File.WriteAllBytes(database, {})
+        Dim sql = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(Folder, "SqlServerStandIn.exe")}"" /PORT={port} ""/DB={database}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim messages As New List(Of String)
+        Try
+            Do Until sql.StandardOutput.ReadLine().Contains("stand-in on") : Loop
+            Using add = CType(Activator.CreateInstance(Editor.GetType("GaldeLio.frmAddCatalogueEntry")), Form)
+                add.Show()
+                Find(Of TextBox)(add, "txtSQLServer").Text = Server.Replace(SqlPort, port.ToString)
+                AnswerMessage(DialogResult.OK, messages)
+                Find(Of Button)(add, "cmdRefresh").PerformClick()
+            End Using
+        Finally
+            sql.Kill()
+        End Try
+        Assert.Contains("reading the Logs", messages.Single)
+        File.Delete(database)
+    End Sub
+
+    ''' <summary>
+    ''' The SQL connection dialog shown through DisplayDetails, with the server disabled.
+    ''' </summary>
+    <Fact>
+    Public Sub ConnectionDialogShowsAndHandsBackTheCallersSettings()
+        Dim settings As New SQLConnSettings With {.AdvancedSettingsString = Server}
+        Dim serverEnabled As Boolean = True
+        Using browser = CType(Activator.CreateInstance(Editor.GetType("GaldeLio.FrmSqlBrowser")), Form)
+            WhenShown("FrmSqlBrowser", Sub(sql)
+                                           serverEnabled = Find(Of ComboBox)(sql, "comboServerName").Enabled
+                                           Find(Of Button)(sql, "cmdOK").PerformClick()
+                                       End Sub)
+            Assert.True(CObj(browser).DisplayDetails(settings, False))
+        End Using
+        Assert.False(serverEnabled)
+        Assert.Equal($"127.0.0.1,{SqlPort}", settings.ServerNameInstance)
     End Sub
 
 End Class

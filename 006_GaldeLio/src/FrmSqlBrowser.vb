@@ -16,7 +16,7 @@ Public Class FrmSqlBrowser
 
         mbCancelled = False
         ctlConnection.ConnectionSettings = settings
-        ctlConnection.SQLEnabled = True
+        ctlConnection.SQLEnabled = displaySqlEnabled
 
         Dim dlgResult As DialogResult
         If frmParent IsNot Nothing Then

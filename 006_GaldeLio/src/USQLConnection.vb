@@ -377,7 +377,14 @@ Public Class USQLConnection
         ' pumping messages while it waits.
         Dim ThreadExec = New Threading.Thread(
                 Sub()
-                    mdtDataSources = mEnumerator.GetDataSources()
+                    Try
+                        mdtDataSources = mEnumerator.GetDataSources()
+                    Catch ex As Exception
+                        ' A search that fails (network, rights, or no server browsing as under Mono)
+                        ' finds no servers, and the wait below ends.
+                        Call Append("Error enumerating SQL Server instances: " & ex.Message, DebugMode.Normal, DebugIndent.None)
+                        mdtDataSources = New DataTable
+                    End Try
                     SQLEnumEvent.Set()
                 End Sub
         ) With {

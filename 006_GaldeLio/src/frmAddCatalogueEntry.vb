@@ -76,24 +76,31 @@ Public Class frmAddCatalogueEntry
             Dim ExecCommand = "USE MyriadLogging; SELECT [ID],[Name],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " ORDER BY [Name]"
 
             'Get the existing log ID allocations in the Catalogue (if any)
-            Using mySQLCommand As New SqlCommand(ExecCommand, mySQLConn)
-                Using MyReader As SqlDataReader = mySQLCommand.ExecuteReader
-                    Do While MyReader.Read
-                        Dim Catalogue = New CatalogueEntry
-                        Catalogue.ClientOverridePath = MyReader("RootDirectory") & ""
-                        ' This is the connection string with the initial catalogue already
-                        ' cleared, not the text as typed.
-                        Catalogue.ConnectionStr = mySQLConn.ConnectionString
-                        Catalogue.ID = MyReader("ID")
-                        Catalogue.Name = MyReader("Name") & ""
-                        Dim NewItem = New ListViewItem(Catalogue.Name)
-                        ' The Tag carries the log ID; the item text is only the name.
-                        NewItem.Tag = Catalogue.ID
-                        lvwItems.Items.Add(NewItem)
-                        FoundItems = True
-                    Loop
+            Try
+                Using mySQLCommand As New SqlCommand(ExecCommand, mySQLConn)
+                    Using MyReader As SqlDataReader = mySQLCommand.ExecuteReader
+                        Do While MyReader.Read
+                            Dim Catalogue = New CatalogueEntry
+                            Catalogue.ClientOverridePath = MyReader("RootDirectory") & ""
+                            ' This is the connection string with the initial catalogue already
+                            ' cleared, not the text as typed.
+                            Catalogue.ConnectionStr = mySQLConn.ConnectionString
+                            Catalogue.ID = MyReader("ID")
+                            Catalogue.Name = MyReader("Name") & ""
+                            Dim NewItem = New ListViewItem(Catalogue.Name)
+                            ' The Tag carries the log ID; the item text is only the name.
+                            NewItem.Tag = Catalogue.ID
+                            lvwItems.Items.Add(NewItem)
+                            FoundItems = True
+                        Loop
+                    End Using
                 End Using
-            End Using
+            Catch ex As SqlException
+                ' For example, a server without the logging database, or a login without rights
+                ' to its Log table.
+                MessageBox.Show(New Form() With {.TopMost = True}, "An error occurred while reading the Logs: " & StrDup(2, Environment.NewLine) & ex.Message, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Exit Sub
+            End Try
         End Using
 
         If Not (FoundItems) Then MsgBox("The specified database does not contain any Myriad Logging Logs.", MsgBoxStyle.Information)

@@ -166,7 +166,8 @@ Public Class frmMain
     Private Sub mnuFileOpen_Click(sender As Object, e As EventArgs) Handles mnuFileOpen.Click
         ___BRDebug.EnterMethod()
         Dim filename As String = Me.BrowseForOpenCatalogueFile
-        If Not String.IsNullOrWhiteSpace(filename) Then
+        ' The open catalogue is closed first, which offers to save its edits; Cancel keeps it open.
+        If Not String.IsNullOrWhiteSpace(filename) AndAlso (mCatalogue Is Nothing OrElse CloseCatalogueFile()) Then
             Me.OpenCatalogueFile(filename)
             EnableMenusAndButtons()
         End If
@@ -282,7 +283,13 @@ Public Class frmMain
 
         EnableMenusAndButtons()
 
-        If ret Then Me.fswCatalogue.EnableRaisingEvents = True
+        ' The watcher is pointed at the file just written: opening an empty catalogue leaves it on
+        ' the file opened before.
+        If ret Then
+            Me.fswCatalogue.Path = My.Computer.FileSystem.GetParentPath(mCatalogue.Filename)
+            Me.fswCatalogue.Filter = IO.Path.GetFileName(mCatalogue.Filename)
+            Me.fswCatalogue.EnableRaisingEvents = True
+        End If
 
         ___BRDebug.ExitMethod()
         Return ret
@@ -773,13 +780,15 @@ Public Class frmMain
     End Sub
 
     Private Sub fswCatalogue_Renamed(sender As Object, e As IO.RenamedEventArgs) Handles fswCatalogue.Renamed
+        ' Another file renamed to the open file's name is not the open catalogue renamed.
+        If Not String.Equals(e.OldFullPath, mCatalogue.Filename, StringComparison.OrdinalIgnoreCase) Then Exit Sub
         If MsgBox(String.Format("The current Catalogue file {0} has been renamed by another program to {1}.{2}{3}Do you want to reload it?", mCatalogue.Filename, e.FullPath, Environment.NewLine, Environment.NewLine), MsgBoxStyle.Question Or MsgBoxStyle.YesNo, My.Application.Info.Title) = MsgBoxResult.Yes Then
             ' Unsaved edits are written to the renamed file before it is closed and read back.
             If mCatalogue.BeenEdited Then
                 SaveCatalogueAs(e.FullPath)
             End If
-            CloseCatalogueFile()
-            OpenCatalogueFile(e.FullPath)
+            ' Cancel at the save prompt keeps the catalogue as it is.
+            If CloseCatalogueFile() Then OpenCatalogueFile(e.FullPath)
         End If
     End Sub
 
