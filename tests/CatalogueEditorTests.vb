@@ -208,9 +208,9 @@ Public Class CatalogueEditorTests
             End Using
         Finally
             sql.Kill()
+            File.Delete(database)
         End Try
         Assert.Contains("reading the Logs", messages.Single)
-        File.Delete(database)
     End Sub
 
     ''' <summary>
