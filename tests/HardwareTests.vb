@@ -6,10 +6,7 @@ Imports Xunit
 Public Class HardwareTests
     <Fact>
     Public Sub VirtualNetworkDeviceSetsLinesFromTextReceivedOverTcp()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
 
         Using device As New VirtualNetworkDevice With {.TcpListenEnabled = True, .TcpListenPort = port, .Mutex = New Threading.Mutex}
             Assert.True(device.Open())
@@ -101,10 +98,7 @@ Public Class HardwareTests
 
     <Fact>
     Public Sub CloseWithAComPortThatFailedToOpenStillClosesTheTcpClients()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
 
         Dim device As New VirtualNetworkDevice With {.UseComPort = True, .ComPort = "/dev/no-such-port", .TcpListenEnabled = True, .TcpListenPort = port, .Mutex = New Threading.Mutex}
         Assert.True(device.Open())
