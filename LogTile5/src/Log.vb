@@ -27,7 +27,7 @@ Public Class Log
 
 	Private mMetadataPositions(3) As Point
 
-	Private mSyncContect As WindowsFormsSynchronizationContext
+	Private mSyncContext As WindowsFormsSynchronizationContext
 
 	Public Property State() As StateEnum
 		Get
@@ -175,7 +175,7 @@ Public Class Log
 
 		End Try
 
-		mSyncContect.Send(
+		mSyncContext.Send(
 			Sub()
 				lblDABDesc.Visible = mDABEnabled
 				lblDAB.Visible = mDABEnabled
@@ -221,7 +221,7 @@ Public Class Log
 
 		' The constructor has to run on the UI thread. ReadLogConfiguration uses this context
 		' with Send, which blocks the worker until the label visibility has been applied.
-		mSyncContect = SynchronizationContext.Current
+		mSyncContext = SynchronizationContext.Current
 
 	End Sub
 
