@@ -299,15 +299,11 @@ Public Class USQLConnection
         Using cSQLBrowserService As New ServiceController
 
             Try
-                Dim lsMessage As String
-
-                lsMessage = "Checking SQL Server Browser state"
-                Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                Call Append("Checking SQL Server Browser state", DebugMode.Normal, DebugIndent.None)
                 cSQLBrowserService.ServiceName = "SQL Server Browser"
                 cSQLBrowserService.Refresh()
                 If cSQLBrowserService.Status = ServiceControllerStatus.Running Then bBrowserRunning = True
-                lsMessage = "SQL Server Browser state is " & cSQLBrowserService.Status.ToString
-                Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                Call Append("SQL Server Browser state is " & cSQLBrowserService.Status.ToString, DebugMode.Normal, DebugIndent.None)
             Catch ex As Exception
                 Call Append("Error checking SQL Server Browser state: " & ex.Message, DebugMode.Normal, DebugIndent.None)
             End Try
@@ -316,15 +312,11 @@ Public Class USQLConnection
             ' not running. The same controller is reused by renaming it and calling Refresh.
             If Not bBrowserRunning Then
                 Try
-                    Dim lsMessage As String
-
-                    lsMessage = "Checking SQLBrowser state"
-                    Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                    Call Append("Checking SQLBrowser state", DebugMode.Normal, DebugIndent.None)
                     cSQLBrowserService.ServiceName = "SQLBrowser"
                     cSQLBrowserService.Refresh()
                     If cSQLBrowserService.Status = ServiceControllerStatus.Running Then bBrowserRunning = True
-                    lsMessage = "SQL Server Browser state is " & cSQLBrowserService.Status.ToString
-                    Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                    Call Append("SQL Server Browser state is " & cSQLBrowserService.Status.ToString, DebugMode.Normal, DebugIndent.None)
                 Catch ex As Exception
                     Call Append("Error checking SQL Server Browser state: " & ex.Message, DebugMode.Normal, DebugIndent.None)
                 End Try
@@ -417,8 +409,7 @@ Public Class USQLConnection
                 sNewServer &= rowDataSource("InstanceName")
             End If
 
-            Dim lsMessage As String = "Found SQL instance " & sNewServer
-            Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+            Call Append("Found SQL instance " & sNewServer, DebugMode.Normal, DebugIndent.None)
 
             bOK = False
             ' With LocalOnly, a row is kept only when its ServerName equals this computer's name,

@@ -601,27 +601,22 @@ Public Class frmMain
         ___BRDebug.EnterMethod()
         Dim DataTable As Data.DataTable = Nothing
             Try
-                Dim msg As String
-
                 Dim mreDone As New Threading.ManualResetEvent(False)
 
                 Dim instanceEnumerator As SqlDataSourceEnumerator = SqlDataSourceEnumerator.Instance
 
                 Dim t As New Threading.Thread(
                     Sub()
-                        Dim threadMsg As String = "Enter Enumerate SQL Servers"
-                        ___BRDebug.Append(threadMsg)
+                        ___BRDebug.Append("Enter Enumerate SQL Servers")
                         Try
                             DataTable = instanceEnumerator.GetDataSources()
                         Catch ex As Exception
                             ' Where no server browsing is available (e.g. under Mono), the search finds nothing.
-                            threadMsg = "ERROR: " & ex.Message
-                            ___BRDebug.Append(threadMsg)
+                            ___BRDebug.Append("ERROR: " & ex.Message)
                             DataTable = New Data.DataTable
                         End Try
                         mreDone.Set()
-                        threadMsg = "Exit Enumerate SQL Servers"
-                        ___BRDebug.Append(threadMsg)
+                        ___BRDebug.Append("Exit Enumerate SQL Servers")
                     End Sub)
 
                 ' A background thread does not keep the process alive on exit, and the lowest
@@ -630,16 +625,14 @@ Public Class frmMain
                 t.Priority = Threading.ThreadPriority.Lowest
                 t.Start()
 
-                msg = "Waiting for enumeration thread..."
-                ___BRDebug.Append(msg)
+                ___BRDebug.Append("Waiting for enumeration thread...")
 
                 ' Waits in 500 ms slices until the enumeration thread signals.
                 Do Until mreDone.WaitOne(500)
                     Application.DoEvents()
                 Loop
 
-                msg = "Found " & DataTable.Rows.Count & " instances"
-                ___BRDebug.Append(msg)
+                ___BRDebug.Append("Found " & DataTable.Rows.Count & " instances")
 
                 For c As Integer = 0 To DataTable.Rows.Count - 1
                     ' Keeps rows whose ServerName is this computer's name, or ends with
@@ -656,15 +649,13 @@ Public Class frmMain
                             ' replaced.
                             If String.IsNullOrWhiteSpace(mLastConnectionStr) Then
                                 mLastConnectionStr = .ConnectionString & ";"
-                                msg = "Built: " & mLastConnectionStr
-                                ___BRDebug.Append(msg)
+                                ___BRDebug.Append("Built: " & mLastConnectionStr)
                             End If
                         End With
                     End If
                 Next
             Catch ex As Exception
-                Dim msg As String = "ERROR: " & ex.Message
-                ___BRDebug.Append(msg)
+                ___BRDebug.Append("ERROR: " & ex.Message)
             End Try
         DataTable?.Dispose()
         ___BRDebug.ExitMethod()
