@@ -223,12 +223,12 @@ Public Class USQLConnection
         InitializeComponent()
         ' Each item pairs the display text (Item1) with its SQLAuthMode value (Item2) for
         ' DisplayMember and ValueMember.
-        Dim ListIndex As Generic.List(Of Tuple(Of String, Integer)) = New Generic.List(Of Tuple(Of String, Integer))
+        Dim AuthModes As Generic.List(Of Tuple(Of String, Integer)) = New Generic.List(Of Tuple(Of String, Integer))
 
         ' Add any initialization after the InitializeComponent() call.
-        ListIndex.Add(New Tuple(Of String, Integer)("Windows Authentication", SQLConnSettings.SQLAuthMode.WindowsAuthentication))
-        ListIndex.Add(New Tuple(Of String, Integer)("SQL Server Authentication", SQLConnSettings.SQLAuthMode.SQLAuthentication))
-        comboAuthentication.DataSource = ListIndex
+        AuthModes.Add(New Tuple(Of String, Integer)("Windows Authentication", SQLConnSettings.SQLAuthMode.WindowsAuthentication))
+        AuthModes.Add(New Tuple(Of String, Integer)("SQL Server Authentication", SQLConnSettings.SQLAuthMode.SQLAuthentication))
+        comboAuthentication.DataSource = AuthModes
         comboAuthentication.DisplayMember = "Item1"
         comboAuthentication.ValueMember = "Item2"
         comboAuthentication.SelectedValue = SQLConnSettings.SQLAuthMode.WindowsAuthentication
@@ -354,7 +354,7 @@ Public Class USQLConnection
     Public Function EnumerateSQLServers(ByRef LocalOnly As Boolean) As List(Of String)
 
         Dim bOK As Boolean
-        Dim mdtDataSources As DataTable = Nothing
+        Dim dtDataSources As DataTable = Nothing
         Dim ServerList As New Generic.List(Of String)
         Dim SQLEnumEvent As New Threading.ManualResetEvent(False)
 
@@ -370,12 +370,12 @@ Public Class USQLConnection
         Dim ThreadExec = New Threading.Thread(
                 Sub()
                     Try
-                        mdtDataSources = mEnumerator.GetDataSources()
+                        dtDataSources = mEnumerator.GetDataSources()
                     Catch ex As Exception
                         ' A search that fails (network, rights, or no server browsing as under Mono)
                         ' finds no servers, and the wait below ends.
                         Call Append("Error enumerating SQL Server instances: " & ex.Message, DebugMode.Normal, DebugIndent.None)
-                        mdtDataSources = New DataTable
+                        dtDataSources = New DataTable
                     End Try
                     SQLEnumEvent.Set()
                 End Sub
@@ -386,14 +386,14 @@ Public Class USQLConnection
 
         ' Polls in 250 ms slices until the worker thread has stored the table, pumping window
         ' messages between waits so the form keeps painting and the searching label stays visible.
-        While mdtDataSources Is Nothing
+        While dtDataSources Is Nothing
 
             Call SQLEnumEvent.WaitOne(250)
             System.Windows.Forms.Application.DoEvents()
 
         End While
 
-        For Each rowDataSource As DataRow In mdtDataSources.Rows
+        For Each rowDataSource As DataRow In dtDataSources.Rows
 
             Dim sNewServer As String = ""
 
@@ -431,7 +431,7 @@ Public Class USQLConnection
         lblSearchingSQL.Visible = False
 
         ' The table is disposed once its rows have been copied into strings.
-        If mdtDataSources IsNot Nothing Then mdtDataSources.Dispose()
+        If dtDataSources IsNot Nothing Then dtDataSources.Dispose()
         SQLEnumEvent.Dispose()
 
         Me.Cursor = Cursors.Default

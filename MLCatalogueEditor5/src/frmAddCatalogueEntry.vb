@@ -12,14 +12,14 @@ Public Class frmAddCatalogueEntry
         cmdSelectAll.Enabled = lvwItems.Items.Count <> 0
         cmdUnselectAll.Enabled = lvwItems.Items.Count <> 0
 
-        Dim OK1 = False
+        Dim AnyChecked = False
         For Each Item As ListViewItem In lvwItems.Items
             If Item.Checked Then
-                OK1 = True
+                AnyChecked = True
                 Exit For
             End If
         Next
-        cmdOK.Enabled = OK1
+        cmdOK.Enabled = AnyChecked
     End Sub
 
     Private Sub cmdSelectAll_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdSelectAll.Click
@@ -57,16 +57,16 @@ Public Class frmAddCatalogueEntry
             EnableButtons()
             Me.Cursor = Cursors.WaitCursor
 
-            Dim Err1 As String = ""
-            If Not QuickOpen(mySQLConn, 7000, Err1) Then
+            Dim ErrorText As String = ""
+            If Not QuickOpen(mySQLConn, 7000, ErrorText) Then
                 Me.Cursor = Cursors.Default
                 ' An empty error text on failure is reported as a timeout.
-                If Err1.Length Then
-                    Err1 = "An error occurred while attempting to connect: " & StrDup(2, Environment.NewLine) & Err1
+                If ErrorText.Length Then
+                    ErrorText = "An error occurred while attempting to connect: " & StrDup(2, Environment.NewLine) & ErrorText
                 Else
-                    Err1 = "A timeout occurred attempting to connect to the specified SQL Server."
+                    ErrorText = "A timeout occurred attempting to connect to the specified SQL Server."
                 End If
-                MessageBox.Show(New Form() With {.TopMost = True}, Err1, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(New Form() With {.TopMost = True}, ErrorText, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 ' The list was already cleared, so this exit leaves Select All, Unselect All and
                 ' OK disabled.
                 Exit Sub
@@ -80,16 +80,16 @@ Public Class frmAddCatalogueEntry
                 Using mySQLCommand As New SqlCommand(ExecCommand, mySQLConn)
                     Using MyReader As SqlDataReader = mySQLCommand.ExecuteReader
                         Do While MyReader.Read
-                            Dim Catalogue = New CatalogueEntry
-                            Catalogue.ClientOverridePath = MyReader("RootDirectory") & ""
+                            Dim Entry = New CatalogueEntry
+                            Entry.ClientOverridePath = MyReader("RootDirectory") & ""
                             ' This is the connection string with the initial catalogue already
                             ' cleared, not the text as typed.
-                            Catalogue.ConnectionStr = mySQLConn.ConnectionString
-                            Catalogue.ID = MyReader("ID")
-                            Catalogue.Name = MyReader("Name") & ""
-                            Dim NewItem = New ListViewItem(Catalogue.Name)
+                            Entry.ConnectionStr = mySQLConn.ConnectionString
+                            Entry.ID = MyReader("ID")
+                            Entry.Name = MyReader("Name") & ""
+                            Dim NewItem = New ListViewItem(Entry.Name)
                             ' The Tag carries the log ID; the item text is only the name.
-                            NewItem.Tag = Catalogue.ID
+                            NewItem.Tag = Entry.ID
                             lvwItems.Items.Add(NewItem)
                             FoundItems = True
                         Loop

@@ -49,7 +49,7 @@ Public Class frmEdit
                 End Sub)
   End Sub
 
-  Private Sub TextBox1_GotFocus(sender As Object, e As System.EventArgs) Handles txtName.GotFocus
+  Private Sub txtName_GotFocus(sender As Object, e As System.EventArgs) Handles txtName.GotFocus
     BeginInvoke(Sub()
                   txtName.SelectAll()
                 End Sub)
@@ -102,15 +102,15 @@ Public Class frmEdit
   End Sub
 
   Private Sub cmdBrowseSQL_Click(sender As System.Object, e As System.EventArgs) Handles cmdBrowseSQL.Click
-    Using sql As New FrmSqlBrowser
+    Using FrmSql As New FrmSqlBrowser
       Dim sqlconnsettings As New SQLConnSettings()
-      sql.Icon = Me.Icon
-      sql.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
+      FrmSql.Icon = Me.Icon
+      FrmSql.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
       sqlconnsettings.AdvancedSettingsString = Me.mItem.ConnectionStr
       sqlconnsettings.SQLEnabled = True
-      sql.ctlConnection.ConnectionSettings = sqlconnsettings
-      If (sql.ShowDialog(Me) = DialogResult.OK) Then
-        sql.ctlConnection.UpdateConnectionSettings()
+      FrmSql.ctlConnection.ConnectionSettings = sqlconnsettings
+      If (FrmSql.ShowDialog(Me) = DialogResult.OK) Then
+        FrmSql.ctlConnection.UpdateConnectionSettings()
         Me.txtSQLConnection.Text = sqlconnsettings.AdvancedSettingsString
       End If
     End Using

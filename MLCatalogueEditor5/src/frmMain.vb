@@ -134,8 +134,8 @@ Public Class frmMain
         Dim ret As Boolean = False
 
         Dim conBuilder As New System.Data.SqlClient.SqlConnectionStringBuilder(Connection)
-        For Each Iitem As MLCore5.Catalogue.CatalogueEntry In mCatalogue.Items
-            If Not Iitem.Equals(item) AndAlso Iitem.ID = ID AndAlso New System.Data.SqlClient.SqlConnectionStringBuilder(Iitem.ConnectionStr).EquivalentTo(conBuilder) Then
+        For Each existing As MLCore5.Catalogue.CatalogueEntry In mCatalogue.Items
+            If Not existing.Equals(item) AndAlso existing.ID = ID AndAlso New System.Data.SqlClient.SqlConnectionStringBuilder(existing.ConnectionStr).EquivalentTo(conBuilder) Then
                 ret = True
                 Exit For
             End If
