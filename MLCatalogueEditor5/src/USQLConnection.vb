@@ -397,14 +397,14 @@ Public Class USQLConnection
 
             Dim sNewServer As String = ""
 
-            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("ServerName"), String)) Then
+            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("ServerName")) Then
                 sNewServer = rowDataSource("ServerName")
             End If
 
             ' The backslash is added only when a server part exists. ServerName "STUDIO1" with
             ' InstanceName "SQLEXPRESS" gives "STUDIO1\SQLEXPRESS"; a default instance gives
             ' "STUDIO1".
-            If Not IsDBNull(rowDataSource("InstanceName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("InstanceName"), String)) Then
+            If Not IsDBNull(rowDataSource("InstanceName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("InstanceName")) Then
                 If Not String.IsNullOrWhiteSpace(sNewServer) Then sNewServer &= "\"
                 sNewServer &= rowDataSource("InstanceName")
             End If
@@ -415,7 +415,7 @@ Public Class USQLConnection
             ' With LocalOnly, a row is kept only when its ServerName equals this computer's name,
             ' compared case-insensitively. A row with a blank ServerName is kept only when
             ' LocalOnly is False.
-            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("ServerName"), String)) AndAlso rowDataSource("ServerName").ToString.ToUpper = My.Computer.Name.ToUpper Then
+            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("ServerName")) AndAlso rowDataSource("ServerName").ToString.ToUpper = My.Computer.Name.ToUpper Then
                 bOK = True
             ElseIf Not LocalOnly Then
                 bOK = True

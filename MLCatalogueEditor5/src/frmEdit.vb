@@ -32,7 +32,7 @@ Public Class frmEdit
           chkClientOverride_CheckedChanged(chkClientOverride, EventArgs.Empty)
           ' Val gives 0 for empty or non-numeric ID text. The default path is written into the
           ' entry at once, not on OK.
-          Me.mItem.ClientOverridePath = Catalogue.GetLogRootDirectory(mItem.ConnectionStr, CInt(Val(txtID.Text)))
+          Me.mItem.ClientOverridePath = Catalogue.GetLogRootDirectory(mItem.ConnectionStr, Val(txtID.Text))
 
         End If
         txtOverridePath.Text = mItem.ClientOverridePath
