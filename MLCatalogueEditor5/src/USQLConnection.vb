@@ -223,12 +223,12 @@ Public Class USQLConnection
         InitializeComponent()
         ' Each item pairs the display text (Item1) with its SQLAuthMode value (Item2) for
         ' DisplayMember and ValueMember.
-        Dim ListIndex As Generic.List(Of Tuple(Of String, Integer)) = New Generic.List(Of Tuple(Of String, Integer))
+        Dim AuthModes As Generic.List(Of Tuple(Of String, Integer)) = New Generic.List(Of Tuple(Of String, Integer))
 
         ' Add any initialization after the InitializeComponent() call.
-        ListIndex.Add(New Tuple(Of String, Integer)("Windows Authentication", SQLConnSettings.SQLAuthMode.WindowsAuthentication))
-        ListIndex.Add(New Tuple(Of String, Integer)("SQL Server Authentication", SQLConnSettings.SQLAuthMode.SQLAuthentication))
-        comboAuthentication.DataSource = ListIndex
+        AuthModes.Add(New Tuple(Of String, Integer)("Windows Authentication", SQLConnSettings.SQLAuthMode.WindowsAuthentication))
+        AuthModes.Add(New Tuple(Of String, Integer)("SQL Server Authentication", SQLConnSettings.SQLAuthMode.SQLAuthentication))
+        comboAuthentication.DataSource = AuthModes
         comboAuthentication.DisplayMember = "Item1"
         comboAuthentication.ValueMember = "Item2"
         comboAuthentication.SelectedValue = SQLConnSettings.SQLAuthMode.WindowsAuthentication
@@ -299,15 +299,11 @@ Public Class USQLConnection
         Using cSQLBrowserService As New ServiceController
 
             Try
-                Dim lsMessage As String
-
-                lsMessage = "Checking SQL Server Browser state"
-                Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                Call Append("Checking SQL Server Browser state", DebugMode.Normal, DebugIndent.None)
                 cSQLBrowserService.ServiceName = "SQL Server Browser"
                 cSQLBrowserService.Refresh()
                 If cSQLBrowserService.Status = ServiceControllerStatus.Running Then bBrowserRunning = True
-                lsMessage = "SQL Server Browser state is " & cSQLBrowserService.Status.ToString
-                Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                Call Append("SQL Server Browser state is " & cSQLBrowserService.Status.ToString, DebugMode.Normal, DebugIndent.None)
             Catch ex As Exception
                 Call Append("Error checking SQL Server Browser state: " & ex.Message, DebugMode.Normal, DebugIndent.None)
             End Try
@@ -316,15 +312,11 @@ Public Class USQLConnection
             ' not running. The same controller is reused by renaming it and calling Refresh.
             If Not bBrowserRunning Then
                 Try
-                    Dim lsMessage As String
-
-                    lsMessage = "Checking SQLBrowser state"
-                    Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                    Call Append("Checking SQLBrowser state", DebugMode.Normal, DebugIndent.None)
                     cSQLBrowserService.ServiceName = "SQLBrowser"
                     cSQLBrowserService.Refresh()
                     If cSQLBrowserService.Status = ServiceControllerStatus.Running Then bBrowserRunning = True
-                    lsMessage = "SQL Server Browser state is " & cSQLBrowserService.Status.ToString
-                    Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+                    Call Append("SQL Server Browser state is " & cSQLBrowserService.Status.ToString, DebugMode.Normal, DebugIndent.None)
                 Catch ex As Exception
                     Call Append("Error checking SQL Server Browser state: " & ex.Message, DebugMode.Normal, DebugIndent.None)
                 End Try
@@ -362,7 +354,7 @@ Public Class USQLConnection
     Public Function EnumerateSQLServers(ByRef LocalOnly As Boolean) As List(Of String)
 
         Dim bOK As Boolean
-        Dim mdtDataSources As DataTable = Nothing
+        Dim dtDataSources As DataTable = Nothing
         Dim ServerList As New Generic.List(Of String)
         Dim SQLEnumEvent As New Threading.ManualResetEvent(False)
 
@@ -378,12 +370,12 @@ Public Class USQLConnection
         Dim ThreadExec = New Threading.Thread(
                 Sub()
                     Try
-                        mdtDataSources = mEnumerator.GetDataSources()
+                        dtDataSources = mEnumerator.GetDataSources()
                     Catch ex As Exception
                         ' A search that fails (network, rights, or no server browsing as under Mono)
                         ' finds no servers, and the wait below ends.
                         Call Append("Error enumerating SQL Server instances: " & ex.Message, DebugMode.Normal, DebugIndent.None)
-                        mdtDataSources = New DataTable
+                        dtDataSources = New DataTable
                     End Try
                     SQLEnumEvent.Set()
                 End Sub
@@ -394,37 +386,36 @@ Public Class USQLConnection
 
         ' Polls in 250 ms slices until the worker thread has stored the table, pumping window
         ' messages between waits so the form keeps painting and the searching label stays visible.
-        While mdtDataSources Is Nothing
+        While dtDataSources Is Nothing
 
             Call SQLEnumEvent.WaitOne(250)
             System.Windows.Forms.Application.DoEvents()
 
         End While
 
-        For Each rowDataSource As DataRow In mdtDataSources.Rows
+        For Each rowDataSource As DataRow In dtDataSources.Rows
 
             Dim sNewServer As String = ""
 
-            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("ServerName"), String)) Then
+            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("ServerName")) Then
                 sNewServer = rowDataSource("ServerName")
             End If
 
             ' The backslash is added only when a server part exists. ServerName "STUDIO1" with
             ' InstanceName "SQLEXPRESS" gives "STUDIO1\SQLEXPRESS"; a default instance gives
             ' "STUDIO1".
-            If Not IsDBNull(rowDataSource("InstanceName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("InstanceName"), String)) Then
+            If Not IsDBNull(rowDataSource("InstanceName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("InstanceName")) Then
                 If Not String.IsNullOrWhiteSpace(sNewServer) Then sNewServer &= "\"
                 sNewServer &= rowDataSource("InstanceName")
             End If
 
-            Dim lsMessage As String = "Found SQL instance " & sNewServer
-            Call Append(lsMessage, DebugMode.Normal, DebugIndent.None)
+            Call Append("Found SQL instance " & sNewServer, DebugMode.Normal, DebugIndent.None)
 
             bOK = False
             ' With LocalOnly, a row is kept only when its ServerName equals this computer's name,
             ' compared case-insensitively. A row with a blank ServerName is kept only when
             ' LocalOnly is False.
-            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(CType(rowDataSource("ServerName"), String)) AndAlso rowDataSource("ServerName").ToString.ToUpper = My.Computer.Name.ToUpper Then
+            If Not IsDBNull(rowDataSource("ServerName")) AndAlso Not String.IsNullOrWhiteSpace(rowDataSource("ServerName")) AndAlso rowDataSource("ServerName").ToString.ToUpper = My.Computer.Name.ToUpper Then
                 bOK = True
             ElseIf Not LocalOnly Then
                 bOK = True
@@ -440,7 +431,7 @@ Public Class USQLConnection
         lblSearchingSQL.Visible = False
 
         ' The table is disposed once its rows have been copied into strings.
-        If mdtDataSources IsNot Nothing Then mdtDataSources.Dispose()
+        If dtDataSources IsNot Nothing Then dtDataSources.Dispose()
         SQLEnumEvent.Dispose()
 
         Me.Cursor = Cursors.Default
