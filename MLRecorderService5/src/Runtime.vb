@@ -9,7 +9,7 @@ Public Class Runtime : Implements IDisposable
     Private _deleteLogsMutex As New Threading.Mutex(False)
     Private _clearNetCacheMutex As New Threading.Mutex(False)
     Private _deleteDebugsMutex As New Threading.Mutex(False)
-    Private mEvent As New Threading.ManualResetEvent(True)
+    Private mStoppedEvent As New Threading.ManualResetEvent(True)
 
     Private mConnStr As String = String.Empty
     Private WithEvents mLogs As New List(Of RuntimeStream)
@@ -75,8 +75,8 @@ Public Class Runtime : Implements IDisposable
         BRDebug.Append(tmpStr)
         LoadLogs()
 
-        ' mEvent stays reset while running, and Stop sets it again.
-        mEvent.Reset()
+        ' mStoppedEvent stays reset while running, and Stop sets it again.
+        mStoppedEvent.Reset()
         mbRunning = True
 
         tmpStr = "Initialising Log Processor Manager"
@@ -132,7 +132,7 @@ Public Class Runtime : Implements IDisposable
 
         ' The processor timer only exists once Start has read the settings.
         mLogProcessorTimer?.Stop()
-        mEvent.Set()
+        mStoppedEvent.Set()
 
         [Stop] = True
         BRDebug.ExitMethod()
@@ -398,7 +398,7 @@ returnValue:
                 Dim rnd As New Random
                 ' A value from 3000 to 5000 is passed to each stream. For example, NextDouble 0.25
                 ' gives 3500.
-                Dim pause As Integer = ToRange(3000 + 2000 * rnd.NextDouble, 3000, 5000)
+                Dim recordCacheSizeMs As Integer = ToRange(3000 + 2000 * rnd.NextDouble, 3000, 5000)
                 Dim query As String = "USE MyriadLogging;SELECT ID,[Name],[StreamType],[RootDirectory] FROM [Log] WHERE [RequestedState] <> " & LogState.Deleted & " AND ID=" & ID
 
                 Using comm As New System.Data.SqlClient.SqlCommand(query, conn)
@@ -457,7 +457,7 @@ returnValue:
                                                          dr.Item("Name") & "",
                                                          dr.Item("RootDirectory") & "",
                                                          Val(dr.Item("StreamType")),
-                                                         pause)
+                                                         recordCacheSizeMs)
                                 Log.Initialise()
                                 Dim db As New SQLDatabase(mConnStr)
                                 ' Autostart defaults to on when the log has no General.Autostart
@@ -557,19 +557,19 @@ returnValue:
         ' Runs on a background thread so the comms call returns at once. The log is only marked
         ' Deleted here; its files and rows are removed later by DeleteLogs on the processor timer.
         With New Threading.Thread(Sub()
-                                      Dim tmpLog As RuntimeStream = Nothing
+                                      Dim deletedLog As RuntimeStream = Nothing
                                       For Each log In mLogs
                                           If log.ID = logId Then
-                                              tmpLog = log
+                                              deletedLog = log
                                               log.Stop()
                                               Exit For
                                           End If
                                       Next
                                       ' If the log is not loaded in this service, nothing is
                                       ' marked as deleted.
-                                      If tmpLog IsNot Nothing Then
-                                          mLogs.Remove(tmpLog)
-                                          tmpLog.Dispose()
+                                      If deletedLog IsNot Nothing Then
+                                          mLogs.Remove(deletedLog)
+                                          deletedLog.Dispose()
 
                                           ' Remove any processor null-ing it's reference to the Log, and remove the log from the list...
                                           For index = _processors.Count - 1 To 0 Step -1
@@ -626,7 +626,7 @@ returnValue:
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
-                mEvent?.Dispose()
+                mStoppedEvent?.Dispose()
                 mLogProcessorTimer?.Dispose()
                 mDiskSpaceTimer?.Dispose()
                 _deleteLogsMutex?.Dispose()
@@ -656,7 +656,7 @@ returnValue:
         Dim deviceLogCount As Integer
         Dim networkLogCount As Integer
         '   Enumerate logs
-        Dim driveIdSets As New Dictionary(Of String, Long)
+        Dim driveSizes As New Dictionary(Of String, Long)
         Dim index As Integer = 1
         For Each log In Me.mLogs
 
@@ -709,8 +709,8 @@ returnValue:
             '   Drive sizes
             Dim rootDrive As String = stream.RootDirectory.Substring(0, 1)
             Dim di = My.Computer.FileSystem.GetDriveInfo(rootDrive)
-            If Not driveIdSets.ContainsKey(rootDrive) Then driveIdSets(rootDrive) = 0
-            driveIdSets(rootDrive) += di.TotalSize
+            If Not driveSizes.ContainsKey(rootDrive) Then driveSizes(rootDrive) = 0
+            driveSizes(rootDrive) += di.TotalSize
 
             TrackingClass.AppMetrics.TrackEvent($"Logging.Log{index}.Settings", Nothing, eventMetrics)
             index += 1
@@ -723,7 +723,7 @@ returnValue:
         eventMetrics("soundcardLogsCount") = deviceLogCount
         eventMetrics("streamingLogsCount") = networkLogCount
         eventMetrics("hardwareServersCount") = db.GetHardwareServers().Count
-        eventMetrics("totalDiskSpace") = driveIdSets.Values.Sum
+        eventMetrics("totalDiskSpace") = driveSizes.Values.Sum
         TrackingClass.AppMetrics.TrackEvent("Logging.Statistics", Nothing, eventMetrics)
 
         mLastLogTrackingSent = Now
@@ -1102,13 +1102,13 @@ returnValue:
     Private Sub CheckDatabaseSize()
         BRDebug.EnterMethod()
 
-        Dim maxDataFileSizeMb As Decimal = Decimal.Zero
-        Dim maxLogFileSizeMb As Decimal = Decimal.Zero
-        Dim maxTotalFileSizeMb As Decimal = Decimal.Zero
+        Dim dataFileSizeMb As Decimal = Decimal.Zero
+        Dim logFileSizeMb As Decimal = Decimal.Zero
+        Dim totalFileSizeMb As Decimal = Decimal.Zero
         Dim thresholdMb As Decimal = 1024
         Try
 
-            '   Get the maximum file sizes
+            '   Get the file sizes
             '   --------------------------
             Dim queries = <Command>
                     USE <%= "MyriadLogging" %>;
@@ -1127,9 +1127,9 @@ returnValue:
                 Using comm As New System.Data.SqlClient.SqlCommand(queries.Value, conn)
                     Using dr = comm.ExecuteReader
                         If dr.Read Then
-                            maxDataFileSizeMb = Val(dr("row_size_mb") & "")
-                            maxLogFileSizeMb = Val(dr("log_size_mb") & "")
-                            maxTotalFileSizeMb = Val(dr("total_size_mb") & "")
+                            dataFileSizeMb = Val(dr("row_size_mb") & "")
+                            logFileSizeMb = Val(dr("log_size_mb") & "")
+                            totalFileSizeMb = Val(dr("total_size_mb") & "")
                         End If
                     End Using
                 End Using
@@ -1140,9 +1140,9 @@ returnValue:
 
             ' Exceeding the threshold with any one of the three sizes is enough to send the
             ' warning. The threshold defaults to 1024 MB.
-            If maxTotalFileSizeMb > thresholdMb Or maxLogFileSizeMb > thresholdMb Or maxDataFileSizeMb > thresholdMb Then
+            If totalFileSizeMb > thresholdMb Or logFileSizeMb > thresholdMb Or dataFileSizeMb > thresholdMb Then
                 Dim diagnosticStr As String = "The database file sizes for the Myriad Logging v5 database are listed below.  The database data file or the database log file may have become too large.<br/><br/>"
-                diagnosticStr &= String.Format("Database data file size (Mb): {1}{1}{2}{0}{0}Database log file size (Mb): {1}{1}{3}{0}{0}Total file sizes (Mb): {1}{1}{4}{0}{0}", "<br/>", "&nbsp;", maxDataFileSizeMb, maxLogFileSizeMb, maxTotalFileSizeMb)
+                diagnosticStr &= String.Format("Database data file size (Mb): {1}{1}{2}{0}{0}Database log file size (Mb): {1}{1}{3}{0}{0}Total file sizes (Mb): {1}{1}{4}{0}{0}", "<br/>", "&nbsp;", dataFileSizeMb, logFileSizeMb, totalFileSizeMb)
                 With New Email(mConnStr)
                     .Subject = "Database size warning"
                     .EnabledSettingName = "Application.EnableEmail.DatabaseSize"
@@ -1391,8 +1391,8 @@ returnValue:
 
             If infoErrors.Count Then
                 sb.Append("<p></p>")
-                For Each error1 In infoErrors
-                    sb.Append($"<font style='color:blue'>ERROR</font>&nbsp;&nbsp;Free space on drive {error1.Item1} could not be read:&nbsp;&nbsp;{error1.Item2}<br/><br/>")
+                For Each infoError In infoErrors
+                    sb.Append($"<font style='color:blue'>ERROR</font>&nbsp;&nbsp;Free space on drive {infoError.Item1} could not be read:&nbsp;&nbsp;{infoError.Item2}<br/><br/>")
                 Next
             End If
             With New GaldeLio.MLCore5.Email(mConnStr)
