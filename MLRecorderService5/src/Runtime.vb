@@ -89,7 +89,7 @@ Public Class Runtime : Implements IDisposable
 
             Using conn As New System.Data.SqlClient.SqlConnection(mConnStr)
                 conn.Open()
-                timerInterval = ToRange(CInt(Val(ReadSettingFromDatabase(conn, "LogProcessor.Interval", 1))), 1, 60)
+                timerInterval = ToRange(ReadSettingFromDatabase(conn, "LogProcessor.Interval", 1), 1, 60)
             End Using
         Catch ex As Exception
             tmpStr = "Error reading log processor timer params:" & ex.Message
@@ -351,7 +351,6 @@ returnValue:
 
         Try
             '   Load the streams in the application
-            Dim logs As New List(Of RuntimeStream)
 
             Using conn As New System.Data.SqlClient.SqlConnection(mConnStr)
                 conn.Open()
@@ -828,10 +827,10 @@ returnValue:
                 Try
                     Using conn As New System.Data.SqlClient.SqlConnection(mConnStr)
                         conn.Open()
-                        extensions = DatabaseFn.ReadSettingFromDatabase(conn, "LogProcessor.ClearCacheExtensions", "mp3|wav|wma|aac|dat").ToString.Split("|")
+                        extensions = DatabaseFn.ReadSettingFromDatabase(conn, "LogProcessor.ClearCacheExtensions", "mp3|wav|wma|aac|dat").Split("|")
                         Dim frequency As Integer = DatabaseFn.ReadSettingFromDatabase(Of Integer)(conn, "LogProcessor.ClearCacheFrequency", 5)
                         ' The age is clamped to 5 to 60 minutes.
-                        clearAfterMinutes = ToRange(CInt(Val(frequency)), 5, 60)
+                        clearAfterMinutes = ToRange(frequency, 5, 60)
                         paths.Add(DatabaseFn.ReadSettingFromDatabase(conn, "LogProcessor.CachePath", ""))
                     End Using
                     For ptr = 0 To extensions.GetUpperBound(0)
@@ -845,7 +844,7 @@ returnValue:
                     Dim tmpStr = "Extensions are: " & Join(extensions, ",") & "; age is " & clearAfterMinutes
                     BRDebug.Append(tmpStr)
                     Try
-                        paths.Add((System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)))
+                        paths.Add(System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache))
                     Catch ex As Exception
                         tmpStr = "SpecialFolder InternetCache error:" & ex.Message
                         BRDebug.Append(tmpStr)
@@ -1180,10 +1179,10 @@ returnValue:
                 conn.Open()
 
                 ' The interval is clamped to 1 to 60 minutes. For example, 5 gives 300000 ms.
-                timerInterval = ToRange(CInt(Val(ReadSettingFromDatabase(conn, "LogProcessor.Interval", 2))), 1, 60)
+                timerInterval = ToRange(ReadSettingFromDatabase(conn, "LogProcessor.Interval", 2), 1, 60)
                 ' Clamped to 1 to 20. Without a stored setting the value is 20.
-                _maxProcessors = ToRange(CInt(Val(ReadSettingFromDatabase(conn, "LogProcessor.ConcurrentProcessors", 20))), 1, 20)
-                Select Case CInt(Val(ReadSettingFromDatabase(conn, "LogProcessor.Priority", 2)))
+                _maxProcessors = ToRange(ReadSettingFromDatabase(conn, "LogProcessor.ConcurrentProcessors", 20), 1, 20)
+                Select Case ReadSettingFromDatabase(conn, "LogProcessor.Priority", 2)
                     Case 3 : _logProcessorPriority = Threading.ThreadPriority.AboveNormal
                     Case 1 : _logProcessorPriority = Threading.ThreadPriority.BelowNormal
                     Case 2 : _logProcessorPriority = Threading.ThreadPriority.Normal
@@ -1304,12 +1303,12 @@ returnValue:
         Using conn As New System.Data.SqlClient.SqlConnection(mConnStr)
             conn.Open()
             '   Get email settings.
-            sendEmail = Val(ReadSettingFromDatabase(Of Integer)(conn, "Application.EnableEmail.LowDiskSpace", -1)) <> 0
-            sendStopEmail = Val(ReadSettingFromDatabase(Of Integer)(conn, "Application.EnableEmail.LogsStoppedLowDiskSpace", -1)) <> 0
+            sendEmail = ReadSettingFromDatabase(Of Integer)(conn, "Application.EnableEmail.LowDiskSpace", -1) <> 0
+            sendStopEmail = ReadSettingFromDatabase(Of Integer)(conn, "Application.EnableEmail.LogsStoppedLowDiskSpace", -1) <> 0
 
             disks = Split(ReadSettingFromDatabase(conn, "DiskSpace.Disks", ""), ",")
             ' The threshold is in MB, from 500 to the largest value whose bytes still fit in a Long.
-            threshold = ToRange(CLng(Val(ReadSettingFromDatabase(Of Long)(conn, "DiskSpace.Threshold", 500))), 500, 8796093022207)
+            threshold = ToRange(ReadSettingFromDatabase(Of Long)(conn, "DiskSpace.Threshold", 500), 500, 8796093022207)
         End Using
 
         Dim disksToCheck As New List(Of String)
