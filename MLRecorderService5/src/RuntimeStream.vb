@@ -74,13 +74,13 @@ Public Class RuntimeStream
 
     Private mbRequestHardwareStates As Boolean
 
-    Public Sub New(ByVal connStr As String, ByRef logID As Integer, ByRef Name As String, ByVal RootDir As String, ByVal iType As LoggingAudioFormat.StreamType, ByRef recordCacheSizeMs As Integer)
+    Public Sub New(ByVal connStr As String, ByRef logID As Integer, ByRef Name As String, ByVal RootDir As String, ByVal streamType As LoggingAudioFormat.StreamType, ByRef recordCacheSizeMs As Integer)
         ___BRDebug.EnterMethod(DebugMode.Normal)
         mConnStr = connStr
         mRecordCacheSizeMs = recordCacheSizeMs
 
         Me.Name = Name
-        Me.Type = iType
+        Me.Type = streamType
         Me.mLogID = logID
         Me.RootDirectory = RootDir
 
@@ -398,7 +398,7 @@ Public Class RuntimeStream
         Return mCommunicationsManager.GetRuntimeToRecorderClient(mLogID, mRecorderConnection)
     End Function
 
-    Private Sub mclsComms_RuntimeRecorder_OnConnect() Handles mCommunicationsManager.RuntimeRecorder_OnConnect
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnConnect() Handles mCommunicationsManager.RuntimeRecorder_OnConnect
         State = LogState.Running
 
         'Need to get Hardware States
@@ -406,11 +406,11 @@ Public Class RuntimeStream
 
     End Sub
 
-    Private Sub mclsComms_RuntimeRecorder_OnDisconnect() Handles mCommunicationsManager.RuntimeRecorder_OnDisconnect
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnDisconnect() Handles mCommunicationsManager.RuntimeRecorder_OnDisconnect
         State = LogState.Stopped
     End Sub
 
-    Private Sub mclsComms_RuntimeRecorder_OnHardwareEvents(sender As Object, e As GenericEventArgs(Of Tuple(Of Date, HardwareServiceCore5.HardwareEventArgs))) Handles mCommunicationsManager.RuntimeRecorder_OnHardwareEvents
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnHardwareEvents(sender As Object, e As GenericEventArgs(Of Tuple(Of Date, HardwareServiceCore5.HardwareEventArgs))) Handles mCommunicationsManager.RuntimeRecorder_OnHardwareEvents
         If mbUIConnected Then
             Try
                 mUIServerCallback.HardwareEvents(e)
@@ -422,7 +422,7 @@ Public Class RuntimeStream
         End If
     End Sub
 
-    Private Sub mclsComms_RuntimeRecorder_OnMetadataChanged(sender As Object, e As GenericEventArgs(Of String)) Handles mCommunicationsManager.RuntimeRecorder_OnMetadataChanged
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnMetadataChanged(sender As Object, e As GenericEventArgs(Of String)) Handles mCommunicationsManager.RuntimeRecorder_OnMetadataChanged
         ___BRDebug.EnterMethod(DebugMode.Normal)
         Console.WriteLine("Log " & Name & " metadata changed: " & e.Data)
         mCurrentMetadata = e.Data
@@ -437,7 +437,7 @@ Public Class RuntimeStream
         ___BRDebug.ExitMethod(DebugMode.Normal)
     End Sub
 
-    Private Sub mclsComms_RuntimeRecorder_OnNewSegmentRecorded(sender As Object, e As GenericEventArgs(Of String)) Handles mCommunicationsManager.RuntimeRecorder_OnNewSegmentRecorded
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnNewSegmentRecorded(sender As Object, e As GenericEventArgs(Of String)) Handles mCommunicationsManager.RuntimeRecorder_OnNewSegmentRecorded
         Console.WriteLine("New Segment: " & e.Data)
         mLastSegmentTime = Date.Now
         Dim msg As String = Now.ToFixedFormat(DateFormatEnum.dfYYYYMMDDHHMMSS) & " recorded " & RelativePathFromSegmentPath(RootDirectory, e.Data)
@@ -452,7 +452,7 @@ Public Class RuntimeStream
         End If
     End Sub
 
-    Private Sub mclsComms_RuntimeRecorder_OnRecorderEvent(sender As Object, e As GenericEventArgs(Of Tuple(Of Date, String))) Handles mCommunicationsManager.RuntimeRecorder_OnRecorderEvent
+    Private Sub mCommunicationsManager_RuntimeRecorder_OnRecorderEvent(sender As Object, e As GenericEventArgs(Of Tuple(Of Date, String))) Handles mCommunicationsManager.RuntimeRecorder_OnRecorderEvent
         Dim msg As String = e.Data.Item1.ToFixedFormat(DateFormatEnum.dfYYYYMMDDHHMMSS) & " " & e.Data.Item2
         AddMessage(msg)
     End Sub
@@ -552,13 +552,13 @@ Public Class RuntimeStream
             Me.mConsolePath &= "MLRecorderInstance5.exe"
 
             If Not ___BRGeneral.CheckFileExists(Me.mConsolePath) Then
-                Using pOut As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\GaldeLio\Myriad Logging v5\Server", False)
-                    If pOut Is Nothing Then
+                Using serverKey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\GaldeLio\Myriad Logging v5\Server", False)
+                    If serverKey Is Nothing Then
                         Me.State = LogState.Stopped
                         ___BRDebug.Append("Failed to read ConsolePath from registry")
                         Return
                     Else
-                        Me.mConsolePath = pOut.GetValue("ConsolePath", "") & "MLRecorderInstance5.exe"
+                        Me.mConsolePath = serverKey.GetValue("ConsolePath", "") & "MLRecorderInstance5.exe"
                         If Not ___BRGeneral.CheckFileExists(Me.mConsolePath) Then
                             Me.State = LogState.Stopped
                             ___BRDebug.ExitMethod(DebugMode.Normal)
@@ -643,27 +643,27 @@ Public Class RuntimeStream
         End If
 
         ret = False
-        Dim l As List(Of Process) = Nothing
+        Dim recorderProcesses As List(Of Process) = Nothing
         Try
             ' GetProcessesByName expects the name without ".exe", so this passes
             ' "mlrecorderinstance5".
-            l = WMIHelper.GetProcessesByName("MLRecorderInstance5.exe".ToLower.Replace(".exe", "")).ToList
-            If l.Count = 0 Then Return False
+            recorderProcesses = WMIHelper.GetProcessesByName("MLRecorderInstance5.exe".ToLower.Replace(".exe", "")).ToList
+            If recorderProcesses.Count = 0 Then Return False
             Using pWMI As New WMIHelper
-                Dim str As String
-                For j As Integer = 0 To l.Count - 1
-                    str = "SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & l(j).Id
-                    For Each measureObj In pWMI.Search(str)
-                        If Not measureObj("CommandLine") Is Nothing Then
-                            If measureObj("CommandLine").ToString.ToUpper & " " Like ("*/LR=" & mLogID & " *") Then
-                                Me.mConsoleProcess = l(j)
+                Dim query As String
+                For j As Integer = 0 To recorderProcesses.Count - 1
+                    query = "SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & recorderProcesses(j).Id
+                    For Each wmiObject In pWMI.Search(query)
+                        If Not wmiObject("CommandLine") Is Nothing Then
+                            If wmiObject("CommandLine").ToString.ToUpper & " " Like ("*/LR=" & mLogID & " *") Then
+                                Me.mConsoleProcess = recorderProcesses(j)
                                 Me.mConsoleProcess.EnableRaisingEvents = True
                                 AddHandler Me.mConsoleProcess.Exited, AddressOf Me.RecorderExited
                                 ret = True
                                 mProcessCPUTime = mConsoleProcess.TotalProcessorTime
                                 ' The adopted process is taken out of the list so the Finally
                                 ' block does not dispose it with the unmatched ones.
-                                l.RemoveAt(j)
+                                recorderProcesses.RemoveAt(j)
                                 Return ret
                             End If
                         End If
@@ -672,8 +672,8 @@ Public Class RuntimeStream
             End Using
         Catch ex As Exception
         Finally
-            If l IsNot Nothing Then
-                For Each recorderProcess As Process In l
+            If recorderProcesses IsNot Nothing Then
+                For Each recorderProcess As Process In recorderProcesses
                     recorderProcess?.Dispose()
                     recorderProcess = Nothing
                 Next
@@ -831,8 +831,8 @@ Public Class RuntimeStream
         ' a Kill.
         mTimer.Stop()
         Try
-            Dim lAlive As Boolean = Me.IsRecorderRunning
-            If Me.RequestedState = LogState.Running AndAlso lAlive AndAlso Me.State = LogState.Running Then
+            Dim recorderAlive As Boolean = Me.IsRecorderRunning
+            If Me.RequestedState = LogState.Running AndAlso recorderAlive AndAlso Me.State = LogState.Running Then
                 If mbRequestHardwareStates Then
                     Try
                         If OpenRecorderConnection() Then
@@ -845,7 +845,7 @@ Public Class RuntimeStream
 
                 End If
 
-            ElseIf Me.RequestedState = LogState.Stopped AndAlso lAlive Then
+            ElseIf Me.RequestedState = LogState.Stopped AndAlso recorderAlive Then
 
                 ' Shutdown is sent only once per run. mStopRequestTime is restarted here so the
                 ' recorder gets a full 20 seconds to close before it is killed.
@@ -873,7 +873,7 @@ Public Class RuntimeStream
                     End Try
                 End If
 
-            ElseIf Me.RequestedState = LogState.Running AndAlso Not lAlive Then
+            ElseIf Me.RequestedState = LogState.Running AndAlso Not recorderAlive Then
                 ' Each launch adds one attempt. CheckAliveTimerTick resets the count once a
                 ' recorder survives 5 seconds, so only recorders that die quickly use up the
                 ' limit.
@@ -891,7 +891,7 @@ Public Class RuntimeStream
                     End If
                 End If
 
-            ElseIf Me.RequestedState = LogState.Stopped AndAlso Not lAlive Then
+            ElseIf Me.RequestedState = LogState.Stopped AndAlso Not recorderAlive Then
                 Me.State = LogState.Stopped
             End If
 
@@ -917,13 +917,13 @@ Public Class RuntimeStream
         End Set
     End Property
 
-    Friend Sub AddMessage(str As String, Optional ByRef SendToUI As Boolean = True)
+    Friend Sub AddMessage(message As String, Optional ByRef SendToUI As Boolean = True)
         Dim fSQLDatabase As New SQLDatabase(mConnStr)
 
-        Call AppendLogMessageToFileLog(Date.Now, RootDirectory, str)
+        Call AppendLogMessageToFileLog(Date.Now, RootDirectory, message)
 
 
-        mUserMessages.Add(str)
+        mUserMessages.Add(message)
 
         'need to make sure we remove old messages in case this program runs for a long period of time and fills up the mem
         While (Me.mUserMessages.Count > 200)
@@ -931,9 +931,9 @@ Public Class RuntimeStream
         End While
 
 
-        If Not str.Trim.EndsWith("Recorder Started") AndAlso (SendToUI And mbUIConnected) Then 'avoid duplicate message in log 
+        If Not message.Trim.EndsWith("Recorder Started") AndAlso (SendToUI And mbUIConnected) Then 'avoid duplicate message in log 
             Try
-                mUIServerCallback.NewMessage(str)
+                mUIServerCallback.NewMessage(message)
             Catch ex As Exception
                 mbUIConnected = False
             End Try
