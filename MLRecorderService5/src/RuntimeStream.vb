@@ -11,7 +11,7 @@ Imports System.ServiceModel.Channels
 ''' InstanceContextMode.Single is required because OpenUIServer hosts this very object. Reentrant
 ''' lets the service call back into the console while a console call is in progress.
 ''' </summary>
-<ServiceBehavior(UseSynchronizationContext:=False, InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Reentrant, AutomaticSessionShutdown:=True, MaxItemsInObjectGraph:=2147483647)>
+<ServiceBehavior(UseSynchronizationContext:=False, InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Reentrant, AutomaticSessionShutdown:=True, MaxItemsInObjectGraph:=Integer.MaxValue)>
 Public Class RuntimeStream
     Implements IServiceUiEndpoint, IDisposable
 
@@ -126,8 +126,8 @@ Public Class RuntimeStream
                 connection.Open()
                 ' If the database cannot be read, the field defaults of 10 attempts and 10 seconds
                 ' stay in force.
-                mConsoleRestartAttempts = ToRange(Val(DatabaseFn.ReadSettingFromDatabase(Of Integer)(connection, "Runtime.RecorderStartAttempts", 10, True)), 10, 30)
-                mConsoleRestartDelay = ToRange(Val(DatabaseFn.ReadSettingFromDatabase(Of Integer)(connection, "Runtime.RecorderStartPause", 10, True)), 10, 120)
+                mConsoleRestartAttempts = ToRange(DatabaseFn.ReadSettingFromDatabase(Of Integer)(connection, "Runtime.RecorderStartAttempts", 10, True), 10, 30)
+                mConsoleRestartDelay = ToRange(DatabaseFn.ReadSettingFromDatabase(Of Integer)(connection, "Runtime.RecorderStartPause", 10, True), 10, 120)
             End Using
         Catch ex As Exception
             ___BRDebug.AppendException(DebugMode.Normal, ex)
@@ -207,7 +207,7 @@ Public Class RuntimeStream
                 .Add(outs("Threads", unavailable))
                 .Add(outs("Process ID", unavailable))
             Else
-                .Add(outs("Memory", ByteFormatter.FormatBytes(CType(mConsoleProcess.WorkingSet64, Int64))))
+                .Add(outs("Memory", ByteFormatter.FormatBytes(mConsoleProcess.WorkingSet64)))
                 .Add(outs("Process restarts", mRestartCount.ToString))
                 .Add(outs("Start Time", mConsoleProcess.StartTime.ToString))
                 .Add(outs("Up Time", (System.DateTime.Now - mConsoleProcess.StartTime).ToString))
@@ -256,15 +256,15 @@ Public Class RuntimeStream
         Select Case mState
             Case Is = LogState.Running
                 If RequestedState = LogState.Stopped Then
-                    Return 4
+                    Return LogState.StopPending
                 Else
-                    Return 1
+                    Return LogState.Running
                 End If
             Case Is = LogState.Stopped
                 If RequestedState = LogState.Running Then
-                    Return 3
+                    Return LogState.StartPending
                 Else
-                    Return 0
+                    Return LogState.Stopped
                 End If
             Case Else
                 Return mState
@@ -739,7 +739,7 @@ Public Class RuntimeStream
         If Me.mExitTimes.Count = 10 Then
             ' The queue holds at most the last 10 exit times, so this compares the oldest of them
             ' with the newest.
-            If DateDiff(DateInterval.Second, Me.mExitTimes.ElementAtOrDefault(0), Me.mExitTimes.ElementAtOrDefault(9)) <= (120) Then
+            If DateDiff(DateInterval.Second, Me.mExitTimes.ElementAtOrDefault(0), Me.mExitTimes.ElementAtOrDefault(9)) <= 120 Then
                 'if we exit more than 10 times, within a 120 seconds, then
                 'pause the recorder start-up for a while.
                 Me.mReLaunchDelayTicks = Me.mConsoleRestartDelay * (1000 / Me.mTimer.Interval)
@@ -864,7 +864,7 @@ Public Class RuntimeStream
 
                 End If
                 'but if it hangs (which I've seen it do lots of times in testing)
-                If mStopRequestTime IsNot Nothing AndAlso CInt(DateDiff(DateInterval.Second, mStopRequestTime.Value, Now)) > 20 Then
+                If mStopRequestTime IsNot Nothing AndAlso DateDiff(DateInterval.Second, mStopRequestTime.Value, Now) > 20 Then
                     'kill it forcefully
                     Try
                         ' This is retried on every tick until the process is gone.
@@ -918,7 +918,6 @@ Public Class RuntimeStream
     End Property
 
     Friend Sub AddMessage(message As String, Optional ByRef SendToUI As Boolean = True)
-        Dim fSQLDatabase As New SQLDatabase(mConnStr)
 
         Call AppendLogMessageToFileLog(Date.Now, RootDirectory, message)
 
