@@ -95,7 +95,7 @@ Public Class OpusFileEncoder
     Dim audioFile2 As New PSqAUDIOFILE2Lib.AudioFile2()
     Dim audioCompress2 As PSqAUDIOCOMPRESS2Lib.AudioCompress2 = Nothing
 
-    Dim secondsToRead As Double = 0
+    Dim secondsRead As Double = 0
     Dim startOffsetSamples As Long = 0
     Dim endOffsetSamples As Long = 0
 
@@ -107,7 +107,7 @@ Public Class OpusFileEncoder
 
     ' The encoder below runs at 48 kHz, so 44.1 kHz input, or a channel count other than the
     ' target, goes through audioCompress2 to become 48 kHz 16-bit PCM.
-    If audioFile2.Frequency = PSqAUDIOFILE2Lib.FrequencyConstants.FQ_44_KHZ Or CInt(audioFile2.nChannels) <> outputChannels Then
+    If audioFile2.Frequency = PSqAUDIOFILE2Lib.FrequencyConstants.FQ_44_KHZ Or audioFile2.nChannels <> outputChannels Then
       audioFile2.SetFormatArray(audioFile2.Frequency, audioFile2.nChannels)
       requireAudioCompressorPCM = True
     Else
@@ -131,24 +131,24 @@ Public Class OpusFileEncoder
     End If
 
     'Calculate total amount of audio reading.
-    Dim secondsTotal As Double
+    Dim totalMs As Double
     Dim sampleIndex As Long = 0
     Dim lastBlock As Boolean
 
     If endOffsetSamples > 0 Then
-      ' Holds milliseconds despite the name, to match Duration and the seconds * 1000 in the
-      ' progress formula. For example, 96000 samples at 48000 Hz give 2000 ms.
-      secondsTotal = CDbl(endOffsetSamples - startOffsetSamples) / CInt(audioFile2.Frequency) * 1000 'Range ms.
+      ' Milliseconds, to match Duration and the seconds * 1000 in the progress formula. For
+      ' example, 96000 samples at 48000 Hz give 2000 ms.
+      totalMs = (endOffsetSamples - startOffsetSamples) / CInt(audioFile2.Frequency) * 1000 'Range ms.
     Else
       ' Without an end, reading runs from the start offset to the end of the file.
-      secondsTotal = audioFile2.Duration - CDbl(startOffsetSamples) / CInt(audioFile2.Frequency) * 1000
+      totalMs = audioFile2.Duration - startOffsetSamples / CInt(audioFile2.Frequency) * 1000
     End If
 
     If requireAudioCompressorPCM Then
       audioCompress2 = New PSqAUDIOCOMPRESS2Lib.AudioCompress2()
-      audioCompress2.SetFormatArray(CInt(audioFile2.Frequency), CInt(audioFile2.nChannels))
+      audioCompress2.SetFormatArray(CInt(audioFile2.Frequency), audioFile2.nChannels)
       audioCompress2.SetFormatPCM(PSqAUDIOCOMPRESS2Lib.FrequencyConstants.FQ_48_KHZ, outputChannels, PSqAUDIOCOMPRESS2Lib.BitsPerSampleConstants.BPS_16_BIT)
-      audioCompress2.SetFormatArray(CInt(audioFile2.Frequency), CInt(audioFile2.nChannels))
+      audioCompress2.SetFormatArray(CInt(audioFile2.Frequency), audioFile2.nChannels)
       audioCompress2.InitEncoder(PSqAUDIOCOMPRESS2Lib.FormatTypeConstants.WAV)
     End If
 
@@ -164,7 +164,7 @@ Public Class OpusFileEncoder
         End If
 
         ' The bit rate is limited to 6-510 kbit/s. For example, 128 gives 131072 bit/s.
-        enc.Bitrate = ModGeneral.ToRange(outputBitRate, 3 * 2, 85 * 6) * 1024
+        enc.Bitrate = ModGeneral.ToRange(outputBitRate, 6, 510) * 1024
         opusOggWriteStream = New OpusOggWriteStream(enc, opusOutputStream)
         ' Each pass reads one second of frames.
         Dim readSamples As Integer = CInt(audioFile2.Frequency)
@@ -183,13 +183,12 @@ Public Class OpusFileEncoder
 
           If inputSamples Is Nothing OrElse inputSamples.Length = 0 Then Exit Do
 
-          ' Despite the name, this is a frame count per channel, not seconds. For example, 96000
-          ' stereo shorts give 48000 frames.
-          Dim readSeconds = CLng(inputSamples.Length / CInt(audioFile2.nChannels))
+          ' A frame count per channel. For example, 96000 stereo shorts give 48000 frames.
+          Dim readFrames = CLng(inputSamples.Length / audioFile2.nChannels)
 
-          sampleIndex = CLng(sampleIndex) + readSeconds
+          sampleIndex = sampleIndex + readFrames
 
-          secondsToRead = secondsToRead + (readSeconds / CInt(audioFile2.Frequency))
+          secondsRead = secondsRead + (readFrames / CInt(audioFile2.Frequency))
 
           Thread.Sleep(delayMS)
 
@@ -206,7 +205,7 @@ Public Class OpusFileEncoder
           End If
 
           ' Progress is limited to 0-100 and raised only when it changes.
-          Dim progress As Integer = CInt(ModGeneral.ToRange((secondsToRead * 1000) / secondsTotal * 100, 0.0, 100.0))
+          Dim progress As Integer = CInt(ModGeneral.ToRange((secondsRead * 1000) / totalMs * 100, 0.0, 100.0))
           If progress <> reportedProgress Then
             RaiseEvent ProgressChanged(Me, New ProgressChangedEventArgs(progress, Nothing))
             reportedProgress = progress
