@@ -13,7 +13,7 @@ Public Class FileConverter
         mStartTime = Now
         mEndTime = mStartTime
         Dim convRetCode As ConverterReturnCodeEnum = ConverterReturnCodeEnum.ConverterError
-        Dim mProcess As Process = Nothing
+        Dim converterProcess As Process = Nothing
         Dim procExitCode As Integer
         Dim jobFileName As String
         Dim sb As New Text.StringBuilder
@@ -23,10 +23,10 @@ Public Class FileConverter
         Dim inFileExtension As String
         If Not CheckFileExists(params.SourceFile) Then
             ExitMethod(DebugMode.Errors, ConverterReturnCodeEnum.SourceFileNotFound.ToString)
-            Return 700006
+            Return ConverterReturnCodeEnum.SourceFileNotFound
         ElseIf params.OutFormat Is Nothing Then
             ExitMethod(DebugMode.Errors, ConverterReturnCodeEnum.InvalidOutFormat.ToString)
-            Return 700003
+            Return ConverterReturnCodeEnum.InvalidOutFormat
         End If
         Try
             'Start the process which starts the job
@@ -46,7 +46,7 @@ Public Class FileConverter
                 Case ".OPUS"
                     inFileFormat = LoggingAudioFormat.FileFormat.OPUS
                 Case Else
-                    Return 700002
+                    Return ConverterReturnCodeEnum.InvalidFormat
             End Select
             If params.IsLogProcessorConversion Then
                 inFileInfo = My.Computer.FileSystem.GetFileInfo(params.SourceFile)
@@ -96,15 +96,15 @@ Public Class FileConverter
                         fs.Flush(True)
                     End Using
                     'create the process
-                    mProcess = New Process
-                    mProcess.StartInfo.FileName = ConverterPath
-                    mProcess.StartInfo.Arguments = _
+                    converterProcess = New Process
+                    converterProcess.StartInfo.FileName = ConverterPath
+                    converterProcess.StartInfo.Arguments = _
                         String.Format("/JOB={0}{1}{0}", Chr(34), jobFileName)
-                    mProcess.StartInfo.UseShellExecute = False
-                    mProcess.StartInfo.CreateNoWindow = True
+                    converterProcess.StartInfo.UseShellExecute = False
+                    converterProcess.StartInfo.CreateNoWindow = True
 
                     Append("Starting converter process", DebugMode.Normal, DebugIndent.None)
-                    mProcess.Start()
+                    converterProcess.Start()
                     Dim sw As New Stopwatch
                     sw.Start()
 
@@ -112,23 +112,23 @@ Public Class FileConverter
                     ' noticed within about 100 ms after TimeOut.
                     Do While sw.ElapsedMilliseconds <= params.TimeOut
                         Threading.Thread.Sleep(50)
-                        If mProcess.WaitForExit(50) Then
+                        If converterProcess.WaitForExit(50) Then
                             Exit Do
                         End If
                     Loop
 
-                    If mProcess.HasExited Then
-                        procExitCode = mProcess.ExitCode
+                    If converterProcess.HasExited Then
+                        procExitCode = converterProcess.ExitCode
                         'treat the process exit code as a file converter error.
                         convRetCode = procExitCode
                     Else
-                        mProcess.Kill()
+                        converterProcess.Kill()
                         ' Waiting after Kill lets ExitCode be read below, because reading it on a
                         ' process that is still running throws.
-                        mProcess.WaitForExit()
+                        converterProcess.WaitForExit()
                         convRetCode = ConverterReturnCodeEnum.Timeout
                     End If
-                    Append("Converter process exit code: " & CStr(mProcess.ExitCode), DebugMode.Normal, DebugIndent.None)
+                    Append("Converter process exit code: " & CStr(converterProcess.ExitCode), DebugMode.Normal, DebugIndent.None)
                 Catch ex As Exception
                     AppendException(___BRDebug.DebugMode, ex)
                     ' A failure writing the job or starting the converter returns the exception's
@@ -145,7 +145,7 @@ Public Class FileConverter
                 Try
                     ' This throws when the process was never created or started, and the empty
                     ' Catch absorbs that.
-                    If Not mProcess.HasExited Then mProcess.Kill()
+                    If Not converterProcess.HasExited Then converterProcess.Kill()
                 Catch ex As Exception
 
                 End Try
@@ -156,7 +156,7 @@ Public Class FileConverter
         Finally
             mEndTime = Now
             Try
-                mProcess.Dispose()
+                converterProcess.Dispose()
             Catch ex As Exception
             End Try
         End Try

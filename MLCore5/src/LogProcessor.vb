@@ -23,7 +23,7 @@ Public Class LogProcessor
     Public Property LastError As String = ""
 
     Private _IsRunning As Boolean
-    Private _Event As New ManualResetEvent(False)
+    Private _RunDone As New ManualResetEvent(False)
     ''' <summary>
     ''' Converter timeout in milliseconds: 600000 ms is 10 minutes. It is used both for WaitForExit
     ''' and for the job file's Timeout key.
@@ -51,10 +51,10 @@ Public Class LogProcessor
         _IsRunning = True
         Me.LastError = ""
         ' Reset so that a Stop issued during this run blocks until the event is set again.
-        _Event.Reset()
+        _RunDone.Reset()
         _Cancelled = False
         Run()
-        _Event.Set()
+        _RunDone.Set()
         _IsRunning = False
         RaiseEvent Message(Me, New LogProcessorEventArgs(_LogInfo.ID, "Processor completed"))
         Debug.ExitMethod()
@@ -70,7 +70,7 @@ Public Class LogProcessor
         Debug.EnterMethod()
         _Cancelled = True
         'Wait for thread to stop
-        _Event.WaitOne()
+        _RunDone.WaitOne()
         _IsRunning = False
         Debug.ExitMethod()
         Return True
@@ -228,7 +228,7 @@ Public Class LogProcessor
             End If
         End If
         ' Releases Stop, which waits on this event; Start sets it again afterwards.
-        _Event.Set()
+        _RunDone.Set()
         Debug.ExitMethod()
         Return True
     End Function
@@ -540,8 +540,8 @@ Public Class LogProcessor
         ' extension.
         Dim newFile = oldFile.Substring(0, oldFile.Length - IO.Path.GetExtension(oldFile).Length) & Format.Extension
         Dim fileInfo As IO.FileInfo = My.Computer.FileSystem.GetFileInfo(oldFile)
-        Dim currDir As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Computer.FileSystem.GetParentPath(oldFile))
-        Dim yearDir As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Computer.FileSystem.GetParentPath(currDir.FullName))
+        Dim hourDir As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Computer.FileSystem.GetParentPath(oldFile))
+        Dim dayDir As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(My.Computer.FileSystem.GetParentPath(hourDir.FullName))
         Dim audioInfo = GetAudioFileFormat(oldFile)
         Dim SrcFrequency As Integer
         Dim srcChannels As Integer
@@ -556,7 +556,7 @@ Public Class LogProcessor
 
         ' The name combines the day directory, hour directory and base name so each segment gets
         ' its own job file in the root. Example: root\D\H\seg.wav gives LPS-D-H-seg.job.
-        Dim jobFilePath As String = LogInfo.RootDirectory & "LPS-" & yearDir.Name & "-" & currDir.Name & "-" & fileInfo.Name.Replace(fileInfo.Extension, "") & ".job"
+        Dim jobFilePath As String = LogInfo.RootDirectory & "LPS-" & dayDir.Name & "-" & hourDir.Name & "-" & fileInfo.Name.Replace(fileInfo.Extension, "") & ".job"
         Dim sb As New StringBuilder
         'Generate Converter Job file
         Dim srcFormat As LoggingAudioFormat.FileFormat
@@ -632,7 +632,7 @@ Public Class LogProcessor
                 Catch ex As Exception
                     Debug.Append("Failed to terminate converter process after " & _converterTimeout & " milliseconds.")
                 End Try
-                exitCode = 700017
+                exitCode = ModCommon.ConverterReturnCodeEnum.Timeout
                 outputstring = ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS) & " Failed to " & IIf(ToArchiveFormat, "archive", "standardise") & " file " & newFile & ".  The converter timed out after " & TimeSpan.FromMilliseconds(_converterTimeout).ToString
                 converterSuccess = False
             End If
@@ -667,7 +667,7 @@ Public Class LogProcessor
             Else
                 ' Exit code 700006 (102 where exit codes keep 8 bits) is not added to the problems
                 ' or raised as an event; the file still counts as not converted.
-                If exitCode <> 700006 AndAlso exitCode <> (700006 And &HFF) Then
+                If exitCode <> ModCommon.ConverterReturnCodeEnum.SourceFileNotFound AndAlso exitCode <> (ModCommon.ConverterReturnCodeEnum.SourceFileNotFound And &HFF) Then
                     Dim errMsg = ModCommon.ConverterErrorToString(exitCode)
                     outputstring = String.Format("Failed to {0} file {1}: {2}", IIf(ToArchiveFormat, "archive", "standardise"), newFile, errMsg)
                     _Problems.Value.Add("Failed to convert file " & newFile & " : " & errMsg)
@@ -695,13 +695,12 @@ Public Class LogProcessor
                 If OpusApi.OpenFile(apiInstance, path) = OpusApi.OpusErrorCodeEnum.Success Then
                     Dim header As New OpusApiHeader()
                     If OpusApi.GetHeader(apiInstance, header) = OpusApi.OpusErrorCodeEnum.Success Then
-                        Dim BitRateCode As LoggingAudioFormat.AudioBitRate
-                        If OpusApi.GetBitRate(apiInstance, BitRateCode) = OpusApi.OpusErrorCodeEnum.Success Then
+                        Dim BitRate As LoggingAudioFormat.AudioBitRate
+                        If OpusApi.GetBitRate(apiInstance, BitRate) = OpusApi.OpusErrorCodeEnum.Success Then
                             Dim Channels As LoggingAudioFormat.AudioChannels = header.ChannelCount
-                            Dim BitRate As LoggingAudioFormat.AudioBitRate = BitRateCode
                             ' Opus always decodes at 48 kHz, so the frequency is not taken from
                             ' the header.
-                            Dim Frequency As LoggingAudioFormat.AudioFrequency = 48000
+                            Dim Frequency As LoggingAudioFormat.AudioFrequency = LoggingAudioFormat.AudioFrequency.Hz48000
                             outputFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.OPUS, Channels, Frequency, LoggingAudioFormat.AudioBitsPerSample.br16Bit, BitRate)
                         End If
                     End If
@@ -719,7 +718,7 @@ Public Class LogProcessor
                     ' The library reports bits per second; for example 128000 becomes 128.
                     Dim BitRate As LoggingAudioFormat.AudioBitRate = CInt(aFile.Bitrate / 1000)
                     If path.ToLower.EndsWith(".wav") Then
-                        If aFile.FormatTag = 17 Then
+                        If aFile.FormatTag = AudioFormat.WavFormatTagsEnum.IMAAudioADPCM Then
                             'Adaptive Diff PCM
                             outputFormat = New LoggingAudioFormat(LoggingAudioFormat.FileFormat.IMAADPCM, Channels, Frequency, LoggingAudioFormat.AudioBitsPerSample.br16Bit, BitRate)
                         Else
@@ -769,9 +768,9 @@ Public Class LogProcessor
         Debug.EnterMethod()
         Try
 
-            Dim yearMonthDirectories = Directory.EnumerateDirectories(_LogInfo.RootDirectory)
-            For Each yearMonth In yearMonthDirectories
-                Dim tmpDate = GetDateFromDayDirectory(New IO.DirectoryInfo(yearMonth).Name)
+            Dim dayDirectories = Directory.EnumerateDirectories(_LogInfo.RootDirectory)
+            For Each dayDir In dayDirectories
+                Dim tmpDate = GetDateFromDayDirectory(New IO.DirectoryInfo(dayDir).Name)
                 If tmpDate.HasValue Then
                     ' Only day directories dated today, yesterday or the day before are searched.
                     ' Example: a directory two days old plus 2 days equals today's date and is
@@ -779,10 +778,10 @@ Public Class LogProcessor
                     Dim dirDate = tmpDate + TimeSpan.FromDays(2)
                     If dirDate >= Now.Date Then
                         Thread.Sleep(10)
-                        Dim dayDirectories = Directory.EnumerateDirectories(yearMonth)
-                        For Each dayDir In dayDirectories
+                        Dim hourDirectories = Directory.EnumerateDirectories(dayDir)
+                        For Each hourDir In hourDirectories
                             Thread.Sleep(10)
-                            Dim tempFiles = Directory.EnumerateFiles(dayDir, "*.tmp", SearchOption.TopDirectoryOnly)
+                            Dim tempFiles = Directory.EnumerateFiles(hourDir, "*.tmp", SearchOption.TopDirectoryOnly)
                             For Each tempFile In tempFiles
                                 Dim file = My.Computer.FileSystem.GetFileInfo(tempFile)
                                 ' DateDiff counts minute boundaries, so a .tmp file is deleted
@@ -820,7 +819,7 @@ Public Class LogProcessor
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                If _Event IsNot Nothing Then _Event.Dispose()
+                If _RunDone IsNot Nothing Then _RunDone.Dispose()
             End If
         End If
         Me.disposedValue = True

@@ -220,7 +220,7 @@ Public Class LoggingCompiler
         ' Run, where it is set again so StopAsync can return.
         mbCancelled = False
 
-        ' Initialise the manual reset event so that "n" waits on it.
+        ' Initialise the manual reset event so that StopAsync waits on it.
         mEvent.Reset()
         Dim opf As ILoggingAudioReader = Nothing
         Try

@@ -103,12 +103,12 @@ Public Class Stream
                                 Me.Name = DatabaseFn.SafeItem(reader, "Name", "<Untitled>")
                                 GUID = DatabaseFn.SafeItem(reader, "GUID", System.Guid.NewGuid.ToString())
 
-                                Me.StreamType = CType(Val(DatabaseFn.SafeItem(Of Integer)(reader, "StreamType", 1)), LoggingAudioFormat.StreamType)
+                                Me.StreamType = CType(DatabaseFn.SafeItem(Of Integer)(reader, "StreamType", 1), LoggingAudioFormat.StreamType)
                                 Me.DeviceIDOrURL = DatabaseFn.SafeItem(reader, "DeviceIDOrURL", "")
-                                Me.AudioChannels = CType(Val(DatabaseFn.SafeItem(Of Integer)(reader, "Channels", 3)), LogChannels)
-                                Me.StandardiseAfterHours = CInt(Val(DatabaseFn.SafeItem(Of Integer)(reader, "StandardiseAfterHours", 336)))
-                                Me.ArchiveAfterHours = CInt(Val(DatabaseFn.SafeItem(Of Integer)(reader, "ArchiveAfterHours", 0)))
-                                Me.DeleteAfterHours = CInt(Val(DatabaseFn.SafeItem(Of Integer)(reader, "DeleteAfterHours", 1008)))
+                                Me.AudioChannels = CType(DatabaseFn.SafeItem(Of Integer)(reader, "Channels", 3), LogChannels)
+                                Me.StandardiseAfterHours = DatabaseFn.SafeItem(Of Integer)(reader, "StandardiseAfterHours", 336)
+                                Me.ArchiveAfterHours = DatabaseFn.SafeItem(Of Integer)(reader, "ArchiveAfterHours", 0)
+                                Me.DeleteAfterHours = DatabaseFn.SafeItem(Of Integer)(reader, "DeleteAfterHours", 1008)
                                 Me.RootDirectory = DatabaseFn.SafeItem(reader, "RootDirectory", "")
 
                                 Me.ClientPath = DatabaseFn.SafeItem(reader, "SharePath", "")
@@ -124,8 +124,8 @@ Public Class Stream
                         End Using
                     End Using
                     If Not bRV Then
-                        Dim tEm = "Log with ID " & LogId & " not found"
-                        ___BRDebug.ExitMethod(tEm)
+                        Dim msg = "Log with ID " & LogId & " not found"
+                        ___BRDebug.ExitMethod(msg)
                         Return bRV
                     End If
 
@@ -194,7 +194,7 @@ Public Class Stream
                         Me.CreatePreviews = (Val(.GetDictionarySetting(dictSettings, "Audio.CreatePreviews", 0)) <> 0)
                         Me.CaptureMetadata = CBool(CStr(.GetDictionarySetting(dictSettings, "MetadataCapture.Enabled", False)))
                         Me.MetadataFields = CStr(.GetDictionarySetting(dictSettings, "MetadataCapture.Fields", ""))
-                        Me.OnlyLogMetadataOnChange = (Val(Val(.GetDictionarySetting(dictSettings, "MetadataCapture.OnlyOnChange", False))) <> 0)
+                        Me.OnlyLogMetadataOnChange = (Val(.GetDictionarySetting(dictSettings, "MetadataCapture.OnlyOnChange", False)) <> 0)
 
                         Me.AutoStart = CBool(.GetDictionarySetting(dictSettings, "General.Autostart", True))
 
@@ -207,9 +207,9 @@ Public Class Stream
                         Me.PulseHardwareLine = Val(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseHardwareLine", 0)) <> 0
                         Me.PulseHardwareSs = CInt(Val(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseSeconds", 10)))
 
-                        Me.SilenceAlarmSendEmail = CBool(Val(.GetDictionarySetting(dictSettings, "SilenceDetector.SendEmail", False)) <> 0)
+                        Me.SilenceAlarmSendEmail = Val(.GetDictionarySetting(dictSettings, "SilenceDetector.SendEmail", False)) <> 0
                         Me.SilenceAlarmSendEmailTo = CStr(.GetDictionarySetting(dictSettings, "SilenceDetector.SendEmailTo", ""))
-                        Me.SilenceSendAdminEmail = CBool(Val(.GetDictionarySetting(dictSettings, "SilenceDetector.SendAdminEmail", False)) <> 0)
+                        Me.SilenceSendAdminEmail = Val(.GetDictionarySetting(dictSettings, "SilenceDetector.SendAdminEmail", False)) <> 0
 
                         Me.PulseHardwareServerId = CInt(Val(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseServerId", -1)))
                         Me.PulseDeviceId = CInt(Val(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseDeviceId", -1)))
@@ -219,7 +219,7 @@ Public Class Stream
                         Me.PulseHardwareLineName = CStr(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseLineName", "(not set)"))
                         Me.PulseDeviceName = CStr(.GetDictionarySetting(dictSettings, "SilenceDetector.PulseDeviceName", "(not set)"))
 
-                        Me.DABEnabled = CBool(Val(.GetDictionarySetting(dictSettings, "DAB.Enabled", False) & "") <> 0)
+                        Me.DABEnabled = Val(.GetDictionarySetting(dictSettings, "DAB.Enabled", False) & "") <> 0
                         Me.DABPort = CInt(Val(.GetDictionarySetting(dictSettings, "DAB.Port", 0)))
                         Me.DABServiceName = CStr(.GetDictionarySetting(dictSettings, "DAB.ServiceName", ""))
                         Try
@@ -231,7 +231,7 @@ Public Class Stream
                         Me.DABPassThruAddress = CStr(.GetDictionarySetting(dictSettings, "DAB.PassThruIP", ""))
                         Me.DABPassThruPort = CInt(Val(.GetDictionarySetting(dictSettings, "DAB.PassThruPort", "")))
                         Me.DABPassThruServiceName = CStr(.GetDictionarySetting(dictSettings, "DAB.PassThruServiceName", ""))
-                        Me.DABSendLateEmail = CBool(Val(.GetDictionarySetting(dictSettings, "DAB.SendLateEmail", 0)) <> 0)
+                        Me.DABSendLateEmail = Val(.GetDictionarySetting(dictSettings, "DAB.SendLateEmail", 0)) <> 0
                         Me.DABEmailFrequency = TimeSpan.FromMinutes(CDbl(.GetDictionarySetting(dictSettings, "Email.LateDabUpdateFrequencyMins", 20)))
                         Try
                             Me.DABPassThruServicePass = CryptoAES.Decrypt(CStr(.GetDictionarySetting(dictSettings, "DAB.PassThruServicePassword", "")), "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
@@ -247,7 +247,7 @@ Public Class Stream
                         Me.CaptureTweets = (Val(.GetDictionarySetting(dictSettings, "MetadataCapture.CaptureTweets", 0)) <> 0)
                         Me.CaptureTwitterAccounts = CStr(.GetDictionarySetting(dictSettings, "MetadataCapture.CaptureTwitterAccounts", ""))
 
-                        Me.ImportNowPlaying = CBool(Val(.GetDictionarySetting(dictSettings, "NowPlayingMetadata.Enabled", "0")) <> 0)
+                        Me.ImportNowPlaying = Val(.GetDictionarySetting(dictSettings, "NowPlayingMetadata.Enabled", "0")) <> 0
                         Me.NowPlayingPort = CInt(Val(.GetDictionarySetting(dictSettings, "NowPlayingMetadata.Port", "0")))
 
                         If Me.NowPlayingPort < 0 OrElse Me.NowPlayingPort > 65535 Then
@@ -282,18 +282,18 @@ Public Class Stream
             Me.RootDirectory &= System.IO.Path.DirectorySeparatorChar
         End If
 
-        Me.StandardiseAfterHours = CInt(ToRange(StandardiseAfterHours, 0, 240000))
-        Me.ArchiveAfterHours = CInt(ToRange(Me.ArchiveAfterHours, 0, 480000))
-        Me.DeleteAfterHours = CInt(ToRange(Me.DeleteAfterHours, 0, 720000))
+        Me.StandardiseAfterHours = ToRange(StandardiseAfterHours, 0, 240000)
+        Me.ArchiveAfterHours = ToRange(Me.ArchiveAfterHours, 0, 480000)
+        Me.DeleteAfterHours = ToRange(Me.DeleteAfterHours, 0, 720000)
 
         Me.StreamType = CType(ToRange(CInt(Me.StreamType), 1, 2), LoggingAudioFormat.StreamType)
 
         Me.AudioChannels = CType(ToRange(CInt(Me.AudioChannels), 1, 3), LogChannels)
 
-        Me.SilenceStartTriggerSec = CInt(ToRange(Me.SilenceStartTriggerSec, 1, 999))
-        Me.SilenceEndTriggerSec = CInt(ToRange(Me.SilenceEndTriggerSec, 1, 999))
-        Me.SilenceVolumePercent = CInt(ToRange(Me.SilenceVolumePercent, 1, 100))
-        Me.PulseHardwareSs = CInt(ToRange(Me.PulseHardwareSs, 1, 60))
+        Me.SilenceStartTriggerSec = ToRange(Me.SilenceStartTriggerSec, 1, 999)
+        Me.SilenceEndTriggerSec = ToRange(Me.SilenceEndTriggerSec, 1, 999)
+        Me.SilenceVolumePercent = ToRange(Me.SilenceVolumePercent, 1, 100)
+        Me.PulseHardwareSs = ToRange(Me.PulseHardwareSs, 1, 60)
         ___BRDebug.ExitMethod()
     End Sub
 
