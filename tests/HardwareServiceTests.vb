@@ -93,7 +93,7 @@ Public Class HardwareServiceTests
             Dim hwEvent = Take(events)
             Assert.True(hwEvent.IsOn)
             Assert.Equal(HardwareLineStateEnum.Set, hwEvent.NewState)
-            ' The recorder finds the line of an event by these three (008 modMain.4.vb).
+            ' The recorder finds the line of an event by these three (MLRecorderInstance5 ModMain.ConversionAndEvents.vb).
             Dim line = conn.LineConnections(0).Line
             Assert.True(line.UpdateSourceID = hwEvent.LineData AndAlso line.DeviceIndex = hwEvent.Device AndAlso line.DeviceLineIndex = hwEvent.DeviceLineIndex)
 

@@ -19,7 +19,7 @@ Public Class SqlServerTests
         Return conn
     End Function
 
-    ''' <summary>The recorder's queued segment insert (008 modMain.4.vb).</summary>
+    ''' <summary>The recorder's queued segment insert (MLRecorderInstance5 ModMain.ConversionAndEvents.vb).</summary>
     Private Sub AddSegment(conn As SqlConnection, endUtc As Date)
         Dim sql As String = $"INSERT INTO [Segment] (LogID, Filename, PreviewFilename, StartTime, EndTime, Standardised, Archived) VALUES ({mLogId}, 'a.wav', '', CONVERT(datetime2, '{endUtc.AddMinutes(-1).ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), CONVERT(datetime2,'{endUtc.ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), 0,0);"
         Using cmd As New SqlCommand(sql, conn)
