@@ -42,8 +42,7 @@ Public Class RecorderMappedFileInterface
         mFiles(2) = New MappedFileInfo
         mFiles(2).Filename = "Global\MLRecorderMMF_3_" & LogId
         ' All spaces, so the blanking buffer is exactly ViewSize bytes.
-        Dim MessageHeader As String = StrDup(ViewSize, " ")
-        mEmptyBuffer = UTF8Encoding.Default.GetBytes(MessageHeader)
+        mEmptyBuffer = Encoding.Default.GetBytes(StrDup(ViewSize, " "))
 
     End Sub
     ''' <summary>
@@ -94,7 +93,7 @@ Public Class RecorderMappedFileInterface
                 Using SourceReader As New BinaryReader(mFiles(count).ViewStream, System.Text.Encoding.Default, True)
                     bytes = SourceReader.ReadBytes(CInt(mFiles(count).ViewStream.Length))
                 End Using
-                Dim contents As String = UTF8Encoding.Default.GetString(bytes)
+                Dim contents As String = Encoding.Default.GetString(bytes)
                 ' A nonzero trimmed length counts as True, so a slot blanked to spaces is skipped.
                 If contents.Trim.Length Then
                     Dim m As LoggingMessage = LoggingMessage.ParseRecorderMessage(contents)

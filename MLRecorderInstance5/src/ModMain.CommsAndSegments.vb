@@ -23,13 +23,11 @@ Partial Module ModMain
 
     Private Function InitialiseHardwareConnections() 'As Boolean
         ___BRDebug.EnterMethod()
-        Dim strMessage As String
         Dim bCapture As Boolean
         Dim uiInfo As SQLDatabase.HardwareLineUiInfo
 
         If mStream.Hardware.Connections.Count <> 0 Then
-            strMessage = "Loading hardware..."
-            ModMain.SendEventToService(strMessage)
+            SendEventToService("Loading hardware...")
         End If
 
         For Each objServer As Connection In mStream.Hardware.Connections
@@ -102,7 +100,6 @@ Partial Module ModMain
 
     Private Sub InitialiseComms()
         ___BRDebug.EnterMethod()
-        Dim strMessage As String
 
         ' The comms server is opened before the runtime connection, and the start is logged after
         ' both.
@@ -110,8 +107,7 @@ Partial Module ModMain
         OpenRuntimeConnection()
 
         ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, "Recorder Started")
-        strMessage = "Recorder Started"
-        ModMain.SendEventToService(strMessage)
+        SendEventToService("Recorder Started")
         ___BRDebug.ExitMethod()
     End Sub
 
@@ -240,9 +236,7 @@ Partial Module ModMain
         Return True
     End Function
     Private Sub TerminateComms()
-        Dim strMessage As String
-        strMessage = "Disconnecting from runtime"
-        WriteConsoleLine(strMessage, ConsoleColor.Red)
+        WriteConsoleLine("Disconnecting from runtime", ConsoleColor.Red)
         Dim objComms = TryCast(mRuntime, ICommunicationObject)
         If objComms IsNot Nothing Then
             ' Only an opened channel is disconnected and disposed. Errors from Disconnect are
@@ -508,11 +502,11 @@ Partial Module ModMain
             '-- we may modify them at runtime
             secondsTolerance = &H5US
             'Connection not used after this code block...
-            Using s As New SqlConnection(mstrConn)
-                s.Open()
+            Using conn As New SqlConnection(mstrConn)
+                conn.Open()
                 ' The tolerance is read on every check, so a changed setting applies without a
                 ' restart. The default is 5 seconds and the value is clamped to 1..30 before use.
-                secondsTolerance = CUShort(ToRange(CInt(ReadSettingFromDatabase(Of UShort)(s, "Application.ShortFileTolerance",
+                secondsTolerance = CUShort(ToRange(CInt(ReadSettingFromDatabase(Of UShort)(conn, "Application.ShortFileTolerance",
                                            &H5US, False)), 1, 30))
             End Using 'conn
 
@@ -541,9 +535,9 @@ Partial Module ModMain
                              FormatNumber((result.ExpectedBytes - result.ActualBytes), 0, , , TriState.True),
                              timeShort.ToString("hh\:mm\:ss"), filePath, secondsTolerance})
 
-                Dim e As New Email(mstrConn)
+                Dim email As New Email(mstrConn)
 
-                With e
+                With email
                     .Subject = "Short File Detected (" & mStream.Name & ")"
                     .EnabledSettingName = "Application.EnableEmail.ShortFile"
                     .EmailBody = body

@@ -7,8 +7,8 @@ Imports GaldeLio.MLCore5
 Partial Module ModMain
 
     Private Sub HandleFailedSegmentInsert(connStr As String, stream As MLCore5.Stream, segmentPath As String, previewFilePath As String, dtStart As Date, dtEnd As Date)
-        Dim strRelativePath As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, segmentPath)
-        Dim strRelativePath2 As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, previewFilePath)
+        Dim segmentRelativePath As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, segmentPath)
+        Dim previewRelativePath As String = ModCommon.RelativePathFromSegmentPath(stream.RootDirectory, previewFilePath)
 
         Dim outputFilePath As String = Path.Combine(stream.RootDirectory, "failedInserts.txt")
         Dim strSQL As String = ""
@@ -22,7 +22,7 @@ Partial Module ModMain
             ' Single quotes in the relative paths are doubled so they stay inside the SQL string
             ' literals, and a null path is written as ''. Standardised and Archived are always
             ' queued as 0.
-            strSQL &= $" VALUES ({stream.ID}, '{If(strRelativePath, "").Replace("'", "''")}', '{If(strRelativePath2, "").Replace("'", "''")}', CONVERT(datetime2, '{dtStart.ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), CONVERT(datetime2,'{dtEnd.ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), 0,0);" & Environment.NewLine
+            strSQL &= $" VALUES ({stream.ID}, '{If(segmentRelativePath, "").Replace("'", "''")}', '{If(previewRelativePath, "").Replace("'", "''")}', CONVERT(datetime2, '{dtStart.ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), CONVERT(datetime2,'{dtEnd.ToString("yyyy-MM-dd HH:mmm:sss.fffffff")}'), 0,0);" & Environment.NewLine
             ' AppendAllText creates the file if it is missing, so the first failed insert also
             ' writes the USE header.
             File.AppendAllText(outputFilePath, strSQL)
@@ -35,7 +35,7 @@ Partial Module ModMain
     Private Function CreatePreviewFile(ByRef LogID As Integer, ByRef InPath As String, ByRef OutPath As String) As ModCommon.ConverterReturnCodeEnum
         EnterMethod()
         If Not CheckFileExists(mConverterPath) Then
-            ExitMethod(CType(5, DebugMode), "Converter not found")
+            ExitMethod(DebugMode.Detailed, "Converter not found")
             Return ModCommon.ConverterReturnCodeEnum.ConverterNotFound
         End If
 
@@ -59,7 +59,7 @@ Partial Module ModMain
                 cn.Open()
                 ' The default of 600000 ms is ten minutes, and 5000 and 600000 are passed to
                 ' ToRange as the bounds.
-                timeout = CInt(ToRange(Val(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False)), 5000, 600000))
+                timeout = ToRange(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False), 5000, 600000)
             End Using
         Catch ex2 As Exception
 
@@ -140,7 +140,7 @@ Partial Module ModMain
     Private Function ConvertFileToProductionFormat(ByRef LogID As Integer, ByRef InPath As String, ByRef OutPath As String) As ModCommon.ConverterReturnCodeEnum
         EnterMethod()
         If Not CheckFileExists(mConverterPath) Then
-            ExitMethod(CType(5, DebugMode), "Converter not found")
+            ExitMethod(DebugMode.Detailed, "Converter not found")
             Return ModCommon.ConverterReturnCodeEnum.ConverterNotFound
         End If
 
@@ -148,7 +148,7 @@ Partial Module ModMain
         Dim strFormatName As String = logDb.GetLogSetting(LogID, "Audio.ProductionFormat")
         Dim prodAudioFormat As LoggingAudioFormat = LoggingAudioFormat.FromString(strFormatName)
         If prodAudioFormat Is Nothing Then
-            ExitMethod(CType(5, DebugMode), "Invalid Out Format")
+            ExitMethod(DebugMode.Detailed, "Invalid Out Format")
             Return ModCommon.ConverterReturnCodeEnum.InvalidOutFormat
         End If
 
@@ -158,7 +158,7 @@ Partial Module ModMain
         Try
             Using cn As New System.Data.SqlClient.SqlConnection(mstrConn)
                 cn.Open()
-                timeout = CInt(ToRange(Val(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False)), 5000, 600000))
+                timeout = ToRange(ReadSettingFromDatabase(Of Integer)(cn, "LogProcessor.ConvertorProcessTimeout", 600000, False), 5000, 600000)
             End Using
         Catch ex2 As Exception
         End Try
@@ -249,22 +249,22 @@ Partial Module ModMain
         Dim sb As New Text.StringBuilder("")
         For Each cn As Connection In mStream.Hardware.Connections
 
-            For Each e2 As HardwareEvent In e.Events
+            For Each hwEvent As HardwareEvent In e.Events
                 ' A line matches only when update source, device and device line index all agree.
                 ' Events with no match produce no log line and no event.
-                Dim lineConnection = cn.LineConnections.Where(Function(c) (c.Line.UpdateSourceID = e2.LineData) AndAlso (c.Line.DeviceIndex = e2.Device) AndAlso (c.Line.DeviceLineIndex = e2.DeviceLineIndex)).FirstOrDefault()
+                Dim lineConnection = cn.LineConnections.Where(Function(c) (c.Line.UpdateSourceID = hwEvent.LineData) AndAlso (c.Line.DeviceIndex = hwEvent.Device) AndAlso (c.Line.DeviceLineIndex = hwEvent.DeviceLineIndex)).FirstOrDefault()
                 If lineConnection IsNot Nothing Then
                     If TypeOf lineConnection.Tag Is SQLDatabase.HardwareLineUiInfo Then
                         ' Open SourceChange events are closed only for lines whose Tag is
                         ' HardwareLineUiInfo. An OFF event closes them without opening a new one.
-                        For Each ev In mEvents.Where(Function(evnt2) (evnt2.Type = [Event].EventTypeEnum.SourceChange) AndAlso (Not evnt2.EndTimeUTC.HasValue))
-                            ev.EndTimeUTC = e2.Timestamp.ToUniversalTime()
+                        For Each ev In mEvents.Where(Function(evnt) (evnt.Type = [Event].EventTypeEnum.SourceChange) AndAlso (Not evnt.EndTimeUTC.HasValue))
+                            ev.EndTimeUTC = hwEvent.Timestamp.ToUniversalTime()
                         Next
-                        If e2.IsOn Then
+                        If hwEvent.IsOn Then
                             Dim srcEvent As New MLCore5.Event(mstrConn)
                             With srcEvent
                                 .LogId = mLogReference
-                                .StartTimeUTC = e2.Timestamp.ToUniversalTime()
+                                .StartTimeUTC = hwEvent.Timestamp.ToUniversalTime()
                                 .Type = MLCore5.Event.EventTypeEnum.SourceChange
                                 .SubType = MLCore5.Event.EventSubTypeEnum.None
                                 .Description = lineConnection.LocalName
@@ -274,7 +274,7 @@ Partial Module ModMain
                         End If
                     End If
                     ' This line is logged for every matched line, whatever its Tag holds.
-                    sb.AppendLine($"Hardware Line {lineConnection.Parent.Server.Description} : {lineConnection.DeviceName} : {lineConnection.LocalName} went {If(e2.IsOn, "ON", "OFF")} at {ToFixedFormat(e2.Timestamp.ToLocalTime(), DateFormatEnum.dfYYYYMMDDHHMMSSFFF)}")
+                    sb.AppendLine($"Hardware Line {lineConnection.Parent.Server.Description} : {lineConnection.DeviceName} : {lineConnection.LocalName} went {If(hwEvent.IsOn, "ON", "OFF")} at {ToFixedFormat(hwEvent.Timestamp.ToLocalTime(), DateFormatEnum.dfYYYYMMDDHHMMSSFFF)}")
                 End If
             Next
         Next
@@ -310,8 +310,7 @@ Partial Module ModMain
 
     Private Sub mDABServer_Started(sender As Object, e As DabServer.DabTextEventArgs) Handles mDABServer.Started
         AppendLogMessageToFileLog(Now, mStream.RootDirectory, "DAB Service '" & e.Text & "' started")
-        Dim strMessage As String = "DAB Service '" & e.Text & "' started"
-        SendEventToService(strMessage)
+        SendEventToService("DAB Service '" & e.Text & "' started")
     End Sub
 
     Private Sub mDABServer_TextUpdated(sender As Object, e As DabServer.DabTextEventArgs) Handles mDABServer.TextUpdated
@@ -341,23 +340,21 @@ Partial Module ModMain
             End If
         End With
 
-        Dim strMessage As String
         ' The file log and the service get every text update, changed or not.
         AppendLogMessageToFileLog(Now, mStream.RootDirectory, "DAB: " & e.Text)
-        strMessage = "DAB: " & e.Text
-        SendEventToService(strMessage)
+        SendEventToService("DAB: " & e.Text)
         ExitMethod()
     End Sub
 
     Private Sub mclsComms_Recorder_OnRestart() Handles mclsComms.Recorder_OnRestart
         ' The reason is stored before the exit event is set, so it is already in place when the
         ' signal is seen.
-        _shutdownReason = $"The {"Myriad Logging"} Runtime Service requested that the Recorder restart."
+        _shutdownReason = "The Myriad Logging Runtime Service requested that the Recorder restart."
         mExitEvent.Set()
     End Sub
 
     Private Sub mclsComms_Recorder_OnShutdown() Handles mclsComms.Recorder_OnShutdown
-        _shutdownReason = $"The {"Myriad Logging"} Runtime Service requested that the Recorder terminate."
+        _shutdownReason = "The Myriad Logging Runtime Service requested that the Recorder terminate."
         mExitEvent.Set()
     End Sub
 
@@ -381,8 +378,6 @@ Partial Module ModMain
         AppMetrics.TrackEvent("silenceEnded", Nothing, props)
 
         Append("Sending silence ended email")
-
-        Dim logDb As New SQLDatabase(mstrConn)
 
         Dim strBody As New System.Text.StringBuilder("")
         strBody.Append("<table style='font-family:tahoma;font-size:10pt;' cellpadding='0' cellspacing='0' border='0'>")
@@ -416,23 +411,23 @@ Partial Module ModMain
             ' Recipients may be separated by commas, semicolons or spaces, and empty pieces are
             ' dropped. When the alarm email is off or the address is blank, AdditionalRecipients
             ' is Nothing.
-            Dim tmp As IEnumerable(Of String) = mStream.SilenceAlarmSendEmailTo.Split(New String() {",", ";", " "}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) Trim(s))
-            If tmp.Any() Then summaryEmailRecipients.AddRange(tmp)
+            Dim recipients As IEnumerable(Of String) = mStream.SilenceAlarmSendEmailTo.Split(New String() {",", ";", " "}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) Trim(s))
+            If recipients.Any() Then summaryEmailRecipients.AddRange(recipients)
         End If
 
         Dim email As New MLCore5.Email(mstrConn)
         email.Subject = "Silence Stopped (" & mStream.Name & ") " & e.SilenceStartTime.ToString("HH\:mm\:ss") & " - " & e.SilenceEndTime.ToString("HH\:mm\:ss")
 
-        Dim strLength2 As String = " (length "
-        Dim length2 As TimeSpan = ModGeneral.RoundUpToSecond(e.SilenceEndTime - e.SilenceStartTime)
+        Dim strSubjectLength As String = " (length "
+        Dim subjectLength As TimeSpan = ModGeneral.RoundUpToSecond(e.SilenceEndTime - e.SilenceStartTime)
         ' For example, 26h 03m 04s gives " (length 1 day 02:03:04)". Plural "days" is used from 2
         ' days up.
-        If length2.Days >= 1 Then
-            strLength2 &= length2.Days & If(length2.Days = 1, " day ", " days ")
+        If subjectLength.Days >= 1 Then
+            strSubjectLength &= subjectLength.Days & If(subjectLength.Days = 1, " day ", " days ")
         End If
-        strLength2 &= length2.ToString("hh\:mm\:ss") & ")"
+        strSubjectLength &= subjectLength.ToString("hh\:mm\:ss") & ")"
 
-        email.Subject &= strLength2
+        email.Subject &= strSubjectLength
 
         email.EmailBody = strBody.ToString()
         email.EmailType = MLCore5.Email.EmailTypeEnum.SilenceEnded

@@ -167,26 +167,22 @@ Partial Module ModMain
         If mStartupState.RecorderStarted Then
             ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, "Stopping recorder")
 
-            Dim msg = "Stopping recorder"
-            WriteConsoleLine(msg, ConsoleColor.Red)
+            WriteConsoleLine("Stopping recorder", ConsoleColor.Red)
 
             mRecorder.Stop()
 
-            msg = "Recorder stopped"
-            WriteConsoleLine(msg, ConsoleColor.Red)
+            WriteConsoleLine("Recorder stopped", ConsoleColor.Red)
         End If
 
         If mStartupState.RecorderInitialised Then
 
             ModCommon.AppendLogMessageToFileLog(Now, mStream.RootDirectory, "Terminating Recorder")
 
-            Dim msg = "Terminating MF Recorder"
-            WriteConsoleLine(msg, ConsoleColor.Red)
+            WriteConsoleLine("Terminating MF Recorder", ConsoleColor.Red)
 
             mRecorder.Terminate()
 
-            msg = "Recorder terminated"
-            WriteConsoleLine(msg, ConsoleColor.Red)
+            WriteConsoleLine("Recorder terminated", ConsoleColor.Red)
 
         End If
 
@@ -237,8 +233,8 @@ Partial Module ModMain
                 If Not StartRecorder() Then
                     mRecorderTimer.Start()
                 End If
-                For Each myvar In changes
-                    SendEventToService(myvar)
+                For Each change In changes
+                    SendEventToService(change)
                 Next
             End If
         End If
@@ -512,10 +508,6 @@ Partial Module ModMain
         mEPGServer.LogId = mLogReference
         mEPGServer.LogName = mStream.Name
         mEPGServer.UpdateTimeout = TimeSpan.FromMinutes(mStream.EpgLateEmailMins)
-
-        Dim x As New GaldeLio.MLCore5.SQLDatabase(mstrConn)
-
-        mEPGServer.UpdateTimeout = TimeSpan.FromMinutes(mStream.EpgLateEmailMins)
         If Not mStream.EpgSendLateEmail Then mEPGServer.UpdateTimeout = TimeSpan.Zero
 
         Try
@@ -651,7 +643,7 @@ Partial Module ModMain
         Dim state As System.ServiceModel.CommunicationState
 
         If mStream.Hardware Is Nothing Then
-            ___BRDebug.ExitMethod(5, "Hardware is Nothing")
+            ___BRDebug.ExitMethod(DebugMode.Detailed, "Hardware is Nothing")
             Exit Sub
         End If
 
@@ -686,19 +678,19 @@ Partial Module ModMain
         ___BRDebug.EnterMethod()
 
         If conn Is Nothing Then
-            ___BRDebug.ExitMethod(5, "connection is nothing")
+            ___BRDebug.ExitMethod(DebugMode.Detailed, "connection is nothing")
             Exit Sub
         End If
 
         If conn.LineConnections.Count = 0 Then
-            ___BRDebug.ExitMethod(5, "no line connections")
+            ___BRDebug.ExitMethod(DebugMode.Detailed, "no line connections")
             Exit Sub
         End If
 
         ' Re-checked here because this method can also be reached from paths other than
         ' CheckHardwareConnections.
         If conn.ConnectionState = HardwareCommunicationState.Connected AndAlso conn.Ping() Then
-            ___BRDebug.ExitMethod(5, "connection is okay")
+            ___BRDebug.ExitMethod(DebugMode.Detailed, "connection is okay")
             Exit Sub
         End If
 

@@ -174,8 +174,8 @@ Partial Friend Module ModMain
         For Each watcher In {mLogSettingsNotify, mLogOtherSettingsNotify, mHardwareNotify}
             watcher.Dispose()
         Next
-        For Each statusTimer In {mCheckStatusesTimer, mRecorderTimer, mRecorderMessageTimer, mTwitterTimer, mHardwareServerTimer, mLogProcessorTimer}
-            statusTimer.Stop()
+        For Each moduleTimer In {mCheckStatusesTimer, mRecorderTimer, mRecorderMessageTimer, mTwitterTimer, mHardwareServerTimer, mLogProcessorTimer}
+            moduleTimer.Stop()
         Next
         StopRecorder(_shutdownReason)
         ' The engine posts the last segment as it stops.
