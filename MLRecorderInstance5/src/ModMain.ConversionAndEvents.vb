@@ -349,12 +349,12 @@ Partial Module ModMain
     Private Sub mclsComms_Recorder_OnRestart() Handles mclsComms.Recorder_OnRestart
         ' The reason is stored before the exit event is set, so it is already in place when the
         ' signal is seen.
-        _shutdownReason = "The Myriad Logging Runtime Service requested that the Recorder restart."
+        _shutdownReason = $"The {"Myriad Logging"} Runtime Service requested that the Recorder restart."
         mExitEvent.Set()
     End Sub
 
     Private Sub mclsComms_Recorder_OnShutdown() Handles mclsComms.Recorder_OnShutdown
-        _shutdownReason = "The Myriad Logging Runtime Service requested that the Recorder terminate."
+        _shutdownReason = $"The {"Myriad Logging"} Runtime Service requested that the Recorder terminate."
         mExitEvent.Set()
     End Sub
 
