@@ -3,7 +3,7 @@ Imports GaldeLio.MLCore5
 Imports GaldeLio.HardwareServiceCore5
 
 ' The window's entries (a new Log or an existing one), the filling of its controls, the save, and the
-' handlers and helpers that the handlers of frmStream.2-4 call.
+' handlers and helpers that the handlers of the other frmStream files call.
 Partial Public Class frmStream
     Inherits System.Windows.Forms.Form
 
