@@ -53,7 +53,7 @@ Public Class frmHardwareServer
                     ' Only the first assigned value is copied into the form's own object. Later
                     ' assignments update the boxes but keep that object, so callers must read
                     ' ServerInfo back after the dialog closes.
-                    mServerInfo = New ServerInfo(value.Reference, value.Address, value.Description, 12542)
+                    mServerInfo = New ServerInfo(value.Reference, value.Address, value.Description, ServerInfo.DefaultPort)
                 End If
 
                 ' These assignments raise TextChanged when they change the text, so loaded values

@@ -289,7 +289,7 @@ Public Class frmOptions
 
         Try
 			Dim tsTimeSpan As TimeSpan
-			Dim iDays As Long
+			Dim defaultMinutes As Long
 
 			Dim sConnection As String = My.Application.GetDatabaseConnectionString
 			Using sqlConnection As New SqlConnection(sConnection)
@@ -347,24 +347,24 @@ Public Class frmOptions
 
 				WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.ShortFile", CInt(chkEmailShortFile.Checked), 1, False)
 
-				iDays = 15
+				defaultMinutes = 15
 				WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.RecorderFailedToStart", CInt(chkEmailRecorderFailedToStart.Checked), 1, False)
 				tsTimeSpan = New TimeSpan(dtLimitRecorderFailedToStart.Value.Hour, dtLimitRecorderFailedToStart.Value.Minute, dtLimitRecorderFailedToStart.Value.Second)
-                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.RecorderFailedToStart", CULng(tsTimeSpan.TotalMinutes), CULng(iDays), False)
+                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.RecorderFailedToStart", CULng(tsTimeSpan.TotalMinutes), CULng(defaultMinutes), False)
                 WriteSettingToDatabase(sqlConnection, "Application.EmailThrottle.RecorderFailedToStart", CInt(chkLimitRecorderFailedToStart.Checked), 0, False)
 
                 WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.RecorderExited", CInt(chkEmailRecorderExit.Checked), 1, False)
 
-                iDays = 30
+                defaultMinutes = 30
 				WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.LowDiskSpace", CInt(chkEmailLowDiskSpace.Checked), 1, False)
                 tsTimeSpan = New TimeSpan(dtLimitLowDiskSpace.Value.Hour, dtLimitLowDiskSpace.Value.Minute, dtLimitLowDiskSpace.Value.Second)
-                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.LowDiskSpace", CULng(tsTimeSpan.TotalMinutes), CULng(iDays), False)
+                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.LowDiskSpace", CULng(tsTimeSpan.TotalMinutes), CULng(defaultMinutes), False)
                 WriteSettingToDatabase(sqlConnection, "Application.EmailThrottle.LowDiskSpace", CInt(chkLimitLowDiskSpace.Checked), 0, False)
 
-                iDays = 15
+                defaultMinutes = 15
                 WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.LogsStoppedLowDiskSpace", CInt(chkEmailDiskSpaceLogsStopped.Checked), 1, False)
                 tsTimeSpan = New TimeSpan(dtLimitLowDiskSpaceLogsStopped.Value.Hour, dtLimitLowDiskSpaceLogsStopped.Value.Minute, dtLimitLowDiskSpaceLogsStopped.Value.Second)
-                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.LogsStoppedLowDiskSpace", CULng(tsTimeSpan.TotalMinutes), CULng(iDays), False)
+                WriteSettingToDatabase(sqlConnection, "Application.EmailFrequency.LogsStoppedLowDiskSpace", CULng(tsTimeSpan.TotalMinutes), CULng(defaultMinutes), False)
                 WriteSettingToDatabase(sqlConnection, "Application.EmailThrottle.LogsStoppedLowDiskSpace", CInt(chkLimitLowDiskSpaceLogsStopped.Checked), 0, False)
 
                 WriteSettingToDatabase(sqlConnection, "Application.EnableEmail.LogProcessorErrors", CInt(chkEmailLogProcessor.Checked), 1, False)
@@ -445,8 +445,7 @@ Public Class frmOptions
 		ListPlaybackRootEntries()
 		If Not My.User.CurrentPrincipal.IsInRole("BUILTIN\Administrators") Then
 			cmdAutoLogonChange.FlatStyle = FlatStyle.System
-			' BCM_SETSHIELD
-			Call ModCommon.NativeMethods.SendMessage(cmdAutoLogonChange.Handle, &H160CUI, 0, New System.IntPtr(1))
+			Call ModCommon.NativeMethods.SendMessage(cmdAutoLogonChange.Handle, BCM_SETSHIELD, 0, New System.IntPtr(1))
 		End If
 		lblAutoLogonAccount.Text = ""
 		lblAutoLogonAccount.Visible = False
@@ -726,7 +725,7 @@ Public Class frmOptions
     Private Sub chkEmailSSL_CheckedChanged(sender As Object, e As EventArgs) Handles chkEmailSSL.CheckedChanged
         BeenEdited = True
     End Sub
-    Private Sub chkEmailDAB_CheckedChanged(sender As Object, e As EventArgs) Handles chkEmailLateDAB.CheckedChanged
+    Private Sub chkEmailLateDAB_CheckedChanged(sender As Object, e As EventArgs) Handles chkEmailLateDAB.CheckedChanged
         BeenEdited = True
     End Sub
 
@@ -756,11 +755,11 @@ Public Class frmOptions
         BeenEdited = True
     End Sub
 
-    Private Sub DateTimePicker6_ValueChanged(sender As Object, e As EventArgs) Handles dtLimitLowDiskSpace.ValueChanged
+    Private Sub dtLimitLowDiskSpace_ValueChanged(sender As Object, e As EventArgs) Handles dtLimitLowDiskSpace.ValueChanged
         BeenEdited = True
     End Sub
 
-    Private Sub DateTimePicker5_ValueChanged(sender As Object, e As EventArgs) Handles dtLimitLowDiskSpaceLogsStopped.ValueChanged
+    Private Sub dtLimitLowDiskSpaceLogsStopped_ValueChanged(sender As Object, e As EventArgs) Handles dtLimitLowDiskSpaceLogsStopped.ValueChanged
         BeenEdited = True
     End Sub
 
@@ -865,7 +864,6 @@ Public Class frmOptions
     Private Async Function TestServerAsync(server As ServerInfo, it As ListViewItem) As Task(Of HardwareLineTestEnum)
         Dim result As HardwareLineTestEnum
         Dim t1 As Task
-        Dim connServer As ServerInfo
         Dim connResult As HardwareReturnCodeEnum
         Dim bCompleted As Boolean
         If server Is Nothing Then
@@ -873,23 +871,21 @@ Public Class frmOptions
         End If
         ___BRDebug.EnterMethod(DebugMode.Normal)
         Await Task.Delay(1)
-        connResult = CType(108, HardwareReturnCodeEnum)
-        connServer = server
+        connResult = HardwareReturnCodeEnum.CommunicationError
         bCompleted = False
         t1 = Task.Run(
             Sub()
                 Try
                     Dim conn As New Connection(Guid.NewGuid.ToString)
                     conn.AutoSubscribeToLines = False
-                    conn.Server = connServer
+                    conn.Server = server
                     connResult = conn.Connect()
-                    If connResult = CType(100, HardwareReturnCodeEnum) Then
+                    If connResult = HardwareReturnCodeEnum.OK Then
                         conn.Disconnect()
                     End If
                 Catch ex As Exception
-                    connResult = CType(108, HardwareReturnCodeEnum)
-                    Dim s As String = ex.Message
-                    ___BRDebug.Append(s, DebugMode.Normal, DebugIndent.None)
+                    connResult = HardwareReturnCodeEnum.CommunicationError
+                    ___BRDebug.Append(ex.Message, DebugMode.Normal, DebugIndent.None)
                 End Try
                 bCompleted = True
             End Sub
@@ -897,7 +893,7 @@ Public Class frmOptions
         System.Threading.Tasks.Task.WaitAll({t1}, 5000)
         If bCompleted Then
             Select Case connResult
-                Case CType(100, HardwareReturnCodeEnum)
+                Case HardwareReturnCodeEnum.OK
                     result = HardwareLineTestEnum.Ok
                 Case Else
                     result = HardwareLineTestEnum.ConnectionError

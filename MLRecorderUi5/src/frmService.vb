@@ -131,11 +131,11 @@ Public Class frmService
         lblServiceName.Text = "Service Name: GaldeLio Myriad Logging v5 Recorder"
         If Not My.User.CurrentPrincipal.IsInRole("BUILTIN\Administrators") Then
             cmdStartService.FlatStyle = FlatStyle.System
-            ModCommon.NativeMethods.SendMessage(cmdStartService.Handle, &H1600 + &HC, 0, New IntPtr(1))
+            ModCommon.NativeMethods.SendMessage(cmdStartService.Handle, BCM_SETSHIELD, 0, New IntPtr(1))
             cmdStopService.FlatStyle = FlatStyle.System
-            ModCommon.NativeMethods.SendMessage(cmdStopService.Handle, &H1600 + &HC, 0, New IntPtr(1))
+            ModCommon.NativeMethods.SendMessage(cmdStopService.Handle, BCM_SETSHIELD, 0, New IntPtr(1))
             cmdViewServices.FlatStyle = FlatStyle.System
-            ModCommon.NativeMethods.SendMessage(cmdViewServices.Handle, &H1600 + &HC, 0, New IntPtr(1))
+            ModCommon.NativeMethods.SendMessage(cmdViewServices.Handle, BCM_SETSHIELD, 0, New IntPtr(1))
             lblSc.Visible = True
         End If
         ' The controller takes the name only here, so ServiceName must be set before the form

@@ -45,22 +45,22 @@ Partial Public Class frmStream
         If My.Application.ProductFeatures.ProductType = ProductTypeEnum.Standard Then
             Select Case tabSubMetadata.SelectedIndex
                 ' The Now Playing tab is open to every edition, so the frame is hidden there.
-                Case 0
+                Case SubTabNowPlaying
                     fraProOnly.Visible = False
                     Exit Sub
-                Case 1
+                Case SubTabDab
                     lblProOnly.Text = "DAB logging is not available in the Standard version of Myriad Logging Recorder v5."
                     fraProOnly.Location = fraDAB.Location
                     ' fraProOnly is one frame shared by the DAB, social media and EPG tabs. It is
                     ' moved onto the selected tab and takes that tab's frame position.
                     fraProOnly.Parent.Controls.Remove(fraProOnly)
                     tabMetaDAB.Controls.Add(fraProOnly)
-                Case 2
+                Case SubTabTwitter
                     lblProOnly.Text = "Social Media logging is not available in the Standard version of Myriad Logging Recorder v5."
                     fraProOnly.Location = fraTwitter.Location
                     fraProOnly.Parent.Controls.Remove(fraProOnly)
                     tabMetaTwitter.Controls.Add(fraProOnly)
-                Case 3
+                Case SubTabEpg
                     lblProOnly.Text = "EPG logging is not available in the Standard version of Myriad Logging Recorder v5."
                     fraProOnly.Location = fraEPG.Location
                     fraProOnly.Parent.Controls.Remove(fraProOnly)
