@@ -89,7 +89,7 @@ Public Class MLRecorderPeakBar
     End Sub
 
 
-    Private Sub UPeakBar_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub MLRecorderPeakBar_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         Try
 
             If Not _image Is Nothing Then

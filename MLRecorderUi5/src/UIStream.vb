@@ -66,8 +66,8 @@ Public Class UIStream
 		EnterMethod()
 		Try
 			Dim ConnIDs As New List(Of Integer)
-			For Each conn1 In hw.Connections
-				For Each clientLineSubscription In conn1.LineConnections
+			For Each hwConn In hw.Connections
+				For Each clientLineSubscription In hwConn.LineConnections
 					Dim uiInfo = TryCast(clientLineSubscription.Tag, SQLDatabase.HardwareLineUiInfo)
 					' A Reference of 0 marks a line that has no HardwareSubs row yet.
 					If clientLineSubscription.Reference = 0 Then
@@ -82,7 +82,7 @@ Public Class UIStream
 							params.Add(New SqlParameter("@RemoteDeviceIndex", clientLineSubscription.ServerDeviceIndex))
 							params.Add(New SqlParameter("@RemoteLineName", clientLineSubscription.RemoteName))
 							params.Add(New SqlParameter("@RemoteLineIndex", clientLineSubscription.DeviceLineIndex))
-							params.Add(New SqlParameter("@ServerID", conn1.Server.Reference))
+							params.Add(New SqlParameter("@ServerID", hwConn.Server.Reference))
 							params.Add(New SqlParameter("@LocalLineName", clientLineSubscription.LocalName))
 							params.Add(New SqlParameter("@LocalColour", clientLineSubscription.Colour.ToArgb))
 							params.Add(New SqlParameter("@CaptureEnabled", uiInfo.CaptureEnabled))
@@ -168,8 +168,8 @@ Public Class UIStream
 				Next
 				' This drops the trailing comma. For example, IDs {12, 15} give "... ID NOT IN
 				' (12,15)".
-				cmdTxt = CStr(cmdTxt.Substring(0, cmdTxt.Length - 1)) & ")"
-				cmdTxt2 = CStr(cmdTxt2.Substring(0, cmdTxt2.Length - 1)) & ")"
+				cmdTxt = cmdTxt.Substring(0, cmdTxt.Length - 1) & ")"
+				cmdTxt2 = cmdTxt2.Substring(0, cmdTxt2.Length - 1) & ")"
 			Else
 				cmdTxt = String.Format("USE {0};DELETE FROM [HardwareSubs] WHERE LogID = {1}", "MyriadLogging", LogID)
 				cmdTxt2 = String.Format("USE {0};DELETE FROM [Events] WHERE [Type] = {1} AND LogID = {2}", "MyriadLogging", 4, LogID)
@@ -330,7 +330,6 @@ Public Class UIStream
 
 				'Save any settings not held in the Log table (they probably should be getting moved into here more)
 				Dim sqldb As New SQLDatabase(ConnStr)
-				Dim StreamId As Integer = mBaseStream.ID
 				Append("Saving Log settings", DebugMode.Normal, DebugIndent.None)
 				' Add throws on a duplicate key, which the Catch turns into Save = False.
 				' Every value is converted to a string as it goes in.

@@ -462,15 +462,15 @@ Public Class UUIStream
         If oBaseStream.StreamType = LoggingAudioFormat.StreamType.DABRadio Then
 
             ' An entry with a blank GUID is shown as an unknown device.
-            Dim mAudioDeviceInfo = parent.mAvailableDevices.Where(
+            Dim deviceInfo = parent.mAvailableDevices.Where(
                 Function(d As Global.GaldeLio.frmMain.AudioDeviceInfo)
                     Return d.GUID = oBaseStream.DeviceIDOrURL
                 End Function).FirstOrDefault()
 
-            If String.IsNullOrWhiteSpace(mAudioDeviceInfo.GUID) Then
-                Me.lblSource.Text = "Unknown device: " & mAudioDeviceInfo.Description
+            If String.IsNullOrWhiteSpace(deviceInfo.GUID) Then
+                Me.lblSource.Text = "Unknown device: " & deviceInfo.Description
             Else
-                Me.lblSource.Text = mAudioDeviceInfo.Description
+                Me.lblSource.Text = deviceInfo.Description
             End If
 
         Else
@@ -750,7 +750,7 @@ Public Class UUIStream
                         'Do stuff specific to Live
                         If Not IsDisposed Then
 
-                            Dim NewLineItem As ListViewItem
+                            Dim lineItem As ListViewItem
 
                             'Set colours.
                             If mfrmMain IsNot Nothing Then
@@ -762,8 +762,8 @@ Public Class UUIStream
                             Me.tvwInMessages.BackColor = Color.FromKnownColor(KnownColor.Window)
                             lvwHardware.BackgroundImage = mfrmMain.imgHardwareList.Images(0)
 
-                            For Each NewLineItem In Me.lvwHardware.Items
-                                NewLineItem.BackColor = Color.White
+                            For Each lineItem In Me.lvwHardware.Items
+                                lineItem.BackColor = Color.White
                             Next
 
                             ' Status icons: 0 is the tick, 1 the cross and 2 the question mark.
@@ -846,7 +846,7 @@ Public Class UUIStream
 
                         If Not IsDisposed Then
 
-                            Dim NewLineItem As ListViewItem
+                            Dim lineItem As ListViewItem
 
                             If mfrmMain IsNot Nothing Then
                                 Me.pnlHeader.BackgroundImage = mfrmMain.picBannerRed.Image
@@ -858,8 +858,8 @@ Public Class UUIStream
                             Me.tvwInMessages.BackColor = Color.Silver
 
                             lvwHardware.BackgroundImage = mfrmMain.imgHardwareList.Images(1)
-                            For Each NewLineItem In Me.lvwHardware.Items
-                                NewLineItem.BackColor = Color.Silver
+                            For Each lineItem In Me.lvwHardware.Items
+                                lineItem.BackColor = Color.Silver
                             Next
 
                             mNewState = LogState.Stopped
@@ -1416,8 +1416,7 @@ Public Class UUIStream
 
                                 Catch ex As Exception
 
-                                    Dim s As String = "Error: " & ex.Message
-                                    Call ___BRDebug.Append(s, DebugMode.Normal, DebugIndent.None)
+                                    Call ___BRDebug.Append("Error: " & ex.Message, DebugMode.Normal, DebugIndent.None)
 
                                 End Try
 

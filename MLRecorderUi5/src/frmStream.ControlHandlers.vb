@@ -316,8 +316,7 @@ Partial Public Class frmStream
                     End Using
                 End Using
             Catch ex As Exception
-                Dim strError As String = ex.Message
-                BRDebug.Append(strError, DebugMode.Normal, DebugIndent.None)
+                BRDebug.Append(ex.Message, DebugMode.Normal, DebugIndent.None)
             End Try
         End If
         BRDebug.ExitMethod(DebugMode.Normal)

@@ -37,7 +37,7 @@ Partial Public Class frmStream
 
         Dim Result As Integer = 0
         Dim SW As New Stopwatch
-        Dim ThreadTidied As Boolean
+        Dim ThreadFinished As Boolean
         ' Result stays 0 unless TestUrl returns, and a zero Result shows no message.
         Dim Thd As New Thread(Sub() Result = TestUrl(txtURL.Text, True))
         Thd.IsBackground = True
@@ -45,20 +45,20 @@ Partial Public Class frmStream
         Thd.Start()
         SW.Start()
 
-        ' Polls in 20 ms joins for at most 10 seconds. ThreadTidied is set only if the thread
+        ' Polls in 20 ms joins for at most 10 seconds. ThreadFinished is set only if the thread
         ' finishes in time, and it decides both the abort and which message appears.
         While SW.ElapsedMilliseconds < 10000
             If Thd.Join(20) Then
-                ThreadTidied = True
+                ThreadFinished = True
                 Exit While
             End If
         End While
 
-        If Not ThreadTidied Then
+        If Not ThreadFinished Then
             Thd.Abort()
         End If
 
-        If Not ThreadTidied Then
+        If Not ThreadFinished Then
             MsgBox("The URL test timed out after 10 seconds.", MsgBoxStyle.Information, My.Application.Info.Title)
         ElseIf Result <> 0 Then
             MsgBox(String.Format("The URL '{0}' could not be queried for its metadata due to the following error:{1}{1}{2}", txtURL.Text, Environment.NewLine, ClientRecorder.GetErrorDescription(Result)), MsgBoxStyle.Information, My.Application.Info.Title)
