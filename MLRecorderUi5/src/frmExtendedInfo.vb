@@ -16,7 +16,7 @@ Public Class frmExtendedInfo
     End Sub
 #End Region
 
-#Region " Private Variables "
+#Region " Properties "
 
     Public Property LogId As Integer = 0
     Public Property ParentUIStream() As UUIStream

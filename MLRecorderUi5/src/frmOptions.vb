@@ -62,7 +62,7 @@ Public Class frmOptions
         End With
 
         Dim sConnection As String
-		Dim db, sqlDb As SQLDatabase
+		Dim sqlDb As SQLDatabase
         Dim dictAppSettings As Dictionary(Of String, String)
         Dim iInterval As Integer
         Dim s As String
@@ -73,10 +73,9 @@ Public Class frmOptions
 
         Try
 			sConnection = My.Application.GetDatabaseConnectionString
-			db = New SQLDatabase(sConnection)
+			sqlDb = New SQLDatabase(sConnection)
 
-			With db
-				sqlDb = db
+			With sqlDb
 
 				dictAppSettings = sqlDb.GetAppSettings()
 
@@ -123,12 +122,12 @@ Public Class frmOptions
                 txtEmailPort.Text = ToRange(Val((sqlDb.GetDictionarySetting(dictAppSettings, "Application.EmailPort", "25"))), 0, UShort.MaxValue)
 
                 txtFromEmail.Text = sqlDb.GetDictionarySetting(dictAppSettings, "Application.FromEmailAddress", "")
-                chkUseEmailCredentials.Checked = (Val(db.GetDictionarySetting(dictAppSettings, "Application.UseEmailCredentials", "")) <> 0)
+                chkUseEmailCredentials.Checked = (Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.UseEmailCredentials", "")) <> 0)
                 If chkUseEmailCredentials.Checked Then
-                    txtEmailUsername.Text = db.GetDictionarySetting(dictAppSettings, "Application.EmailUsername", "")
-                    txtEmailPassword.Text = CryptoAES.Decrypt(db.GetDictionarySetting(dictAppSettings, "Application.EmailPassword", ""), "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
+                    txtEmailUsername.Text = sqlDb.GetDictionarySetting(dictAppSettings, "Application.EmailUsername", "")
+                    txtEmailPassword.Text = CryptoAES.Decrypt(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EmailPassword", ""), "CRYPTO_PASSPHRASE", "CRYPTO_SALT", "CRYPTO_IV_16CHAR")
                 End If
-                chkEmailSSL.Checked = (Val(db.GetDictionarySetting(dictAppSettings, "Application.EnableSSLEmail", "")) <> 0)
+                chkEmailSSL.Checked = (Val(sqlDb.GetDictionarySetting(dictAppSettings, "Application.EnableSSLEmail", "")) <> 0)
                 EnableEmailButtons()
 				chkUseEmailCredentials_CheckedChanged(chkUseEmailCredentials, EventArgs.Empty)
 
