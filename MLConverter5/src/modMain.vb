@@ -250,7 +250,7 @@ Module modMain
 
             ' We have been told to convert OUT of OPUS
             mParams.TempFile &= ".wav"
-            ret = CType(DecodeFromOpus(), ModCommon.ConverterReturnCodeEnum)
+            ret = DecodeFromOpus()
 
         Else
 
@@ -611,7 +611,7 @@ Cleanup:
         Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ok As Boolean
         Try
-            ok = decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, Multimedia5.AudioFormat.FormatTypeEnum.PCM, Multimedia5.AudioFormat.SamplerateEnum.Rate48000Hz, CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), Multimedia5.AudioFormat.BitRateEnum.Rate128Kbps, Multimedia5.AudioFormat.WavFormatTagsEnum.Wav)
+            ok = decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, Multimedia5.AudioFormat.FormatTypeEnum.PCM, Multimedia5.AudioFormat.SamplerateEnum.Rate48000Hz, mParams.Channels, Multimedia5.AudioFormat.BitRateEnum.Rate128Kbps, Multimedia5.AudioFormat.WavFormatTagsEnum.Wav)
             decoder = Nothing
             If ok Then
                 ok = encoder.EncodeFile(mParams.TempFile, tempFile, mParams.Channels, 10, mParams.Kbps)
@@ -651,22 +651,22 @@ Cleanup:
     End Function
 
     ''' <summary>
-    ''' Returns the code as Integer, and the caller casts it back. The output is IMA ADPCM, MP3 or
-    ''' WAV PCM. Frequency, channels and kbps go in as their raw numbers cast to the library enums.
+    ''' The output is IMA ADPCM, MP3 or WAV PCM. Frequency, channels and kbps go in as their raw
+    ''' numbers.
     ''' </summary>
-    Private Function DecodeFromOpus() As Integer
+    Private Function DecodeFromOpus() As ModCommon.ConverterReturnCodeEnum
         ___BRDebug.EnterMethod()
         Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.Ok
         Try
-            Dim [of] As Multimedia5.AudioFormat.FormatTypeEnum = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
-            Dim ft As Multimedia5.AudioFormat.WavFormatTagsEnum = Multimedia5.AudioFormat.WavFormatTagsEnum.Wav
-            Select Case CType(mParams.OutFormat, MLCore5.LoggingAudioFormat.FileFormat)
-                Case MLCore5.LoggingAudioFormat.FileFormat.ImaAdPcm : [of] = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM : ft = Multimedia5.AudioFormat.WavFormatTagsEnum.IMAAudioADPCM
-                Case MLCore5.LoggingAudioFormat.FileFormat.Mp3 : [of] = Multimedia5.AudioFormat.FormatTypeEnum.MP3
-                Case MLCore5.LoggingAudioFormat.FileFormat.Wav : [of] = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
+            Dim formatType As Multimedia5.AudioFormat.FormatTypeEnum = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
+            Dim formatTag As Multimedia5.AudioFormat.WavFormatTagsEnum = Multimedia5.AudioFormat.WavFormatTagsEnum.Wav
+            Select Case mParams.OutFormat
+                Case MLCore5.LoggingAudioFormat.FileFormat.ImaAdPcm : formatType = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM : formatTag = Multimedia5.AudioFormat.WavFormatTagsEnum.IMAAudioADPCM
+                Case MLCore5.LoggingAudioFormat.FileFormat.Mp3 : formatType = Multimedia5.AudioFormat.FormatTypeEnum.MP3
+                Case MLCore5.LoggingAudioFormat.FileFormat.Wav : formatType = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
             End Select
-            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, [of], CType(mParams.Frequency, Multimedia5.AudioFormat.SamplerateEnum), CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), CType(mParams.Kbps, Multimedia5.AudioFormat.BitRateEnum), ft) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
+            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, formatType, mParams.Frequency, mParams.Channels, mParams.Kbps, formatTag) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
             ret = CType(ex.HResult, ModCommon.ConverterReturnCodeEnum)
