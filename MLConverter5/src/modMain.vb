@@ -296,7 +296,7 @@ Module modMain
                 ' Limit range
                 mConverterPassDelayMs = ModGeneral.ToRange(mConverterPassDelayMs, 10, 2000)
 
-                Dim i As New Multimedia5.CopyAudioFile
+                Dim copier As New Multimedia5.CopyAudioFile
                 Dim cafParams As New Multimedia5.CopyAudioFile.CopyAudioFileParams
                 Dim outFormat As New Multimedia5.AudioFormat
 
@@ -316,19 +316,19 @@ Module modMain
                 cafParams.DestinationFormat = outFormat
 
                 ' Catch progress events to throttle our processing rate
-                AddHandler i.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
+                AddHandler copier.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
                 ' Copy file
-                Dim cafRet As Multimedia5.CopyAudioFile.CopyResultEnum = i.CopyAudioFile(mParams.SourceFile, mParams.TempFile, cafParams, True)
+                Dim cafRet As Multimedia5.CopyAudioFile.CopyResultEnum = copier.CopyAudioFile(mParams.SourceFile, mParams.TempFile, cafParams, True)
 
                 ' Stop catching progress events
-                RemoveHandler i.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
+                RemoveHandler copier.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
 
                 ' cafRet is cast straight into the return code below, so the numeric values of
                 ' CopyResultEnum become the process result.
                 ___BRDebug.Append("cafRet is " & cafRet.ToString, DebugMode.Normal)
 
                 ' Destroy instance
-                i = Nothing
+                copier = Nothing
 
                 ' Get result
                 ret = CType(cafRet, ModCommon.ConverterReturnCodeEnum)
@@ -463,11 +463,11 @@ Cleanup:
         ' default 100 ms, once 100 ms have passed since the last sleep the next event sleeps 100
         ' ms, so under frequent events about half the time is spent sleeping. The cancel flag is
         ' never set, so throttling never stops the copy.
-        Static dTimeOut As Date = Now
+        Static lastSleep As Date = Now
 
-        If dTimeOut + TimeSpan.FromMilliseconds(mConverterPassDelayMs) <= Now Then
+        If lastSleep + TimeSpan.FromMilliseconds(mConverterPassDelayMs) <= Now Then
             Threading.Thread.Sleep(mConverterPassDelayMs)
-            dTimeOut = Now
+            lastSleep = Now
         End If
 
 
