@@ -483,16 +483,12 @@ Cleanup:
 
         ___BRDebug.EnterMethod(file)
 
-        Dim text As String
-
         ' Delete the file.
         Try
-            text = $"Deleting {file}"
-            ___BRDebug.Append(text, DebugMode.Normal)
+            ___BRDebug.Append($"Deleting {file}", DebugMode.Normal)
             My.Computer.FileSystem.DeleteFile(file)
         Catch ex As Exception
-            text = $"Error deleting file '{file}' : {ex.Message}"
-            ___BRDebug.Append(text, DebugMode.Normal)
+            ___BRDebug.Append($"Error deleting file '{file}' : {ex.Message}", DebugMode.Normal)
         End Try
 
         ___BRDebug.ExitMethod()
