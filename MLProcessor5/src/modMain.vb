@@ -26,10 +26,10 @@ Module modMain
             End If
 
             If arg.ToUpper.StartsWith("/PR=") Then            'Thread Priority.
-                Dim tp As Integer = Val(arg.Substring(arg.IndexOf("=") + 1))
+                Dim priority As Integer = Val(arg.Substring(arg.IndexOf("=") + 1))
 
                 ' Other priority values leave the thread priority unchanged.
-                Select Case tp
+                Select Case priority
                     Case 1
                         Thread.CurrentThread.Priority = ThreadPriority.BelowNormal
                     Case 2
@@ -113,11 +113,11 @@ Module modMain
 
         ' Blank the credentials on a copy so the logged connection string holds no user name or
         ' password.
-        Dim x As New SqlConnectionStringBuilder(_connectionStr)
-        x.UserID = ""
-        x.Password = ""
+        Dim loggedConnection As New SqlConnectionStringBuilder(_connectionStr)
+        loggedConnection.UserID = ""
+        loggedConnection.Password = ""
 
-        Debugger.Append($"Connection: {x.ToString}")
+        Debugger.Append($"Connection: {loggedConnection.ToString}")
         Debugger.Append($"Converter: {_converterPath}")
 
         _logProcessor = New LogProcessor(_logId)
@@ -134,13 +134,13 @@ Module modMain
     End Function
 
     Private Sub GetConnectionString()
-        Dim conn As New SQLConnSettings
-        If Not conn.ReadSettings(Microsoft.Win32.RegistryHive.LocalMachine, "SOFTWARE\GaldeLio\Myriad Logging v5\Server") Then
+        Dim settings As New SQLConnSettings
+        If Not settings.ReadSettings(Microsoft.Win32.RegistryHive.LocalMachine, "SOFTWARE\GaldeLio\Myriad Logging v5\Server") Then
             Debugger.ExitMethod(DebugMode.Normal)
             Exit Sub
         End If
 
-        _connectionStr = conn.AdvancedSettingsString
+        _connectionStr = settings.AdvancedSettingsString
 
         Try
             Dim scsb As New SqlConnectionStringBuilder(_connectionStr)
@@ -215,12 +215,12 @@ Module modMain
                             ' line match " *", and it stops /LR=50 from matching a search for
                             ' /LR=5.
                             If objProcess("CommandLine") IsNot Nothing AndAlso objProcess("CommandLine").ToString.ToUpper() & " " Like "*/LR=" & logId & " *" Then
-                                Dim ourPId = objProcess("ProcessId")
+                                Dim matchPId = objProcess("ProcessId")
 
                                 ' This process carries the same /LR= argument, so it is skipped or
                                 ' it would always report itself.
-                                If Not ourPId = proc.Id Then
-                                    procId = CInt(ourPId)
+                                If Not matchPId = proc.Id Then
+                                    procId = CInt(matchPId)
                                     ' Exit Try still runs the Finally block, so every Process
                                     ' handle is disposed even on an early match.
                                     Exit Try
@@ -258,10 +258,10 @@ Module modMain
                 _comms = New CommsManager
             End If
 
-            Dim s As IServiceRecorderEndpoint = Nothing
+            Dim endpoint As IServiceRecorderEndpoint = Nothing
 
-            If _comms.GetRecorderToRuntimeClient(_logId, s) Then
-                s.RecorderEvent(Now, msg)
+            If _comms.GetRecorderToRuntimeClient(_logId, endpoint) Then
+                endpoint.RecorderEvent(Now, msg)
             End If
         Catch ex As Exception
             ' Failures are only logged, so a messaging error never stops log processing.
