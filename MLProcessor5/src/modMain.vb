@@ -265,7 +265,7 @@ Module modMain
             End If
         Catch ex As Exception
             ' Failures are only logged, so a messaging error never stops log processing.
-            Debugger.Append2(CType(5, DebugMode), "Error opening comms server: " & ex.Message)
+            Debugger.Append2(DebugMode.Detailed, "Error opening comms server: " & ex.Message)
         End Try
         ' Mono's WCF leaves an ambient transaction on the thread that creates a channel, which the
         ' processor's next SqlConnection would try to enlist in.
