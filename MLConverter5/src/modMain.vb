@@ -250,7 +250,7 @@ Module modMain
 
             ' We have been told to convert OUT of OPUS
             mParams.TempFile &= ".wav"
-            ret = CType(DecodeFromOpus(), ModCommon.ConverterReturnCodeEnum)
+            ret = DecodeFromOpus()
 
         Else
 
@@ -296,7 +296,7 @@ Module modMain
                 ' Limit range
                 mConverterPassDelayMs = ModGeneral.ToRange(mConverterPassDelayMs, 10, 2000)
 
-                Dim i As New Multimedia5.CopyAudioFile
+                Dim copier As New Multimedia5.CopyAudioFile
                 Dim cafParams As New Multimedia5.CopyAudioFile.CopyAudioFileParams
                 Dim outFormat As New Multimedia5.AudioFormat
 
@@ -316,19 +316,19 @@ Module modMain
                 cafParams.DestinationFormat = outFormat
 
                 ' Catch progress events to throttle our processing rate
-                AddHandler i.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
+                AddHandler copier.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
                 ' Copy file
-                Dim cafRet As Multimedia5.CopyAudioFile.CopyResultEnum = i.CopyAudioFile(mParams.SourceFile, mParams.TempFile, cafParams, True)
+                Dim cafRet As Multimedia5.CopyAudioFile.CopyResultEnum = copier.CopyAudioFile(mParams.SourceFile, mParams.TempFile, cafParams, True)
 
                 ' Stop catching progress events
-                RemoveHandler i.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
+                RemoveHandler copier.AddAudioProgressEvent, AddressOf CopyAudioFileAddProgressEvent
 
                 ' cafRet is cast straight into the return code below, so the numeric values of
                 ' CopyResultEnum become the process result.
                 ___BRDebug.Append("cafRet is " & cafRet.ToString, DebugMode.Normal)
 
                 ' Destroy instance
-                i = Nothing
+                copier = Nothing
 
                 ' Get result
                 ret = CType(cafRet, ModCommon.ConverterReturnCodeEnum)
@@ -463,11 +463,11 @@ Cleanup:
         ' default 100 ms, once 100 ms have passed since the last sleep the next event sleeps 100
         ' ms, so under frequent events about half the time is spent sleeping. The cancel flag is
         ' never set, so throttling never stops the copy.
-        Static dTimeOut As Date = Now
+        Static lastSleep As Date = Now
 
-        If dTimeOut + TimeSpan.FromMilliseconds(mConverterPassDelayMs) <= Now Then
+        If lastSleep + TimeSpan.FromMilliseconds(mConverterPassDelayMs) <= Now Then
             Threading.Thread.Sleep(mConverterPassDelayMs)
-            dTimeOut = Now
+            lastSleep = Now
         End If
 
 
@@ -483,16 +483,12 @@ Cleanup:
 
         ___BRDebug.EnterMethod(file)
 
-        Dim text As String
-
         ' Delete the file.
         Try
-            text = $"Deleting {file}"
-            ___BRDebug.Append(text, DebugMode.Normal)
+            ___BRDebug.Append($"Deleting {file}", DebugMode.Normal)
             My.Computer.FileSystem.DeleteFile(file)
         Catch ex As Exception
-            text = $"Error deleting file '{file}' : {ex.Message}"
-            ___BRDebug.Append(text, DebugMode.Normal)
+            ___BRDebug.Append($"Error deleting file '{file}' : {ex.Message}", DebugMode.Normal)
         End Try
 
         ___BRDebug.ExitMethod()
@@ -611,7 +607,7 @@ Cleanup:
         Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ok As Boolean
         Try
-            ok = decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, Multimedia5.AudioFormat.FormatTypeEnum.PCM, Multimedia5.AudioFormat.SamplerateEnum.Rate48000Hz, CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), Multimedia5.AudioFormat.BitRateEnum.Rate128Kbps, Multimedia5.AudioFormat.WavFormatTagsEnum.Wav)
+            ok = decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, Multimedia5.AudioFormat.FormatTypeEnum.PCM, Multimedia5.AudioFormat.SamplerateEnum.Rate48000Hz, mParams.Channels, Multimedia5.AudioFormat.BitRateEnum.Rate128Kbps, Multimedia5.AudioFormat.WavFormatTagsEnum.Wav)
             decoder = Nothing
             If ok Then
                 ok = encoder.EncodeFile(mParams.TempFile, tempFile, mParams.Channels, 10, mParams.Kbps)
@@ -651,22 +647,22 @@ Cleanup:
     End Function
 
     ''' <summary>
-    ''' Returns the code as Integer, and the caller casts it back. The output is IMA ADPCM, MP3 or
-    ''' WAV PCM. Frequency, channels and kbps go in as their raw numbers cast to the library enums.
+    ''' The output is IMA ADPCM, MP3 or WAV PCM. Frequency, channels and kbps go in as their raw
+    ''' numbers.
     ''' </summary>
-    Private Function DecodeFromOpus() As Integer
+    Private Function DecodeFromOpus() As ModCommon.ConverterReturnCodeEnum
         ___BRDebug.EnterMethod()
         Dim decoder As New OpusAudio.OpusFileDecoder
         Dim ret As ModCommon.ConverterReturnCodeEnum = ModCommon.ConverterReturnCodeEnum.Ok
         Try
-            Dim [of] As Multimedia5.AudioFormat.FormatTypeEnum = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
-            Dim ft As Multimedia5.AudioFormat.WavFormatTagsEnum = Multimedia5.AudioFormat.WavFormatTagsEnum.Wav
-            Select Case CType(mParams.OutFormat, MLCore5.LoggingAudioFormat.FileFormat)
-                Case MLCore5.LoggingAudioFormat.FileFormat.ImaAdPcm : [of] = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM : ft = Multimedia5.AudioFormat.WavFormatTagsEnum.IMAAudioADPCM
-                Case MLCore5.LoggingAudioFormat.FileFormat.Mp3 : [of] = Multimedia5.AudioFormat.FormatTypeEnum.MP3
-                Case MLCore5.LoggingAudioFormat.FileFormat.Wav : [of] = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
+            Dim formatType As Multimedia5.AudioFormat.FormatTypeEnum = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
+            Dim formatTag As Multimedia5.AudioFormat.WavFormatTagsEnum = Multimedia5.AudioFormat.WavFormatTagsEnum.Wav
+            Select Case mParams.OutFormat
+                Case MLCore5.LoggingAudioFormat.FileFormat.ImaAdPcm : formatType = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM : formatTag = Multimedia5.AudioFormat.WavFormatTagsEnum.IMAAudioADPCM
+                Case MLCore5.LoggingAudioFormat.FileFormat.Mp3 : formatType = Multimedia5.AudioFormat.FormatTypeEnum.MP3
+                Case MLCore5.LoggingAudioFormat.FileFormat.Wav : formatType = Multimedia5.AudioFormat.FormatTypeEnum.WAV_PCM
             End Select
-            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, [of], CType(mParams.Frequency, Multimedia5.AudioFormat.SamplerateEnum), CType(mParams.Channels, Multimedia5.AudioFormat.ChannelsEnum), CType(mParams.Kbps, Multimedia5.AudioFormat.BitRateEnum), ft) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
+            If Not decoder.DecodeFile(mParams.SourceFile, mParams.TempFile, formatType, mParams.Frequency, mParams.Channels, mParams.Kbps, formatTag) Then ret = ModCommon.ConverterReturnCodeEnum.ConverterError
         Catch ex As Exception
             ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
             ret = CType(ex.HResult, ModCommon.ConverterReturnCodeEnum)
