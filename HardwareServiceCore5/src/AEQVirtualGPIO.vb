@@ -94,9 +94,9 @@ Public Class ReceiveAEQVirtualGPO
          ' Closing the socket makes the blocking Receive in ReceiveThread throw, which is what
          ' lets that thread leave its loop.
          _UdpClient.Close()
-         ' This waits up to DeviceBaseIndexXKeys milliseconds for ReceiveThread to finish, so
+         ' This waits up to AeqWaitMs milliseconds for ReceiveThread to finish, so
          ' Close cannot hang on a thread that never signals.
-         _ThreadEvent?.WaitOne(DeviceBaseIndexXKeys)
+         _ThreadEvent?.WaitOne(AeqWaitMs)
 
          Try
             _UdpClient.Dispose()
@@ -615,7 +615,7 @@ Public Class SendAEQVirtualGPI
             _isConnected = False
          Finally
             ' Wait for a small period of time:
-            If _IsRunning Then Thread.Sleep(DeviceBaseIndexXKeys)
+            If _IsRunning Then Thread.Sleep(AeqWaitMs)
          End Try
 
       Loop While (_IsRunning)

@@ -11,7 +11,7 @@ Public MustInherit Class DeviceBase
     ''' <summary>
     ''' Milliseconds that the AEQ drivers wait between connect attempts, and for their receive thread on Close.
     ''' </summary>
-    Public Const DeviceBaseIndexXKeys As Integer = 1000
+    Public Const AeqWaitMs As Integer = 1000
 
     <DataMember()>
     Public Property Description As String = ""
