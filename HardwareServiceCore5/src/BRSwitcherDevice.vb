@@ -187,9 +187,7 @@ Public Class BRSwitcherDevice : Inherits DeviceBase2
 					Else
 						.IsOn = fb(i)
 					End If
-					' The 0/1 value is cast directly to HardwareLineStateEnum, so this depends on
-					' the enum's numeric values.
-					.State = CType(If(.IsOn, 1, 0), HardwareLineStateEnum)
+					.State = If(.IsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
 				End With
 			Next
 			'Add a log entry.

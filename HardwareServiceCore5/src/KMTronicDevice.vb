@@ -304,7 +304,7 @@ Public Class KMTronicDevice
                         For outputLineNo As Integer = 1 To OutputLineCount
                             Dim thisLine As Line = Lines(InputLineCount + outputLineNo - 1)
                             Dim isOn As Boolean = Not (received(outputLineNo - 1) = 0)
-                            Dim newState As HardwareLineStateEnum = CType(If(isOn, 1, 0), HardwareLineStateEnum)
+                            Dim newState As HardwareLineStateEnum = If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                             ChangeLineState(thisLine, isOn, newState)
                             If isOn Then
                                 newByte = CByte(newByte Or CLng(Math.Pow(2, outputLineNo - 1)))
@@ -364,7 +364,7 @@ Public Class KMTronicDevice
                                 ' Each character is converted on its own: "0" gives False and "1"
                                 ' gives True. A non-numeric character throws.
                                 Dim isOn As Boolean = CBool(tmp.Substring(outputLineNo - 1, 1))
-                                Dim newState As HardwareLineStateEnum = CType(If(isOn, 1, 0), HardwareLineStateEnum)
+                                Dim newState As HardwareLineStateEnum = If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                                 ChangeLineState(thisLine, isOn, newState)
                                 If isOn Then
                                     newByte = CByte(newByte Or CLng(Math.Pow(2, outputLineNo - 1)))

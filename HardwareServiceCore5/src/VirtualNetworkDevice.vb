@@ -543,7 +543,7 @@ Public Class VirtualNetworkDevice
                 If _tcpClientState = TcpClientConnectStateEnum.Connected Then
                     Try
                         sMsg = "Connected, sending..."
-                        Append2(5, sMsg)
+                        Append2(DebugMode.Detailed, sMsg)
 
                         sTextToSend = String.Join(_decodedTerminator,
                                                   lineStates.Where(Function(s) Not mTcpConnectClient.Equals(s.Line.Tag)) _
@@ -559,7 +559,7 @@ Public Class VirtualNetworkDevice
                 End If
                 If Not TcpConnectKeepConnected Then
                     sMsg = "KeepConnected not set, closing connection"
-                    Append2(5, sMsg)
+                    Append2(DebugMode.Detailed, sMsg)
                     CloseSocket(mTcpConnectClient)
                     _tcpClientState = TcpClientConnectStateEnum.Disconnected
                 End If
@@ -1296,7 +1296,7 @@ Public Class VirtualNetworkDevice
         End Try
 
         Try
-            TcpListenPort = ToRange(Val(root.Descendants(XName.Get("tcpListenPort", "")).ElementAtOrDefault(0).Value), 0, 65535)
+            TcpListenPort = ToRange(Val(root.Descendants(XName.Get("tcpListenPort", "")).ElementAtOrDefault(0).Value), IPEndPoint.MinPort, IPEndPoint.MaxPort)
         Catch ex As Exception
         End Try
 
@@ -1306,7 +1306,7 @@ Public Class VirtualNetworkDevice
         End Try
 
         Try
-            UdpListenPort = ToRange(Val(root.Descendants(XName.Get("udpListenPort", "")).ElementAtOrDefault(0).Value), 0, 65535)
+            UdpListenPort = ToRange(Val(root.Descendants(XName.Get("udpListenPort", "")).ElementAtOrDefault(0).Value), IPEndPoint.MinPort, IPEndPoint.MaxPort)
         Catch ex As Exception
         End Try
 
@@ -1321,7 +1321,7 @@ Public Class VirtualNetworkDevice
         End Try
 
         Try
-            TcpConnectPort = ToRange(Val(If(root.Descendants(XName.Get("tcpConnectPort", "")).ElementAtOrDefault(0).Value, "")), 0, 65535)
+            TcpConnectPort = ToRange(Val(If(root.Descendants(XName.Get("tcpConnectPort", "")).ElementAtOrDefault(0).Value, "")), IPEndPoint.MinPort, IPEndPoint.MaxPort)
         Catch ex As Exception
         End Try
 
@@ -1341,7 +1341,7 @@ Public Class VirtualNetworkDevice
         End Try
 
         Try
-            UdpSendPort = ToRange(Val(If(root.Descendants(XName.Get("udpSendPort", "")).ElementAtOrDefault(0).Value, "")), 0, 65535)
+            UdpSendPort = ToRange(Val(If(root.Descendants(XName.Get("udpSendPort", "")).ElementAtOrDefault(0).Value, "")), IPEndPoint.MinPort, IPEndPoint.MaxPort)
         Catch ex As Exception
         End Try
 

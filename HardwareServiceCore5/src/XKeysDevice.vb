@@ -54,7 +54,7 @@ Public Class XKeysDevice
 
             If thisLine IsNot Nothing Then
                 Dim isOn As Boolean = bits.Get(i)
-                Me.ChangeLineState(thisLine, isOn, CType(If(isOn, 1, 0), HardwareLineStateEnum))
+                Me.ChangeLineState(thisLine, isOn, If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear))
             End If
         Next
     End Sub
