@@ -177,15 +177,15 @@ Public Class BRSwitcherDevice : Inherits DeviceBase2
 			'Store the handle of the device.
 			Me.DeviceHandle = SwitcherApi.Device.Handle
 			'Set each line to the same value.
-			Dim fb As List(Of Boolean) = SwitcherApi.GetRelaysStatus()
+			Dim relayStates As List(Of Boolean) = SwitcherApi.GetRelaysStatus()
 			For i As Integer = 0 To Me.Lines.Count - 1
 				With Me.Lines(i)
 					If .ActiveLow = True Then
 						' The hardware reports the contact state, so active-low lines are inverted
 						' to get the logical on value.
-						.IsOn = Not fb(i)
+						.IsOn = Not relayStates(i)
 					Else
-						.IsOn = fb(i)
+						.IsOn = relayStates(i)
 					End If
 					.State = If(.IsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
 				End With

@@ -68,7 +68,7 @@ Imports GaldeLio.Common5
 		Dim res As Integer
 		Dim theLine As Line
 		Dim val As Byte
-		Dim val2 As BitArray
+		Dim bits As BitArray
 		Dim CurrentlyOn As Boolean
 		Dim newState As HardwareLineStateEnum
 
@@ -77,7 +77,7 @@ Imports GaldeLio.Common5
 			res = DaqNaviDevices.Read(Me.DeviceHandle, portNum, val)
 
 			'Break into 8 bits.
-			val2 = New BitArray(New Byte() {val})
+			bits = New BitArray(New Byte() {val})
 
 			'The lineIndex in a DAQNavi system is a continuous number for both 8 and 16 bit ports.
 			For i As Integer = 0 To 7
@@ -87,7 +87,7 @@ Imports GaldeLio.Common5
 					'Is the line on?
 					With theLine
 						'Calculate the currently on value.
-						CurrentlyOn = val2.Get(i)
+						CurrentlyOn = bits.Get(i)
 						If theLine.ActiveLow Then CurrentlyOn = Not CurrentlyOn
 						If CurrentlyOn Then
 							newState = HardwareLineStateEnum.Set

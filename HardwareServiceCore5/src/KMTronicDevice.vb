@@ -325,7 +325,7 @@ Public Class KMTronicDevice
 
                     ' The LAN status request is ASCII text, not raw bytes.
                     Dim msg() As Byte = System.Text.Encoding.ASCII.GetBytes("FF0000")
-                    Dim ar() As Byte = Nothing
+                    Dim reply() As Byte = Nothing
                     Dim gotBytes As Boolean
 
                     _UdpClient.Send(msg, msg.Length, mLanRemoteEndPoint)
@@ -333,7 +333,7 @@ Public Class KMTronicDevice
                     ' start the reading process asynchronously...
                     _UdpClient.BeginReceive(Sub(ByVal arInner As IAsyncResult)
                                                 Try
-                                                    ar = _UdpClient.EndReceive(arInner, mLanRemoteEndPoint)
+                                                    reply = _UdpClient.EndReceive(arInner, mLanRemoteEndPoint)
                                                     gotBytes = True
                                                 Catch ex As Exception
 
@@ -350,20 +350,20 @@ Public Class KMTronicDevice
                     End While
 
                     If gotBytes Then
-                        If ar IsNot Nothing AndAlso ar.Length <> 0 Then
+                        If reply IsNot Nothing AndAlso reply.Length <> 0 Then
                             Dim outputStates(7) As Byte
                             ' Array.Copy throws on a reply shorter than 8 bytes. The catch then
                             ' skips setting HaveReadOutputStates, so the read is retried.
-                            Array.Copy(ar, outputStates, 8) ' ignore all txt after the first 8 characters
+                            Array.Copy(reply, outputStates, 8) ' ignore all txt after the first 8 characters
 
                             ' convert the output byte response to an "on" line bitmap
-                            Dim tmp As String = System.Text.Encoding.ASCII.GetString(outputStates)
+                            Dim replyText As String = System.Text.Encoding.ASCII.GetString(outputStates)
                             Dim newByte As Byte = 0
                             For outputLineNo As Integer = 1 To OutputLineCount
                                 Dim thisLine As Line = Lines(InputLineCount + outputLineNo - 1)
                                 ' Each character is converted on its own: "0" gives False and "1"
                                 ' gives True. A non-numeric character throws.
-                                Dim isOn As Boolean = CBool(tmp.Substring(outputLineNo - 1, 1))
+                                Dim isOn As Boolean = CBool(replyText.Substring(outputLineNo - 1, 1))
                                 Dim newState As HardwareLineStateEnum = If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                                 ChangeLineState(thisLine, isOn, newState)
                                 If isOn Then
@@ -393,7 +393,7 @@ Public Class KMTronicDevice
         Dim state As Boolean
         Dim hardwareLineState As HardwareLineStateEnum
         Dim newByte As Byte = 0
-        Dim pulseEndTicks As Long
+        Dim nowTicks As Long
 
         'byte for top 8 relays
         For outputLineNo As Integer = 1 To OutputLineCount
@@ -410,9 +410,9 @@ Public Class KMTronicDevice
                     state = Me.FlashingNowOn
                     hardwareLineState = HardwareLineStateEnum.Flash
                 Case HardwareLineStateEnum.Pulse
-                    pulseEndTicks = Now.Ticks
+                    nowTicks = Now.Ticks
                     ' An expired pulse is cleared here and reported as Clear in the same pass.
-                    If thisLine.PulseEnd.Ticks - pulseEndTicks <= 0 Then
+                    If thisLine.PulseEnd.Ticks - nowTicks <= 0 Then
                         thisLine.PulseDuration = TimeSpan.Zero
                         thisLine.PulseEnd = DateTime.MinValue
                         hardwareLineState = HardwareLineStateEnum.Clear
