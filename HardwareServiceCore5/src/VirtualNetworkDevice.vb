@@ -809,16 +809,16 @@ Public Class VirtualNetworkDevice
         Try
             Mutex.WaitOne()
 
-            Dim buf As List(Of String)
+            Dim messages As List(Of String)
             If Terminator > "" AndAlso param.Data.IndexOf(WebUtility.UrlDecode(Terminator)) >= 0 Then
-                buf = Split(param.Data, WebUtility.UrlDecode(Terminator)).ToList
+                messages = Split(param.Data, WebUtility.UrlDecode(Terminator)).ToList
             Else
-                buf = New List(Of String)
-                buf.Add(param.Data)
+                messages = New List(Of String)
+                messages.Add(param.Data)
             End If
 
             If StringMatchMode = StringMatchEnum.Single Then
-                For Each sIncoming As String In buf.Where(Function(str) Not String.IsNullOrWhiteSpace(str)) _
+                For Each sIncoming As String In messages.Where(Function(str) Not String.IsNullOrWhiteSpace(str)) _
                                                     .Select(Function(str) str.Replace(vbNullChar, ""))
                     Dim lineNumber As Integer = -1 'Used for write operations
                     If String.Compare(sIncoming, QUERY_LINE_STATES_COMMAND, True) = 0 Then
@@ -855,7 +855,7 @@ Public Class VirtualNetworkDevice
                     End If
                 Next
             ElseIf StringMatchMode = StringMatchEnum.Advanced Then
-                For Each sData As String In buf.Where(Function(str) Not String.IsNullOrWhiteSpace(str)) _
+                For Each sData As String In messages.Where(Function(str) Not String.IsNullOrWhiteSpace(str)) _
                                                     .Select(Function(str) str.Replace(vbNullChar, ""))
                     If String.Compare(sData, QUERY_LINE_STATES_COMMAND, True) = 0 Then
                         'This is a query of the current line state.  
@@ -949,7 +949,7 @@ Public Class VirtualNetworkDevice
         Dim matches As New List(Of VNDLineMatch)
         If String.IsNullOrWhiteSpace(data) Then Return matches
 
-        Dim data2 As String() = Split(data, WebUtility.UrlDecode(Terminator))
+        Dim receivedCommands As String() = Split(data, WebUtility.UrlDecode(Terminator))
 
         For Each lineCommand In LineCommands
             If String.IsNullOrWhiteSpace(lineCommand.OnCommand) AndAlso String.IsNullOrWhiteSpace(lineCommand.OffCommand) Then Continue For
@@ -961,13 +961,13 @@ Public Class VirtualNetworkDevice
 
                 Dim bOn As Boolean = False, bOff As Boolean = False
                 If Not String.IsNullOrWhiteSpace(lineCommand.OnCommand) Then
-                    For Each rx In data2
+                    For Each rx In receivedCommands
                         bOn = rx.Equals(onCommand, StringComparison.InvariantCulture)
                         If bOn Then Exit For
                     Next
                 End If
                 If Not String.IsNullOrWhiteSpace(lineCommand.OffCommand) Then
-                    For Each rx In data2
+                    For Each rx In receivedCommands
                         bOff = rx.Equals(offCommand, StringComparison.InvariantCulture)
                         If bOff Then Exit For
                     Next
@@ -1153,29 +1153,29 @@ Public Class VirtualNetworkDevice
                     updateStates.Value.Add(New LineUpdateState(theLine, GetLineOutputText(theLine)))
                 ElseIf StringMatchMode = StringMatchEnum.Advanced Then
                     'Advanced, so get the current output line state and set that item.
-                    Dim lineCmds = LineCommands.Where(Function(l) l.LineNumber = theLine.LineIndex).FirstOrDefault
-                    If lineCmds IsNot Nothing Then
-                        With lineCmds
-                            If AdvancedCommandIsAllowedTime(lineCmds, Now.TimeOfDay) Then
+                    Dim lineCommand = LineCommands.Where(Function(l) l.LineNumber = theLine.LineIndex).FirstOrDefault
+                    If lineCommand IsNot Nothing Then
+                        With lineCommand
+                            If AdvancedCommandIsAllowedTime(lineCommand, Now.TimeOfDay) Then
                                 Select Case theLine.State
                                     Case HardwareLineStateEnum.Clear
-                                        If Not String.IsNullOrWhiteSpace(lineCmds.OffCommand) Then
-                                            updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCmds.OffCommand)))
+                                        If Not String.IsNullOrWhiteSpace(lineCommand.OffCommand) Then
+                                            updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCommand.OffCommand)))
                                         End If
 
                                     Case HardwareLineStateEnum.Set, HardwareLineStateEnum.Pulse
-                                        If Not String.IsNullOrWhiteSpace(lineCmds.OnCommand) Then
-                                            updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCmds.OnCommand)))
+                                        If Not String.IsNullOrWhiteSpace(lineCommand.OnCommand) Then
+                                            updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCommand.OnCommand)))
                                         End If
 
                                     Case HardwareLineStateEnum.Flash
                                         If theLine.IsOn Then
-                                            If Not String.IsNullOrWhiteSpace(lineCmds.OnCommand) Then
-                                                updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCmds.OnCommand)))
+                                            If Not String.IsNullOrWhiteSpace(lineCommand.OnCommand) Then
+                                                updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCommand.OnCommand)))
                                             End If
                                         Else
-                                            If Not String.IsNullOrWhiteSpace(lineCmds.OffCommand) Then
-                                                updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCmds.OffCommand)))
+                                            If Not String.IsNullOrWhiteSpace(lineCommand.OffCommand) Then
+                                                updateStates.Value.Add(New LineUpdateState(theLine, WebUtility.UrlDecode(lineCommand.OffCommand)))
                                             End If
                                         End If
                                 End Select
@@ -1422,7 +1422,7 @@ Public Class VirtualNetworkDevice
         Next
     End Sub
 
-    Private Sub _comPort_DataReceived(sender As Object, e As SerialDataReceivedEventArgs) Handles _serialPort.DataReceived
+    Private Sub _serialPort_DataReceived(sender As Object, e As SerialDataReceivedEventArgs) Handles _serialPort.DataReceived
         Dim data = _serialPort.ReadExisting
         data = Replace(data, Chr(&H15), "").Replace(vbNullChar, "")
 
