@@ -1233,7 +1233,7 @@ Public Class VirtualNetworkDevice
     End Function
 
     Public Overrides Function GetAdditionalParametersXml() As XElement
-        Dim additionalParameters = <additionalParameters>
+        Return <additionalParameters>
                                        <tcpListenEnabled><%= TcpListenEnabled %></tcpListenEnabled>
                                        <tcpListenPort><%= TcpListenPort %></tcpListenPort>
                                        <udpListenEnabled><%= UdpListenEnabled %></udpListenEnabled>
@@ -1279,7 +1279,6 @@ Public Class VirtualNetworkDevice
                                                           </lineCommand> %>
                                            </lineCommands>
                                    </additionalParameters>
-        Return additionalParameters
     End Function
 
     Public Overrides Function SetAdditionalParametersXml(node As XElement) As Boolean
