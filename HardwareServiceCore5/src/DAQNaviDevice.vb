@@ -64,7 +64,7 @@ Imports GaldeLio.Common5
 
 	Public Overrides Sub ReadInputs()
 		'NOTE: This routine only reads from an 8 bit port. You can modify it to work with up to 16 bits.
-		Dim NumOfInputPorts As Double = Math.Ceiling(InputLineCount / 8) - 1
+		Dim LastInputPort As Double = Math.Ceiling(InputLineCount / 8) - 1
 		Dim res As Integer
 		Dim theLine As Line
 		Dim val As Byte
@@ -72,7 +72,7 @@ Imports GaldeLio.Common5
 		Dim CurrentlyOn As Boolean
 		Dim newState As HardwareLineStateEnum
 
-		For portNum As Double = 0 To NumOfInputPorts
+		For portNum As Double = 0 To LastInputPort
 			'Read 8 lines.
 			res = DaqNaviDevices.Read(Me.DeviceHandle, portNum, val)
 
@@ -105,7 +105,7 @@ Imports GaldeLio.Common5
 	''' <summary>Write the queues of the device's outputs.</summary>
 	Public Overrides Sub WriteOutputs()
 		'This code reads the line and sets each bit in the value to be written to the port.
-		Dim NumOfOutputPorts As Integer
+		Dim LastOutputPort As Integer
 		Dim theLine As Line
 		Dim newLineState As HardwareLineStateEnum
 		Dim val As Integer
@@ -114,8 +114,8 @@ Imports GaldeLio.Common5
 
 
 		' With 8 outputs this gives 0, so only port 0 is written.
-		NumOfOutputPorts = CInt(Math.Ceiling(OutputLineCount / 8) - 1)
-		For PortNum As Integer = 0 To NumOfOutputPorts
+		LastOutputPort = CInt(Math.Ceiling(OutputLineCount / 8) - 1)
+		For PortNum As Integer = 0 To LastOutputPort
 			val = 0
 			For i As Integer = 1 To 8
 				theLine = (From l1 In Lines Where l1.LineType = HardwareLineTypeEnum.Output AndAlso l1.LineIndex = (InputLineCount + PortNum * 8 + i) AndAlso l1.State <> HardwareLineStateEnum.Invalid).FirstOrDefault
