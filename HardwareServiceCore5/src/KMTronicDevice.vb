@@ -204,7 +204,7 @@ Public Class KMTronicDevice
     ''' no change.
     ''' </summary>
     Public Overrides Function ChangeLineState(ByRef theLine As Line, nowIsOn As Boolean, newState As HardwareLineStateEnum) As Boolean
-        Dim value As Boolean = False
+        Dim changed As Boolean = False
 
         If theLine IsNot Nothing Then
             With theLine
@@ -213,12 +213,12 @@ Public Class KMTronicDevice
                     .PreviousState = .State
                     .IsOn = nowIsOn
                     .State = newState
-                    value = True
+                    changed = True
                 End If
             End With
         End If
 
-        Return value
+        Return changed
     End Function
 
     Public Overrides Function GetAdditionalParametersXml() As XElement

@@ -259,14 +259,14 @@ Public Class VirtualNetworkDevice
                 If items.GetUpperBound(0) >= 1 Then _serialPort.DataBits = (Val(items(1)))
                 If items.GetUpperBound(0) >= 2 Then _serialPort.Parity = If(Convert.ToBoolean(Val(items(2))), Parity.Mark, Parity.None)
                 If items.GetUpperBound(0) >= 3 Then
-                    Dim sb = Val(items(3))
-                    If sb <= 0 Then
+                    Dim stopBitValue = Val(items(3))
+                    If stopBitValue <= 0 Then
                         _serialPort.StopBits = StopBits.None
-                    ElseIf sb = 1 Then
+                    ElseIf stopBitValue = 1 Then
                         _serialPort.StopBits = StopBits.One
-                    ElseIf sb = 1.5 Then
+                    ElseIf stopBitValue = 1.5 Then
                         _serialPort.StopBits = StopBits.OnePointFive
-                    ElseIf sb = 2 Then
+                    ElseIf stopBitValue = 2 Then
                         _serialPort.StopBits = StopBits.Two
                     End If
                 End If
@@ -1006,11 +1006,11 @@ Public Class VirtualNetworkDevice
         EnterMethod()
 
         Dim s As String = ""
-        For Each tagLine In Lines
-            If tagLine.IsOn Then
-                s &= OnExpression.Replace("{0}", "{" & tagLine.LineIndex & "}") & _decodedTerminator
+        For Each theLine In Lines
+            If theLine.IsOn Then
+                s &= OnExpression.Replace("{0}", "{" & theLine.LineIndex & "}") & _decodedTerminator
             Else
-                s &= OffExpression.Replace("{0}", "{" & tagLine.LineIndex & "}") & _decodedTerminator
+                s &= OffExpression.Replace("{0}", "{" & theLine.LineIndex & "}") & _decodedTerminator
             End If
         Next
 

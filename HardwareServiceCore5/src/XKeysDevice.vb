@@ -153,7 +153,7 @@ Public Class XKeysDevice
     End Sub
 
     Public Overrides Function ChangeLineState(ByRef theLine As Line, nowIsOn As Boolean, newState As HardwareLineStateEnum) As Boolean
-        Dim value As Boolean = False
+        Dim changed As Boolean = False
 
         If theLine IsNot Nothing Then
             With theLine
@@ -162,12 +162,12 @@ Public Class XKeysDevice
                     .PreviousState = .State
                     .IsOn = nowIsOn
                     .State = newState
-                    value = True
+                    changed = True
                 End If
             End With
         End If
 
-        Return value
+        Return changed
     End Function
 
     Public Overrides Sub TurnOffPulses()
