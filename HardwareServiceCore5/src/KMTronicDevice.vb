@@ -353,7 +353,7 @@ Public Class KMTronicDevice
                         If reply IsNot Nothing AndAlso reply.Length <> 0 Then
                             Dim outputStates(7) As Byte
                             ' Array.Copy throws on a reply shorter than 8 bytes. The catch then
-                            ' skips setting HaveReadOutputStates, so the read is retried.
+                            ' skips setting mHaveReadOutputStates, so the read is retried.
                             Array.Copy(reply, outputStates, 8) ' ignore all txt after the first 8 characters
 
                             ' convert the output byte response to an "on" line bitmap
