@@ -177,19 +177,17 @@ Public Class BRSwitcherDevice : Inherits DeviceBase2
 			'Store the handle of the device.
 			Me.DeviceHandle = SwitcherApi.Device.Handle
 			'Set each line to the same value.
-			Dim fb As List(Of Boolean) = SwitcherApi.GetRelaysStatus()
+			Dim relayStates As List(Of Boolean) = SwitcherApi.GetRelaysStatus()
 			For i As Integer = 0 To Me.Lines.Count - 1
 				With Me.Lines(i)
 					If .ActiveLow = True Then
 						' The hardware reports the contact state, so active-low lines are inverted
 						' to get the logical on value.
-						.IsOn = Not fb(i)
+						.IsOn = Not relayStates(i)
 					Else
-						.IsOn = fb(i)
+						.IsOn = relayStates(i)
 					End If
-					' The 0/1 value is cast directly to HardwareLineStateEnum, so this depends on
-					' the enum's numeric values.
-					.State = CType(If(.IsOn, 1, 0), HardwareLineStateEnum)
+					.State = If(.IsOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
 				End With
 			Next
 			'Add a log entry.

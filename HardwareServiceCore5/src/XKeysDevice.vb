@@ -54,7 +54,7 @@ Public Class XKeysDevice
 
             If thisLine IsNot Nothing Then
                 Dim isOn As Boolean = bits.Get(i)
-                Me.ChangeLineState(thisLine, isOn, CType(If(isOn, 1, 0), HardwareLineStateEnum))
+                Me.ChangeLineState(thisLine, isOn, If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear))
             End If
         Next
     End Sub
@@ -153,7 +153,7 @@ Public Class XKeysDevice
     End Sub
 
     Public Overrides Function ChangeLineState(ByRef theLine As Line, nowIsOn As Boolean, newState As HardwareLineStateEnum) As Boolean
-        Dim value As Boolean = False
+        Dim changed As Boolean = False
 
         If theLine IsNot Nothing Then
             With theLine
@@ -162,12 +162,12 @@ Public Class XKeysDevice
                     .PreviousState = .State
                     .IsOn = nowIsOn
                     .State = newState
-                    value = True
+                    changed = True
                 End If
             End With
         End If
 
-        Return value
+        Return changed
     End Function
 
     Public Overrides Sub TurnOffPulses()
