@@ -1234,51 +1234,51 @@ Public Class VirtualNetworkDevice
 
     Public Overrides Function GetAdditionalParametersXml() As XElement
         Return <additionalParameters>
-                                       <tcpListenEnabled><%= TcpListenEnabled %></tcpListenEnabled>
-                                       <tcpListenPort><%= TcpListenPort %></tcpListenPort>
-                                       <udpListenEnabled><%= UdpListenEnabled %></udpListenEnabled>
-                                       <udpListenPort><%= UdpListenPort %></udpListenPort>
+                   <tcpListenEnabled><%= TcpListenEnabled %></tcpListenEnabled>
+                   <tcpListenPort><%= TcpListenPort %></tcpListenPort>
+                   <udpListenEnabled><%= UdpListenEnabled %></udpListenEnabled>
+                   <udpListenPort><%= UdpListenPort %></udpListenPort>
 
-                                       <tcpConnectEnabled><%= TcpConnectEnabled %></tcpConnectEnabled>
-                                       <tcpConnectAddress><%= TcpConnectAddress %></tcpConnectAddress>
-                                       <tcpConnectPort><%= TcpConnectPort %></tcpConnectPort>
-                                       <tcpConnectKeepConnected><%= TcpConnectKeepConnected %></tcpConnectKeepConnected>
+                   <tcpConnectEnabled><%= TcpConnectEnabled %></tcpConnectEnabled>
+                   <tcpConnectAddress><%= TcpConnectAddress %></tcpConnectAddress>
+                   <tcpConnectPort><%= TcpConnectPort %></tcpConnectPort>
+                   <tcpConnectKeepConnected><%= TcpConnectKeepConnected %></tcpConnectKeepConnected>
 
-                                       <udpSendEnabled><%= UdpSendEnabled %></udpSendEnabled>
-                                       <udpSendAddress><%= UdpSendAddress %></udpSendAddress>
-                                       <udpSendPort><%= UdpSendPort %></udpSendPort>
+                   <udpSendEnabled><%= UdpSendEnabled %></udpSendEnabled>
+                   <udpSendAddress><%= UdpSendAddress %></udpSendAddress>
+                   <udpSendPort><%= UdpSendPort %></udpSendPort>
 
-                                       <lineOnExpression><%= New XCData(OnExpression) %></lineOnExpression>
-                                       <lineOffExpression><%= New XCData(OffExpression) %></lineOffExpression>
+                   <lineOnExpression><%= New XCData(OnExpression) %></lineOnExpression>
+                   <lineOffExpression><%= New XCData(OffExpression) %></lineOffExpression>
 
-                                       <stringMatchMode><%= StringMatchMode.ToString %></stringMatchMode>
+                   <stringMatchMode><%= StringMatchMode.ToString %></stringMatchMode>
 
 
-                                       <terminator><%= New XCData(Terminator) %></terminator>
-                                       <sendCommandOnConnect><%= SendCommandOnConnect %></sendCommandOnConnect>
-                                       <onConnectCommand><%= New XCData(OnConnectCommand) %></onConnectCommand>
-                                       <useComPort><%= UseComPort %></useComPort>
-                                       <comPort><%= ComPort %></comPort>
-                                       <comPortSettings><%= New XCData(ComPortSettings) %></comPortSettings>
-                                           <lineCommands>
-                                               <%= From line As VNDLineCommand In LineCommands
-                                                   Where line IsNot Nothing
-                                                   Select <lineCommand>
-                                                              <lineNumber><%= line.LineNumber %></lineNumber>
-                                                              <onCommand><%= New XCData(If(line.OnCommand, "")) %></onCommand>
-                                                              <offCommand><%= New XCData(If(line.OffCommand, "")) %></offCommand>
-                                                              <timeType><%= line.TimeType %></timeType>
-                                                              <times>
-                                                                  <%= From t In line.Times
-                                                                      Select <time>
-                                                                                 <day><%= t.DayOfWeek %></day>
-                                                                                 <startTime><%= t.StartTime.ToString %></startTime>
-                                                                                 <endTime><%= t.EndTime.ToString %></endTime>
-                                                                             </time> %>
-                                                              </times>
-                                                          </lineCommand> %>
-                                           </lineCommands>
-                                   </additionalParameters>
+                   <terminator><%= New XCData(Terminator) %></terminator>
+                   <sendCommandOnConnect><%= SendCommandOnConnect %></sendCommandOnConnect>
+                   <onConnectCommand><%= New XCData(OnConnectCommand) %></onConnectCommand>
+                   <useComPort><%= UseComPort %></useComPort>
+                   <comPort><%= ComPort %></comPort>
+                   <comPortSettings><%= New XCData(ComPortSettings) %></comPortSettings>
+                       <lineCommands>
+                           <%= From line As VNDLineCommand In LineCommands
+                               Where line IsNot Nothing
+                               Select <lineCommand>
+                                          <lineNumber><%= line.LineNumber %></lineNumber>
+                                          <onCommand><%= New XCData(If(line.OnCommand, "")) %></onCommand>
+                                          <offCommand><%= New XCData(If(line.OffCommand, "")) %></offCommand>
+                                          <timeType><%= line.TimeType %></timeType>
+                                          <times>
+                                              <%= From t In line.Times
+                                                  Select <time>
+                                                             <day><%= t.DayOfWeek %></day>
+                                                             <startTime><%= t.StartTime.ToString %></startTime>
+                                                             <endTime><%= t.EndTime.ToString %></endTime>
+                                                         </time> %>
+                                          </times>
+                                      </lineCommand> %>
+                       </lineCommands>
+               </additionalParameters>
     End Function
 
     Public Overrides Function SetAdditionalParametersXml(node As XElement) As Boolean
